@@ -1,7 +1,7 @@
 Partial Public Class GhostRider
     Inherits GTA.Script
 
-    Partial Private Class CAAA1
+    Partial Private Class TVehicleBackup
         Public veh As GTA.Vehicle
 
         Public tmpJetSki As GTA.Vehicle
@@ -353,7 +353,7 @@ Partial Public Class GhostRider
                 Dim v As GTA.Math.Vector3 = THelper.getEntityBoneCoord(veh, boneName)
                 ' Drawn only if the bone exists. The first light's range varies between 5 and 7
                 ' each call.
-                GTA.World.DrawLightWithRange(v, System.Drawing.Color.FromArgb(255, 255, 150, 50), 1, CSng(5 + GhostRider.cs.NextDouble() * 2))
+                GTA.World.DrawLightWithRange(v, System.Drawing.Color.FromArgb(255, 255, 150, 50), 1, CSng(5 + GhostRider.rnd.NextDouble() * 2))
                 GTA.World.DrawLightWithRange(v, System.Drawing.Color.FromArgb(255, 255, 150, 50), 0.25F, 200)
             End If
         End Sub

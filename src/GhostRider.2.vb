@@ -10,7 +10,7 @@ Partial Public Class GhostRider
     Private Shared rnd As System.Random
 
     Private iniFile As CustomIniFile
-    Private currentAttackMode As GhostRider.TRider.TAttackMode
+    Private currentAttackMode As GhostRider.TGhostRider.TAttackMode
     Private isLoaded As Boolean
     Private Shared riderModel As Model
     Private Shared riderModelAlt As Model
@@ -21,7 +21,7 @@ Partial Public Class GhostRider
     Private propsBackup As TClothesBackup
 
     Private powerChangedModel As Boolean
-    Private playerRider As GhostRider.TRider
+    Private playerRider As GhostRider.TGhostRider
     Private vehicleBackups As List(Of GhostRider.TVehicleBackup)
     Private lastPlayerVehHandle As Integer
     Private Shared soundsPath As String
@@ -41,25 +41,25 @@ Partial Public Class GhostRider
 
         ' Powering on again tears down the existing rider first. Its clothes and props are
         ' restored here so the new backups at 134-137 record the normal outfit, not the rider's.
-        If playerRider IsNot Nothing Then
-            If THelper.Exists(playerRider.bike) Then
-                Dim vehBackup As GhostRider.TVehicleBackup = getVehicleBackup(playerRider.bike.Handle)
+        If activeRider IsNot Nothing Then
+            If THelper.Exists(activeRider.bike) Then
+                Dim vehBackup As GhostRider.TVehicleBackup = getVehicleBackup(activeRider.bike.Handle)
                 If vehBackup IsNot Nothing Then
                     vehBackup.remove()
                     vehicleBackups.Remove(vehBackup)
                 End If
             End If
-            playerRider.remove()
+            activeRider.remove()
             clothesBackup.restoreCompVars(Game.Player.Character)
             propsBackup.restorePropVars(Game.Player.Character)
-            riders.Remove(playerRider)
-            playerRider = Nothing
+            riders.Remove(activeRider)
+            activeRider = Nothing
         End If
 
         powerChangedModel = changeModel
         ' Written before any step that can fail, so the stored value always matches
         ' powerChangedModel.
-        iniFile.WriteINIBool("lastPowerOnChangedModel", "general", powerChangedModel)
+        ini_File.WriteINIBool("lastPowerOnChangedModel", "general", powerChangedModel)
 
         ' Stored as Double and cast back with CInt when the screen fades in, after the
         ' transformation.
@@ -205,10 +205,10 @@ Partial Public Class GhostRider
                 Script.Wait(100)
             End If
 
-            playerRider = New GhostRider.TRider(Game.Player.Character)
-            playerRider.startHeadFX()
-            playerRider.attackMode = currentAttackMode
-            riders.Add(playerRider)
+            activeRider = New GhostRider.TGhostRider(Game.Player.Character)
+            activeRider.startHeadFX()
+            activeRider.attackMode = currentAttackMode
+            riders.Add(activeRider)
 
             If THelper.Exists(vehicle) Then
                 Native.Function.Call(-622889406250088899L, New InputArgument() {Game.Player.Character, vehicle, CInt(vehicleSeat)})
@@ -251,7 +251,7 @@ Partial Public Class GhostRider
 
     Private Sub powerOff()
 
-        If playerRider Is Nothing Then
+        If activeRider Is Nothing Then
             Return
         End If
 
@@ -261,8 +261,8 @@ Partial Public Class GhostRider
 
         Try
 
-            If THelper.Exists(playerRider.bike) Then
-                Dim vehBackup As GhostRider.TVehicleBackup = getVehicleBackup(playerRider.bike.Handle)
+            If THelper.Exists(activeRider.bike) Then
+                Dim vehBackup As GhostRider.TVehicleBackup = getVehicleBackup(activeRider.bike.Handle)
 
                 If vehBackup IsNot Nothing Then
                     vehBackup.remove()
@@ -271,11 +271,11 @@ Partial Public Class GhostRider
             End If
 
             ' An empty list gives a range of -1 To 0 with Step -1, so the body never runs.
-            For i As Short = CShort(playerRider.penanceStareList.Count - 1) To 0S Step -1
-                playerRider.penanceStareList(i).finish()
+            For i As Short = CShort(activeRider.penanceStareList.Count - 1) To 0S Step -1
+                activeRider.penanceStareList(i).finish()
             Next
 
-            playerRider.penanceStareList.Clear()
+            activeRider.penanceStareList.Clear()
 
             If THelper.Exists(Game.Player.Character.CurrentVehicle) AndAlso Game.Player.Character.IsSittingInVehicle() Then
                 Game.Player.Character.Task.ClearAll()
@@ -291,7 +291,7 @@ Partial Public Class GhostRider
                 If THelper.Exists(Game.Player.Character.CurrentVehicle) Then Game.Player.Character.Task.ClearAllImmediately()
             End If
 
-            playerRider.remove()
+            activeRider.remove()
 
             ' The model is reverted only if this power-on changed it, using the model saved before
             ' the swap.
@@ -306,14 +306,14 @@ Partial Public Class GhostRider
             THelper.clearPedProps(Game.Player.Character)
             clothesBackup.restoreCompVars(Game.Player.Character)
             propsBackup.restorePropVars(Game.Player.Character)
-            riders.Remove(playerRider)
+            riders.Remove(activeRider)
         Catch e As Exception
         End Try
 
         Game.Player.WantedLevel = CInt(GhostRider.savedWantedLevel)
         Game.FadeScreenIn(500)
 
-        playerRider = Nothing
+        activeRider = Nothing
     End Sub
 
     Private Shared Function isBikeModel(ByVal ent As Entity) As Boolean
@@ -346,11 +346,11 @@ Partial Public Class GhostRider
 
     Private Sub tickVehicles()
 
-        ' Vehicle scanning for riders runs only when tickCounter is a multiple of 100. Backups
+        ' Vehicle scanning for riders runs only when mGhostRiderPedModelTimer is a multiple of 100. Backups
         ' tick on every call.
-        If tickCounter Mod 100 = 0 Then
+        If mGhostRiderPedModelTimer Mod 100 = 0 Then
 
-            For Each item As GhostRider.TRider In riders
+            For Each item As GhostRider.TGhostRider In riders
 
                 Try
 
@@ -376,14 +376,14 @@ Partial Public Class GhostRider
             item1.tick()
         Next
 
-        If playerRider IsNot Nothing Then
+        If activeRider IsNot Nothing Then
             Dim currentVehicle As GTA.Vehicle = Game.Player.Character.CurrentVehicle
 
             ' The player's bike follows the latest vehicle actually sat in, and the player is
             ' unarmed each time that vehicle changes.
             If THelper.Exists(currentVehicle) AndAlso currentVehicle.Handle <> lastPlayerVehHandle AndAlso Game.Player.Character.IsSittingInVehicle(currentVehicle) Then
                 lastPlayerVehHandle = currentVehicle.Handle
-                playerRider.bike = currentVehicle
+                activeRider.bike = currentVehicle
                 Game.Player.Character.Weapons.Select(WeaponHash.Unarmed)
             End If
         Else

@@ -4,7 +4,7 @@ Imports GTA.Math
 Imports GTA.Native
 
 Partial Public Class GhostRider : Inherits Script
-    Partial Private Class a
+    Partial Private Class TGhostRider
         Private gi As TPenanceStare 'penance stare
         Private gj As DateTime
         Public attacking As Boolean
@@ -53,7 +53,7 @@ Partial Public Class GhostRider : Inherits Script
             gm = chargingAttack
 
 
-            If ex(user) Then
+            If isUnarmed(user) Then
                 If attackMode = TAttackMode.fireball Then
                     If Not attacking Then
                         ' A new fireball is made only when none is held, no attack is running, and
@@ -67,10 +67,10 @@ Partial Public Class GhostRider : Inherits Script
                         hp.Add(gh)
                     End If
                 Else
-                    ic()
+                    removeChainChallenge()
                 End If
             Else
-                ic()
+                removeChainChallenge()
             End If
 done:
 
@@ -177,9 +177,9 @@ done:
             Dim fxId As Integer
 
             If chargingAttack AndAlso attackMode = TAttackMode.flameThrower Then
-                ' The nearby-entity list is rebuilt only when empty or when dl is a multiple of
+                ' The nearby-entity list is rebuilt only when empty or when mGhostRiderPedModelTimer is a multiple of
                 ' 500. The reach grows from 10 to about 15 units.
-                If gu.Count = 0 OrElse dl Mod 500 = 0 Then
+                If gu.Count = 0 OrElse mGhostRiderPedModelTimer Mod 500 = 0 Then
                     gu.Clear()
                     gu.AddRange(World.GetNearbyEntities(user.Position, 10 + gs))
                 End If
@@ -286,7 +286,7 @@ done:
 
             ' An entity that already has a temporary effect gets its timer refreshed instead of a
             ' second effect.
-            For Each tempFx As TTempPTFX In B30AA
+            For Each tempFx As TTempPTFX In tmpEff
                 If THelper.Exists(tempFx.ent) AndAlso tempFx.ent.Handle = ent.Handle Then
                     isNew = False
                     tempFx.timerAlive = Now
@@ -309,16 +309,16 @@ done:
             If isNew Then
                 ' Body fire size ranges from 0.5 to 0.7. Vehicles get extra fires of 1.5 to 2.0 at
                 ' the engine and rear bumper bones when those bones exist.
-                size = 0.5 + cs.NextDouble * 0.2
+                size = 0.5 + rnd.NextDouble * 0.2
                 fx = New TTempPTFX(THelper.ptfx_startOnEntity(ent, "scr_ex2_jeep_engine_fire", "cut_exile2", Vector3.Zero, Vector3.Zero, size), ent, 10000, size, 5)
                 THelper.ptfx_setAlpha(fx.fxid, 5)
                 If THelper.isVehicle(ent) Then
                     If THelper.getEntityBoneIndexByName(ent, "engine") <> -1 Then
-                        size = 1.5 + cs.NextDouble * 0.5
+                        size = 1.5 + rnd.NextDouble * 0.5
                         fx = New TTempPTFX(THelper.ptfx_startOnEntityBone(ent, "scr_ex2_jeep_engine_fire", "cut_exile2", THelper.getEntityBoneIndexByName(ent, "engine"), Vector3.Zero, Vector3.Zero, size), ent, 10000, size, 2)
                     End If
                     If THelper.getEntityBoneIndexByName(ent, "bumper_r") <> -1 Then
-                        size = 1.5 + cs.NextDouble * 0.5
+                        size = 1.5 + rnd.NextDouble * 0.5
                         fx = New TTempPTFX(THelper.ptfx_startOnEntityBone(ent, "scr_ex2_jeep_engine_fire", "cut_exile2", THelper.getEntityBoneIndexByName(ent, "bumper_r"), Vector3.Zero, Vector3.Zero, size), ent, 10000, size, 2)
                     End If
 
@@ -396,7 +396,7 @@ done:
                         reset = True
                     Else
                         targetPos = Me.target.Position
-                        If targetPos.DistanceTo(user.Position) > fa(Me) Then reset = True
+                        If targetPos.DistanceTo(user.Position) > getTargetRange(Me) Then reset = True
                     End If
                 End If
             End If
@@ -444,7 +444,7 @@ done:
                     If THelper.isPed(Me.target) Then
                         ' An existing stare on this target is reused and is not recharged while in
                         ' progress. In a vehicle its level jumps to 30% of the maximum.
-                        gi = ie(Me.target)
+                        gi = getStareByVictim(Me.target)
                         If gi Is Nothing Then
                             gi = New TPenanceStare(Me.target, user, Me)
                             penanceStareList.Add(gi)
@@ -486,7 +486,7 @@ done:
             Else
                 If Not THelper.Exists(user.CurrentVehicle) AndAlso Not (attackMode = TAttackMode.penanceStare AndAlso Not THelper.Exists(target)) Then user.Heading = THelper.directionToHeading(pDir)
                 If attackMode = TAttackMode.chain AndAlso (gw < gx * 0.33 OrElse THelper.Exists(target)) Then
-                    THelper.play3DSound(cr & "ChainDrag.wav", user, False, 1, 150)
+                    THelper.play3DSound(soundsPath & "ChainDrag.wav", user, False, 1, 150)
                 End If
 
                 If attackMode = TAttackMode.fireball Then
@@ -545,9 +545,9 @@ done:
                     If chainAttack_type = TChainAttackType.smash Then
                         ik()
                     ElseIf chainAttack_type = TChainAttackType.flames Then
-                        il()
+                        Flamethrower()
                     ElseIf chainAttack_type = TChainAttackType.hit Then
-                        im()
+                        FlamethrowerL()
                     End If
                 End If
             Catch

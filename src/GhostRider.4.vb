@@ -5,7 +5,7 @@ Imports GTA.Native
 Partial Public Class GhostRider
     Inherits Script
 
-    Private Partial Class a
+    Private Partial Class TGhostRider
         Private BDAAA As Vector3
         Private hb As Double
         Private hd As Vector3
@@ -147,10 +147,10 @@ Partial Public Class GhostRider
                             anim_setAnimTime(CType(target, Ped), "ragdoll@human", "on_fire", 0.104)
                         End If
                     End If
-                    ' Below 350 health, hc drops by 1 on every 10th curDmgFrame. The player
+                    ' Below 350 health, hc drops by 1 on every 10th mGhostRiderPedModelTimer. The player
                     ' character never gets this call.
                     If isPed(target) AndAlso target.Health < 350 Then
-                        If curDmgFrame Mod 10 = 0 Then
+                        If mGhostRiderPedModelTimer Mod 10 = 0 Then
                             hc -= 1
                             If target.Handle <> Game.Player.Character.Handle Then Native.Function.Call(CType(&H44A0870B7E92D7C0UL, Hash), target, CInt(hc))
                         End If
@@ -158,8 +158,8 @@ Partial Public Class GhostRider
                     ' The gap here is not scaled, which gives a softer hold than the ten times gap
                     ' used in stage 2.
                     target.Velocity = user.GetOffsetInWorldCoords(hd) - target.Position
-                    ' Smoke and vehicle damage fire only on every 100th curDmgFrame.
-                    If curDmgFrame Mod 100 = 0 Then
+                    ' Smoke and vehicle damage fire only on every 100th mGhostRiderPedModelTimer.
+                    If mGhostRiderPedModelTimer Mod 100 = 0 Then
                         Dim sizeMult As Double = 1
                         If isVehicle(Me.target) Then
                             ' sizeMult scales the smoke. A vehicle with a dimension length of 5
@@ -183,7 +183,7 @@ Partial Public Class GhostRider
                                     i += 0.25
                                 End While
                                 ' Next's upper bound is exclusive, so the door index is 0 to 7.
-                                Dim rndDoor As Short = CShort(cs.[Next](0, 8))
+                                Dim rndDoor As Short = CShort(rnd.[Next](0, 8))
                                 CType(Me.target, Vehicle).BreakDoor(CType(rndDoor, VehicleDoor))
                             End If
                         End If

@@ -8,7 +8,7 @@ Partial Public Class GhostRider
     Inherits Script
 
 
-    Partial Private Class a
+    Partial Private Class TGhostRider
         Public bike As Vehicle
         Private gg As Weapon
         Public entGrabbed As Entity
@@ -51,7 +51,7 @@ Partial Public Class GhostRider
 
             BEAAA = True
             ' Each ragdoll clip has its own turn point hi for the ping-pong loop in B1AAA.
-            If GhostRider.cs.NextDouble() < 0.5 Then
+            If GhostRider.rnd.NextDouble() < 0.5 Then
                 hh = "electrocute_cuffed"
                 hi = 0.3
             Else
@@ -65,7 +65,7 @@ Partial Public Class GhostRider
             ' hf = 0 starts the wind-up stage in B1AAA.
             hf = 0
 
-            THelper.play3DSound(GhostRider.cr & "ChainDrag.wav", user, False, 1.0, 150.0)
+            THelper.play3DSound(GhostRider.soundsPath & "ChainDrag.wav", user, False, 1.0, 150.0)
 
         End Sub
 
@@ -96,9 +96,9 @@ Partial Public Class GhostRider
 
         Private Sub B1AAA()
             Dim veh As Vehicle = Native.Function.Call(Of Vehicle)(Hash.GET_VEHICLE_PED_IS_TRYING_TO_ENTER, user)
-            ' The chain is released only in chain or stare mode, on foot, when ex(user) holds, and
+            ' The chain is released only in chain or stare mode, on foot, when isUnarmed(user) holds, and
             ' when not entering a vehicle. Otherwise it is hidden.
-            If (attackMode = TAttackMode.penanceStare OrElse attackMode = TAttackMode.chain) AndAlso Not THelper.Exists(user.CurrentVehicle) AndAlso GhostRider.ex(user) AndAlso Not THelper.Exists(veh) Then
+            If (attackMode = TAttackMode.penanceStare OrElse attackMode = TAttackMode.chain) AndAlso Not THelper.Exists(user.CurrentVehicle) AndAlso GhostRider.isUnarmed(user) AndAlso Not THelper.Exists(veh) Then
                 releaseChain()
             Else
                 hideChain()
@@ -244,17 +244,17 @@ Partial Public Class GhostRider
         End Function
 
         Private Function ir() As Prop
-            ' This is the second piece, or the first when dc is 1. With dc at 0 the index is -1
+            ' This is the second piece, or the first when fxRange is 1. With fxRange at 0 the index is -1
             ' and the call throws.
-            Return chainPieces(System.Math.Min(1, GhostRider.dc - 1)).chain
+            Return chainPieces(System.Math.Min(1, GhostRider.fxRange - 1)).chain
         End Function
 
         Private Sub it()
             If Not GhostRider.dh Then
             Else
                 ' Each entity is rammed at most once until hl is cleared, which happens whenever
-                ' dl is a multiple of 1000.
-                If GhostRider.dl Mod 1000 = 0 Then
+                ' mGhostRiderPedModelTimer is a multiple of 1000.
+                If GhostRider.mGhostRiderPedModelTimer Mod 1000 = 0 Then
                     hl.Clear()
                 End If
                 If THelper.Exists(bike) AndAlso THelper.Exists(user.CurrentVehicle) AndAlso user.CurrentVehicle.Handle = bike.Handle Then
@@ -356,14 +356,14 @@ Partial Public Class GhostRider
                     ' refilled whenever ec is empty.
                     If GhostRider.ec.Count = 0 Then
                         If Me.hm.gunObj.GetBoneIndex("gun_muzzle") > -1 Then
-                            Dim num4 As Integer = THelper.ptfx_startOnEntity(GhostRider.C30A1, "ent_ray_heli_aprtmnt_h_fire", "core", GhostRider.C30A1.GetOffsetFromWorldCoords(muzzlePos), Vector3.Zero, 0.035 + GhostRider.cs.NextDouble() * 0.05)
+                            Dim num4 As Integer = THelper.ptfx_startOnEntity(GhostRider.remoteProp, "ent_ray_heli_aprtmnt_h_fire", "core", GhostRider.remoteProp.GetOffsetFromWorldCoords(muzzlePos), Vector3.Zero, 0.035 + GhostRider.rnd.NextDouble() * 0.05)
                             THelper.ptfx_setAlpha(num4, 0.0)
                             GhostRider.ec.Add(num4)
                         End If
                     End If
                     ' The pending effects are moved with the muzzle each tick.
                     For Each i As Integer In GhostRider.ec
-                        THelper.ptfx_setOffset(i, GhostRider.C30A1.GetOffsetFromWorldCoords(muzzlePos), Vector3.Zero)
+                        THelper.ptfx_setOffset(i, GhostRider.remoteProp.GetOffsetFromWorldCoords(muzzlePos), Vector3.Zero)
                     Next
                 End If
                 ' At most one shot effect fires per 200 ms.
@@ -400,7 +400,7 @@ Partial Public Class GhostRider
                             ' num > -1 means the gun has a muzzle bone, and muzzlePos is only
                             ' assigned in that case.
                             If num > -1 Then
-                                If GhostRider.fe() Then
+                                If GhostRider.createRemoteProp() Then
                                     Dim zero As Vector3 = Vector3.Zero
                                     Dim outputArgument As New OutputArgument()
                                     If Native.Function.Call(Of Boolean)(Hash.GET_PED_LAST_WEAPON_IMPACT_COORD, Me.user, outputArgument) Then
@@ -424,15 +424,15 @@ Partial Public Class GhostRider
                                                     ' bone is reported.
                                                     boneIndex = 24818
                                                 End If
-                                                Dim item As New GhostRider.TTempPTFX(THelper.ptfx_startOnPedBone(result2.HitEntity, boneIndex, "ent_ray_meth_fires", "core", Vector3.Zero, Vector3.Zero, 0.1 + GhostRider.cs.NextDouble() * 0.2), result2.HitEntity, 5000, -1.0, -1.0)
+                                                Dim item As New GhostRider.TTempPTFX(THelper.ptfx_startOnPedBone(result2.HitEntity, boneIndex, "ent_ray_meth_fires", "core", Vector3.Zero, Vector3.Zero, 0.1 + GhostRider.rnd.NextDouble() * 0.2), result2.HitEntity, 5000, -1.0, -1.0)
                                                 THelper.ptfx_setAlpha(item.fxid, 2.0)
                                             Else
-                                                Dim item As New GhostRider.TTempPTFX(THelper.ptfx_startOnEntity(result2.HitEntity, "ent_ray_meth_fires", "core", result2.HitEntity.GetOffsetFromWorldCoords(zero + direction * 0.051F), Vector3.Zero, 0.1 + GhostRider.cs.NextDouble() * 0.2), result2.HitEntity, 5000, -1.0, -1.0)
+                                                Dim item As New GhostRider.TTempPTFX(THelper.ptfx_startOnEntity(result2.HitEntity, "ent_ray_meth_fires", "core", result2.HitEntity.GetOffsetFromWorldCoords(zero + direction * 0.051F), Vector3.Zero, 0.1 + GhostRider.rnd.NextDouble() * 0.2), result2.HitEntity, 5000, -1.0, -1.0)
                                                 THelper.ptfx_setAlpha(item.fxid, 2.0)
                                             End If
                                             Native.Function.Call(CType(&HF6A9D9708F6F23DFUL, Hash), result2.HitEntity)
                                         Else
-                                            Dim item2 As New GhostRider.TTempPTFX(THelper.ptfx_startOnEntity(GhostRider.C30A1, "ent_ray_meth_fires", "core", GhostRider.C30A1.GetOffsetFromWorldCoords(zero), Vector3.Zero, 0.1 + GhostRider.cs.NextDouble() * 0.2), Nothing, 5000, -1.0, -1.0)
+                                            Dim item2 As New GhostRider.TTempPTFX(THelper.ptfx_startOnEntity(GhostRider.remoteProp, "ent_ray_meth_fires", "core", GhostRider.remoteProp.GetOffsetFromWorldCoords(zero), Vector3.Zero, 0.1 + GhostRider.rnd.NextDouble() * 0.2), Nothing, 5000, -1.0, -1.0)
                                             THelper.ptfx_setAlpha(item2.fxid, 2.0)
                                             THelper.addDecal(zero, THelper.TDecalTypes.burn2, 2.0, 2.0, 20.0, 1.0, 0.1, 0.1, 0.1)
                                             THelper.addDecal(zero, THelper.TDecalTypes.burn4, 2.5, 2.5, 20.0, 1.0, 0.1, 0.1, 0.1)
@@ -443,13 +443,13 @@ Partial Public Class GhostRider
                                             position2 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, result2.HitEntity, position2.X, position2.Y, position2.Z)
                                             Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, result2.HitEntity, position2.X, position2.Y, position2.Z, 200.0, 200.0, 1)
                                         End If
-                                        THelper.ptfx_triggerOnEntity(GhostRider.C30A1, "ent_ray_ch2_farm_exp", "des_farmhouse", GhostRider.C30A1.GetOffsetFromWorldCoords(zero), New Vector3(0.0F, -90.0F, 0.0F), 0.2 + GhostRider.cs.NextDouble() * 0.1)
-                                        ' The hidden muzzle effect made earlier is handed to BAAAA
+                                        THelper.ptfx_triggerOnEntity(GhostRider.remoteProp, "ent_ray_ch2_farm_exp", "des_farmhouse", GhostRider.remoteProp.GetOffsetFromWorldCoords(zero), New Vector3(0.0F, -90.0F, 0.0F), 0.2 + GhostRider.rnd.NextDouble() * 0.1)
+                                        ' The hidden muzzle effect made earlier is handed to TTempFx
                                         ' with the impact and muzzle points and taken out of ec,
                                         ' so the next tick starts a fresh one. ec is never empty
                                         ' here: num > -1 means the muzzle bone exists, so ec was
                                         ' refilled above.
-                                        Dim tempPTFX As New GhostRider.BAAAA(GhostRider.ec(0), zero, muzzlePos)
+                                        Dim tempPTFX As New GhostRider.TTempFx(GhostRider.ec(0), zero, muzzlePos)
                                         GhostRider.ec.RemoveAt(0)
                                     End If
                                 End If

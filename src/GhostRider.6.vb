@@ -7,7 +7,7 @@ Imports GTA.Native
 Partial Public Class GhostRider
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class TGhostRider
 
         'lift
         Private hq As Date
@@ -40,7 +40,7 @@ Partial Public Class GhostRider
                 ' The user stays frozen while the thrown entity is pushed; liftEntityTick
                 ' unfreezes when hr reaches 2.
                 user.FreezePosition = True
-                THelper.play3DSound(cr & "ChainDrag.wav", user, False, 1, 150)
+                THelper.play3DSound(soundsPath & "ChainDrag.wav", user, False, 1, 150)
             End If
         End Sub
 
@@ -163,14 +163,14 @@ Partial Public Class GhostRider
             THelper.setEntityProofs(user, False, True, True, True, True, False, False, False)
             Native.Function.Call(Hash.STOP_ENTITY_FIRE, user)
             hz()
-            ia()
+            updateRagingBullFX()
             B0AAA()
             B1AAA()
             it()
             iu()
-            hv()
+            updateChain()
             ij()
-            io()
+            flamesTick()
             liftEntityTick()
             healthAndHitFXTick()
             THelper.avoidRagdoll(user, 5000, False, True)
@@ -181,9 +181,9 @@ Partial Public Class GhostRider
         End Sub
 
         Private Sub healthAndHitFXTick()
-            If dl Mod 100 = 0 Then
+            If mGhostRiderPedModelTimer Mod 100 = 0 Then
                 ' Adds 10 only while health is more than 10 below MaxHealth, so regeneration never
-                ' goes past MaxHealth. It runs when dl is a multiple of 100.
+                ' goes past MaxHealth. It runs when mGhostRiderPedModelTimer is a multiple of 100.
                 If user.Health < user.MaxHealth - 10 Then
                     user.Health += 10
                 End If
@@ -197,8 +197,8 @@ Partial Public Class GhostRider
                 If hu <> -1 Then
                     THelper.ptfx_stop(hu)
                 End If
-                THelper.ptfx_triggerOnPedBone(user, hitBone, "ent_ray_shipwreck_sparks", "des_shipwreck", Vector3.Zero, New Vector3(cs.Next(0, 45), 0, cs.Next(0, 45)), 0.05 + cs.NextDouble() * 0.1)
-                hu = THelper.ptfx_startOnPedBone(user, hitBone, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", Vector3.Zero, Vector3.Zero, 0.35 + cs.NextDouble() * 0.1)
+                THelper.ptfx_triggerOnPedBone(user, hitBone, "ent_ray_shipwreck_sparks", "des_shipwreck", Vector3.Zero, New Vector3(rnd.Next(0, 45), 0, rnd.Next(0, 45)), 0.05 + rnd.NextDouble() * 0.1)
+                hu = THelper.ptfx_startOnPedBone(user, hitBone, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", Vector3.Zero, Vector3.Zero, 0.35 + rnd.NextDouble() * 0.1)
                 BFAAA = Now
                 ' Clearing the damage bone keeps the same hit from spawning effects again on the
                 ' next tick.
@@ -343,7 +343,7 @@ Partial Public Class GhostRider
             Dim stunGunned As Boolean = False
             Dim bitCounter As Short = 0
             Public inProgress As Boolean = False
-            Public gr As a = Nothing
+            Public gr As TGhostRider = Nothing
             Dim readyForFinishing As Boolean = False
             Public finishStep As Int16 = -1
             Dim finishStart As Date
@@ -354,7 +354,7 @@ Partial Public Class GhostRider
             Dim level0To1 As Double = 0.27
 
             Dim didPlayFinishSound As Boolean = False
-            Sub New(pVictim As Ped, pUser As Ped, pGR As a)
+            Sub New(pVictim As Ped, pUser As Ped, pGR As TGhostRider)
 
                 victim = pVictim
                 user = pUser
@@ -386,7 +386,7 @@ Partial Public Class GhostRider
                         THelper.anim_playPedAnim(user, "oddjobs@suicide", "bystander_pointinto", 8, 48, False)
                     End If
 
-                    THelper.play3DSound(cr & "you.wav", user, False, 1, 150)
+                    THelper.play3DSound(soundsPath & "you.wav", user, False, 1, 150)
 
                     If THelper.Exists(gr.fm) Then
                         Dim a1 As New TPenancePaintJaw(gr.fm, user, 1)
@@ -397,7 +397,7 @@ Partial Public Class GhostRider
 
                     ' The jaw prop is created away from the user, and one frame passes before its
                     ' existence is checked and it is attached hidden to the right hand.
-                    jawProp = GTA.World.CreateProp(dy, THelper.getCreationPos(15, 15), False, False)
+                    jawProp = GTA.World.CreateProp(THOR_LightObj, THelper.getCreationPos(15, 15), False, False)
                     Script.Wait(0)
                     If THelper.Exists(jawProp) Then
                         'jaw

@@ -6,7 +6,7 @@ Imports System.Drawing
 Partial Public Class GhostRider
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class TGhostRider
         Partial Friend Class f
             ''' <summary>
             ''' If the prop cannot be created, everything after CreateProp is skipped and objAux
@@ -26,7 +26,7 @@ Partial Public Class GhostRider
 
                 jz = pUser
 
-                objAux = World.CreateProp(dy, getCreationPos(15, 15), False, False)
+                objAux = World.CreateProp(THOR_LightObj, getCreationPos(15, 15), False, False)
 
                 If Exists(objAux) Then
                     Native.Function.Call(Hash.SET_ENTITY_NO_COLLISION_ENTITY, objAux, jz, False)
@@ -180,9 +180,9 @@ Partial Public Class GhostRider
 
                                     ' Each entity caught in the blast gets its own fire on the
                                     ' ground below it.
-                                    Dim [cObj] = New g(getGroundPos(o.Position + Vector3.WorldUp * upScale / 2))
+                                    Dim [cObj] = New TEffect(getGroundPos(o.Position + Vector3.WorldUp * upScale / 2))
 
-                                    eh.Add([cObj])
+                                    effects.Add([cObj])
                                 End If
 
                             Next
@@ -190,9 +190,9 @@ Partial Public Class GhostRider
                             ' The loop runs CShort(11*val)+1 times. val 0.5 gives CShort(5.5) = 6
                             ' (rounded to even), so 7 fires scattered up to 5 units around gp.
                             For i As Short = 0 To CShort(11 * val)
-                                Dim [cObj] = New g(gp.Around(cs.[Next](0, CInt(11 * val))))
+                                Dim [cObj] = New TEffect(gp.Around(rnd.[Next](0, CInt(11 * val))))
 
-                                eh.Add([cObj])
+                                effects.Add([cObj])
                             Next
 
                             released = False
@@ -254,7 +254,7 @@ Partial Public Class GhostRider
     ''' <summary>
     ''' A ground fire that lasts 7.5 s and draws a glow that grows brighter.
     ''' </summary>
-    Private Class g
+    Private Class TEffect
         Private basePos As Vector3
         Private timerCreated As DateTime
 
@@ -293,9 +293,9 @@ Partial Public Class GhostRider
             If Now.Subtract(timerCreated).TotalMilliseconds > 7500 Then
                 finish()
             Else
-                ' The check runs only when dl is a multiple of 25. With neither ground nor water
+                ' The check runs only when mGhostRiderPedModelTimer is a multiple of 25. With neither ground nor water
                 ' under it, the fire is put out early.
-                If dl Mod 25 = 0 Then
+                If mGhostRiderPedModelTimer Mod 25 = 0 Then
                     Dim raycastResults As RaycastResult = World.Raycast(basePos + Vector3.WorldUp * 1.5F, basePos + Vector3.WorldDown * 0.5F, IntersectOptions.Map)
 
                     If Not raycastResults.DitHitAnything Then
@@ -310,7 +310,7 @@ Partial Public Class GhostRider
 
                 ' The range is 2*intensity. The brightness flickers randomly between 2 and 5 times
                 ' intensity.
-                World.DrawLightWithRange(basePos + Vector3.WorldUp * 0.2F, Color.FromArgb(255, 255, 150, 50), CSng(2 * intensity), CSng((2 + cs.NextDouble() * 3) * intensity))
+                World.DrawLightWithRange(basePos + Vector3.WorldUp * 0.2F, Color.FromArgb(255, 255, 150, 50), CSng(2 * intensity), CSng((2 + rnd.NextDouble() * 3) * intensity))
 
                 ' intensity rises 0.01 per tick, from 0.1 to 1 over 90 ticks.
                 If intensity < 1 Then
@@ -348,12 +348,12 @@ Partial Public Class GhostRider
 
             timerAlive = Now
 
-            B30AA.Add(Me)
+            tmpEff.Add(Me)
 
-            ' At most 50 are kept. Stopping the oldest removes it from B30AA, bringing the count
+            ' At most 50 are kept. Stopping the oldest removes it from tmpEff, bringing the count
             ' back to 50.
-            If B30AA.Count > 50 Then
-                B30AA(0).stopFX()
+            If tmpEff.Count > 50 Then
+                tmpEff(0).stopFX()
             End If
         End Sub
         Public Sub tick()
@@ -388,11 +388,11 @@ Partial Public Class GhostRider
                 ptfx_stop(fxid)
             End If
 
-            B30AA.Remove(Me)
+            tmpEff.Remove(Me)
         End Sub
     End Class
 
-    Private Class BAAAA
+    Private Class TTempFx
         Private timerStep As DateTime
         Private fxId As Integer
         Private stage As Short = 0
@@ -404,16 +404,16 @@ Partial Public Class GhostRider
 
             ptfx_setAlpha(fxId, 1)
 
-            ed.Add(Me)
+            tempFx.Add(Me)
         End Sub
         ''' <summary>
-        ''' Two 100 ms stages: first the effect moves to hitPos in C30A1's local space, then it is
-        ''' stopped and taken off ed.
+        ''' Two 100 ms stages: first the effect moves to hitPos in remoteProp's local space, then it is
+        ''' stopped and taken off tempFx.
         ''' </summary>
         Public Sub tick()
             If stage = 0 Then
                 If Now.Subtract(timerStep).TotalMilliseconds > 100 Then
-                    ptfx_setOffset(fxId, C30A1.GetOffsetFromWorldCoords(hitPos), Vector3.Zero)
+                    ptfx_setOffset(fxId, remoteProp.GetOffsetFromWorldCoords(hitPos), Vector3.Zero)
 
                     timerStep = Now
                     stage = 1
@@ -424,13 +424,13 @@ Partial Public Class GhostRider
                         ptfx_stop(fxId)
                     End If
 
-                    ed.Remove(Me)
+                    tempFx.Remove(Me)
                 End If
             End If
         End Sub
     End Class
 
-    Partial Private Class CAAA1
+    Partial Private Class TVehicleBackup
         Private kq As New List(Of Integer)
         Private kr As Integer = -1
         Private ks As Integer = -1
@@ -526,17 +526,17 @@ Partial Public Class GhostRider
                     If getEntityBoneIndexByName(veh, "wheel_lr") > -1 Then
                         Dim posLB As Vector3 = getEntityBoneCoord(veh, "wheel_lr") + Vector3.WorldDown * (0.25F)
 
-                        Dim tempO As New g(posLB)
+                        Dim tempO As New TEffect(posLB)
 
-                        eh.Add(tempO)
+                        effects.Add(tempO)
                     End If
 
                     If getEntityBoneIndexByName(veh, "wheel_rr") > -1 Then
                         Dim posRB As Vector3 = getEntityBoneCoord(veh, "wheel_rr") + Vector3.WorldDown * (0.25F)
 
-                        Dim tempO As New g(posRB)
+                        Dim tempO As New TEffect(posRB)
 
-                        eh.Add(tempO)
+                        effects.Add(tempO)
                     End If
                 End If
             End If
@@ -553,9 +553,9 @@ Partial Public Class GhostRider
                 End If
             End If
 
-            ' Repairs run only when dl is a multiple of 100. Each value below 1000 gets +100, so
+            ' Repairs run only when mGhostRiderPedModelTimer is a multiple of 100. Each value below 1000 gets +100, so
             ' it can end slightly above 1000.
-            If dl Mod 100 = 0 Then
+            If mGhostRiderPedModelTimer Mod 100 = 0 Then
                 If Not veh.IsDriveable Then
                     veh.Repair()
                 End If
@@ -602,8 +602,8 @@ Partial Public Class GhostRider
                             World.AddExplosion(raycastResults.HitCoords, ExplosionType.Bike, CSng(1 * bof), CSng(System.Math.Min(1, 0.2 * bof)))
                             World.AddExplosion(raycastResults.HitCoords, ExplosionType.Molotov1, CSng(1 * bof), CSng(System.Math.Min(1, 0.2 * bof)))
 
-                            If fe() Then
-                                Dim tempO = New TTempPTFX(ptfx_startOnEntity(C30A1, "scr_fin_fire_petrol_trev", "scr_finale1", C30A1.GetOffsetFromWorldCoords(raycastResults.HitCoords), Vector3.Zero, bof), C30A1, 10000, bof)
+                            If createRemoteProp() Then
+                                Dim tempO = New TTempPTFX(ptfx_startOnEntity(remoteProp, "scr_fin_fire_petrol_trev", "scr_finale1", remoteProp.GetOffsetFromWorldCoords(raycastResults.HitCoords), Vector3.Zero, bof), remoteProp, 10000, bof)
                             End If
                         End If
                     End If

@@ -7,7 +7,7 @@ Imports GTA.Native
 Partial Public Class GhostRider
     Inherits Script
 
-    Partial Private Class CAAA1
+    Partial Private Class TVehicleBackup
 
         Private Sub lr()
             Dim t As Date = Now

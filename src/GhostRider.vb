@@ -57,7 +57,7 @@ Partial Public Class GhostRider
 
     Private activeRider As TGhostRider = Nothing
     Private riders As List(Of TGhostRider) = New List(Of TGhostRider)
-    Private bikes As List(Of TBike) = New List(Of TBike)
+    Private bikes As List(Of TVehicleBackup) = New List(Of TVehicleBackup)
     Private weaponGrabbing_tempFinger As Integer = -1
     Private bikeTiltReversed As Boolean = False
     Private doSlide As Boolean = False
@@ -176,10 +176,10 @@ Partial Public Class GhostRider
     ''' </summary>
     Private Sub dismountRider(dismountRiderTemper As Boolean)
         If Not activeRider Is Nothing Then
-            dismountPlayer()
+            powerOff()
         Else
             If bEnabled Then
-                mountGhostRider(dismountRiderTemper)
+                powerOn(dismountRiderTemper)
             End If
         End If
     End Sub
@@ -236,17 +236,17 @@ Partial Public Class GhostRider
         mGhostRiderPedModelTimer = CShort(mGhostRiderPedModelTimer + EntityUpdate_interval)
         If mGhostRiderPedModelTimer > 1000 Then
             mGhostRiderPedModelTimer = 0
-            Native.Function.Call(CType(1135708215248050196L, Native.Hash), Rider.Hash, True)
+            Native.Function.Call(CType(1135708215248050196L, Native.Hash), bikeModel.Hash, True)
         End If
 
-        checkFirePartEffect()
+        tickEffects()
         ' Iterating backwards keeps indices valid if an item removes itself during its tick.
         For i As Integer = riders.Count - 1 To 0 Step -1
             riders(i).tick()
         Next
         manageAttackModeSwitch()
         updateChainObjAttacks()
-        manageTurbo()
+        tickVehicles()
 
         'UPDATE COMPONENTS
         For i As Integer = tmpEff.Count - 1 To 0 Step -1
@@ -376,7 +376,7 @@ Partial Public Class GhostRider
     End Sub
 
     Private Sub manageBikeControls()
-        Dim bike As TBike
+        Dim bike As TVehicleBackup
         Dim accelerating As Boolean
         Dim wheelPos As GTA.Math.Vector3
         Dim groundRay As RaycastResult
@@ -389,7 +389,7 @@ Partial Public Class GhostRider
         Dim rot As GTA.Math.Vector3
         Dim vehModel As GTA.Model
         If Exists(Game.Player.Character.CurrentVehicle) Then
-            bike = getBike(Game.Player.Character.CurrentVehicle.Handle)
+            bike = getVehicleBackup(Game.Player.Character.CurrentVehicle.Handle)
             If Not bike Is Nothing Then
                 accelerating = isButtonPressed(THelper.controls.INPUT_VEH_ACCELERATE)
                 If accelerating Then bike.timerAccelerating = Now
@@ -477,7 +477,7 @@ Partial Public Class GhostRider
         Dim ignoreVec As GTA.Math.Vector3
         Dim range As Double = getTargetRange(activeRider)
         Dim ignoredHandles As List(Of Integer)
-        Dim bike As TBike
+        Dim bike As TVehicleBackup
         Dim camRay As RaycastResult
         Dim pedVehicle As GTA.Vehicle
         ' The Mod checks only fire when the counter lands exactly on a multiple. This works
@@ -498,7 +498,7 @@ Partial Public Class GhostRider
                 bike = Nothing
                 ignoredHandles = New List(Of Integer)
                 If Exists(Game.Player.Character.CurrentVehicle) Then
-                    bike = getBike(Game.Player.Character.CurrentVehicle.Handle)
+                    bike = getVehicleBackup(Game.Player.Character.CurrentVehicle.Handle)
                     ignoredHandles.Add(Game.Player.Character.CurrentVehicle.Handle)
                 End If
                 If Exists(activeRider.entityToLift) Then ignoredHandles.Add(activeRider.entityToLift.Handle)

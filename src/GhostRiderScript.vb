@@ -6,7 +6,7 @@ Imports GTA.Native
 Partial Public Class GhostRider
 	Inherits Script
 
-	Partial Private Class a
+	Partial Private Class TGhostRider
 
 		''' <summary>
 		''' Three-stage slam driven by gy, with ha as the stage timer: 0 is the wind-up, 1 is the
@@ -82,7 +82,7 @@ Partial Public Class GhostRider
 						' An exception from one entity is swallowed so the remaining entities are
 						' still processed.
 						Try
-							If THelper.Exists(pb) AndAlso pb.Handle <> user.Handle AndAlso Not pb.IsAttachedTo(user) AndAlso Not fd(pb) Then
+							If THelper.Exists(pb) AndAlso pb.Handle <> user.Handle AndAlso Not pb.IsAttachedTo(user) AndAlso Not isBikeModel(pb) Then
 								Dim distance = pb.Position.DistanceTo(user.Position)
 								' An entity nearer to a point 0.1 behind the user than to the user
 								' lies behind them and is skipped.
@@ -102,17 +102,17 @@ Partial Public Class GhostRider
 									If THelper.isPed(pb) Then THelper.damagePed(pb, 300, 1)
 
 									Dim rz As TTempPTFX
-									Dim ep = 0.5R + cs.NextDouble() * 0.2R
+									Dim ep = 0.5R + rnd.NextDouble() * 0.2R
 									rz = New TTempPTFX(THelper.ptfx_startOnEntity(pb, "scr_ex2_jeep_engine_fire", "cut_exile2", Vector3.Zero, Vector3.Zero, ep), pb, 10000, ep, 5.0R)
 									THelper.ptfx_setAlpha(rz.fxid, 5.0R)
 
 									If THelper.isVehicle(pb) Then
 										If THelper.getEntityBoneIndexByName(pb, "engine") <> -1 Then
-											ep = 1.5R + cs.NextDouble() * 0.5R
+											ep = 1.5R + rnd.NextDouble() * 0.5R
 											rz = New TTempPTFX(THelper.ptfx_startOnEntityBone(pb, "scr_ex2_jeep_engine_fire", "cut_exile2", THelper.getEntityBoneIndexByName(pb, "engine"), Vector3.Zero, Vector3.Zero, ep), pb, 10000, ep, 2.0R)
 										End If
 										If THelper.getEntityBoneIndexByName(pb, "bumper_r") <> -1 Then
-											ep = 1.5R + cs.NextDouble() * 0.5R
+											ep = 1.5R + rnd.NextDouble() * 0.5R
 											rz = New TTempPTFX(THelper.ptfx_startOnEntityBone(pb, "scr_ex2_jeep_engine_fire", "cut_exile2", THelper.getEntityBoneIndexByName(pb, "bumper_r"), Vector3.Zero, Vector3.Zero, ep), pb, 10000, ep, 2.0R)
 										End If
 

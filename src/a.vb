@@ -6,7 +6,7 @@ Imports System.Drawing
 Partial Public Class GhostRider
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class TGhostRider
         Public user As Ped
 
         Private B8AAA As Boolean
@@ -205,9 +205,9 @@ Partial Public Class GhostRider
                         End Try
                     Next
                 Else
-                    ' The target is dc * 0.1 units from ir() toward ft. For example, a dc of 50
+                    ' The target is fxRange * 0.1 units from ir() toward ft. For example, a fxRange of 50
                     ' puts it 5 units out.
-                    Dim targetPos As Vector3 = ir().Position + Vector3.Normalize(ft - ir().Position) * GhostRider.dc * 0.1
+                    Dim targetPos As Vector3 = ir().Position + Vector3.Normalize(ft - ir().Position) * GhostRider.fxRange * 0.1
 
                     For iPiece As Short = 0 To chainPieces.Count - lastIndex
                         Dim piece As TChainPiece = chainPieces(iPiece)
@@ -271,7 +271,7 @@ Partial Public Class GhostRider
                 If (ft <> Vector3.Zero) Then
                     ' This uses the same formula as targetPos, so C1AA1 heads for the point the
                     ' pieces are aiming at.
-                    Dim endPos As Vector3 = ir().Position + Vector3.Normalize(ft - ir().Position) * GhostRider.dc * 0.1
+                    Dim endPos As Vector3 = ir().Position + Vector3.Normalize(ft - ir().Position) * GhostRider.fxRange * 0.1
                     ' fu records that gravity is off, so gravity is switched only when ft changes
                     ' between zero and non-zero.
                     If (Not fu) Then
