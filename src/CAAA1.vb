@@ -6,8 +6,6 @@ Partial Public Class GhostRider
 
         Public tmpJetSki As GTA.Vehicle
         Private kv As Double
-        Private kx As Short
-        Private kz As Boolean
 
         Private BHAAA As Date
         Public timerAccelerating As Date

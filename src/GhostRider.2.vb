@@ -22,7 +22,7 @@ Partial Public Class GhostRider
 
     Private powerChangedModel As Boolean
     Private playerRider As GhostRider.TGhostRider
-    Private vehicleBackups As List(Of GhostRider.TVehicleBackup)
+    Private vehicleBackups As List(Of GhostRider.TVehicleBackup) = New List(Of GhostRider.TVehicleBackup)
     Private lastPlayerVehHandle As Integer
     Private Shared soundsPath As String
     Private Shared useAltModel As Boolean
@@ -30,7 +30,7 @@ Partial Public Class GhostRider
     Private Shared bikeModel As Model
     Private Shared bikeModel2 As Model
     Private Shared remoteProp As Prop
-    Private Shared effects As List(Of GhostRider.TEffect)
+    Private Shared effects As List(Of GhostRider.TEffect) = New List(Of GhostRider.TEffect)
     Private Shared savedWantedLevel As Double
 
     Private Sub powerOn(ByVal changeModel As Boolean)

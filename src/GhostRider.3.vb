@@ -470,10 +470,6 @@ done:
                 Exit Sub
             End If
 
-            If user.Handle = Game.Player.Character.Handle Then
-                fl()
-            End If
-
             ' gj drives the 3 s movement style, the 500 ms fireball delay and the 100 ms throw
             ' grace.
             gj = Now

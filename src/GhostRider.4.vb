@@ -9,7 +9,7 @@ Partial Public Class GhostRider
         Private BDAAA As Vector3
         Private hb As Double
         Private hd As Vector3
-        Private Shared he As List(Of flame)
+        Private Shared he As List(Of flame) = New List(Of flame)
 
         Private Sub Flamethrower()
             ' If the target is lost at any stage, the attack resets. Unlike FlamethrowerL, this

@@ -8,8 +8,11 @@ Partial Public Class GhostRider
     Private Shared tempFx As List(Of TTempFx) = New List(Of TTempFx)
     Private Shared tmpEff As List(Of TTempPTFX) = New List(Of TTempPTFX)
     Private Shared tmpContainer As Prop = Nothing
-    Private Shared allRidersEncountered As List(Of TRiderEncountered) = New List(Of TRiderEncountered)
     Private Shared ChainMaxSpawnDistance As Double = 2
+    Private Shared ec As List(Of Integer) = New List(Of Integer)
+    Private Shared dh As Boolean = True
+    Private Shared di As Boolean = True
+    Private Shared B10AA As Boolean = False
 
     Private mScriptVersionStr As String = "Ghost Rider v1.2"
     Private mScriptVersion_Short As String = "grv"
@@ -245,7 +248,6 @@ Partial Public Class GhostRider
             riders(i).tick()
         Next
         manageAttackModeSwitch()
-        updateChainObjAttacks()
         tickVehicles()
 
         'UPDATE COMPONENTS

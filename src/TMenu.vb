@@ -54,6 +54,7 @@ Public Class TMenu
         Public timerAux As DateTime = Now ' timer expires after some miliseconds
 
         Sub New(sTitle As String)
+            title = sTitle
         End Sub
     End Class
 

@@ -17,8 +17,10 @@ Partial Public Class GhostRider
         Private fp As Prop
         Private fq As Prop
         Private fr As List(Of Prop)
+        Private fs As List(Of TPenancePaintJaw)
 
         Public chainPieces As List(Of TChainPiece)
+        Public lastVehHandle As Integer = -1
 
         Public chainPhysical As Boolean
         Private ft As Vector3
@@ -44,6 +46,104 @@ Partial Public Class GhostRider
         Public penanceStareList As List(Of TPenanceStare)
         Private hn As Integer
         Private hp As List(Of f)
+
+        Public Sub New(pUser As Ped)
+            user = pUser
+            fr = New List(Of Prop)
+            fs = New List(Of TPenancePaintJaw)
+            chainPieces = New List(Of TChainPiece)
+            ga = New List(Of Integer)
+            penanceStareList = New List(Of TPenanceStare)
+            hp = New List(Of f)
+            gp = New List(Of Integer)
+            BCAAA = New List(Of Integer)
+            gu = New List(Of Entity)
+            gv = New List(Of ᙄ)
+            CDAA1 = New List(Of Integer)
+            hl = New List(Of Integer)
+            ' -1 marks an effect handle with nothing running.
+            gb = -1
+            gc = -1
+            gd = -1
+            ge = -1
+            gf = -1
+            BBAAA = -1
+            hn = -1
+            ht = -1
+            hu = -1
+            ' go is True while the flame thrower is off; gx is the full chain charge.
+            go = True
+            gx = 100
+            hj = 1
+            fv = 1
+        End Sub
+
+        ''' <summary>
+        ''' Ticks the jaw animations; each one ends by throwing, which drops it.
+        ''' </summary>
+        Private Sub hz()
+            For i As Integer = fs.Count - 1 To 0 Step -1
+                Try
+                    fs(i).tick()
+                Catch e As Exception
+                    fs.RemoveAt(i)
+                End Try
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Starts the unholster, which spawns the chain, unless a chain is out, coming or going.
+        ''' </summary>
+        Private Sub releaseChain()
+            If Not chainPhysical AndAlso Not fw AndAlso Not B9AAA Then
+                fw = True
+                fx = True
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Starts the pull-in of a chain that is out. updateChain removes it once it is caught.
+        ''' </summary>
+        Public Sub hideChain()
+            If chainPhysical AndAlso Not B9AAA Then
+                B9AAA = True
+                C9AA1 = Now
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Spawns the chain at the right hand: fxRange pieces, the first held by the hand, each
+        ''' with a flame and a visible aux prop that rides on it.
+        ''' </summary>
+        Private Sub hy()
+            Dim handPos As Vector3 = user.GetBoneCoord(Bone.PH_R_Hand)
+            For i As Short = 1 To fxRange
+                Dim chain As Prop = World.CreateProp(THOR_LightObj, handPos, False, False)
+                Dim aux As Prop = World.CreateProp(THOR_LightObj, handPos, False, False)
+                If Exists(chain) AndAlso Exists(aux) Then
+                    aux.AttachTo(chain, 0)
+                    fr.Add(aux)
+                    Dim piece As New TChainPiece(chain, aux)
+                    piece.startChainFX()
+                    chainPieces.Add(piece)
+                End If
+            Next
+            If chainPieces.Count > 0 Then chainPieces(0).chain.AttachTo(user, getPedBoneIndex(user, Bone.PH_R_Hand), Vector3.Zero, Vector3.Zero)
+            chainPhysical = True
+            fy = Now
+        End Sub
+
+        Private Sub removeChain()
+            For Each cpiece In chainPieces
+                ' Each piece's effects are stopped before its props are deleted.
+                cpiece.stopChainFX()
+                If Exists(cpiece.auxProp) Then cpiece.auxProp.Delete()
+                If Exists(cpiece.chain) Then cpiece.chain.Delete()
+                fr.Remove(cpiece.auxProp)
+            Next
+            chainPieces.Clear()
+            chainPhysical = False
+        End Sub
 
         Private Sub updateChain()
             Dim newChainState As Boolean
@@ -190,7 +290,7 @@ Partial Public Class GhostRider
                                     If (actDist > minDist) Then
                                         ' The pull factor is never below 5. At a user speed of 10
                                         ' it becomes 12.
-                                        piece.chain.Velocity = (lastChain.Position - piece.chain.Position) * Math.Max(5.0, user.Velocity.Length * 1.2)
+                                        piece.chain.Velocity = (lastChain.Position - piece.chain.Position) * System.Math.Max(5.0, user.Velocity.Length * 1.2)
                                         piece.chain.ApplyForce((lastChain.Position - piece.chain.Position) * 25 + Vector3.WorldDown * 0.2)
                                     End If
                                 End If
@@ -336,13 +436,7 @@ Partial Public Class GhostRider
             fq = Nothing
             fr.Clear()
 
-            For Each cpiece In chainPieces
-                ' Each piece's effects are stopped before its props are deleted.
-                cpiece.stopChainFX()
-                If Exists(cpiece.auxProp) Then cpiece.auxProp.Delete()
-                If Exists(cpiece.chain) Then cpiece.chain.Delete()
-            Next
-            chainPieces.Clear()
+            removeChain()
 
             ' MaxHealth is raised to 200 while Health is set to 100.
             user.MaxHealth = 200
@@ -395,7 +489,7 @@ Partial Public Class GhostRider
             Dim userVelocity As Vector3 = user.Velocity
 
             If Exists(user.CurrentVehicle) Then
-                userSpeed = Math.Max(2, user.CurrentVehicle.Speed)
+                userSpeed = System.Math.Max(2, user.CurrentVehicle.Speed)
                 If (user.CurrentVehicle.Model.IsBike) Then
                     ' On bikes the helmet is turned off on every tick.
                     Native.Function.Call(Hash.SET_PED_HELMET, Game.Player.Character, 0)
@@ -422,10 +516,10 @@ Partial Public Class GhostRider
             Dim dirNP As Vector3
             dirNP = RotationToDirection(user.Rotation)
             Dim speedCapped As Double
-            speedCapped = Math.Min(5, Math.Max(1, userSpeed))
+            speedCapped = System.Math.Min(5, System.Math.Max(1, userSpeed))
 
             Dim goalPos As Vector3
-            goalPos = user.GetBoneCoord(Bone.SKEL_Head) + dirNP * (1.0 + Math.Min(10.0, userSpeed * 0.5)) * 0.35 + Vector3.WorldUp * 0.2
+            goalPos = user.GetBoneCoord(Bone.SKEL_Head) + dirNP * (1.0 + System.Math.Min(10.0, userSpeed * 0.5)) * 0.35 + Vector3.WorldUp * 0.2
             goalPos = user.GetBoneCoord(Bone.SKEL_Head) - dirNP * 0.35 + Vector3.WorldUp * 0.2
 
         End Sub
