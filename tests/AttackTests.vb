@@ -123,7 +123,8 @@ Public Class AttackTests
         Charge(12)
         Assert.True(RunUntil(Function() hit.Health < hit.MaxHealth, 4000))
         Assert.Equal(hit.MaxHealth - 150, hit.Health)
-        Assert.True(hit.Position.DistanceTo(from) > 3)
+        ' The pull can end with the blow in the same tick (the chain tip already at the hold point), before the target moves.
+        Assert.True(RunUntil(Function() hit.Position.DistanceTo(from) > 3, 1000))
 
         ' A long one holds the target burning, then bursts it.
         Dim burnt = Target(5, 6)
