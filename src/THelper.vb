@@ -371,8 +371,7 @@ Public Module THelper
         Return New Vector3(CSng(-System.Math.Sin(z) * c), CSng(System.Math.Cos(z) * c), CSng(System.Math.Sin(x)))
     End Function
     Public Function HeadingToDirection(heading As Double) As Vector3
-        Dim h As Double = heading * System.Math.PI / 180
-        Return New Vector3(CSng(-System.Math.Sin(h)), CSng(System.Math.Cos(h)), 0)
+        Return RotationToDirection(New Vector3(0, 0, CSng(heading)))
     End Function
     Public Function directionToHeading(dir As Vector3) As Double
         Dim h As Double = System.Math.Atan2(-dir.X, dir.Y) * 180 / System.Math.PI
