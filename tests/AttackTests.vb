@@ -53,7 +53,7 @@ Public MustInherit Class AttackTest
 
     ''' <summary>The running looped effects of a name on an entity.</summary>
     Protected Function Fx(e As EntityData, name As String) As List(Of Effect)
-        Return W.LoopedEffects.Where(Function(x) x.Entity = e.Handle AndAlso x.Fx = name AndAlso Not x.Stopped).ToList()
+        Return LiveFx(Function(x) x.Entity = e.Handle AndAlso x.Fx = name)
     End Function
 End Class
 
@@ -69,7 +69,7 @@ Public Class AttackTests
         Assert.DoesNotContain(W.LoopedEffects, Function(x) x.Entity = ball.Handle)
         Host.Hold(Attack, True)
         Host.Run(500)
-        Dim charging = W.LoopedEffects.Where(Function(x) x.Entity = ball.Handle AndAlso Not x.Stopped).ToList()
+        Dim charging = LiveFx(Function(x) x.Entity = ball.Handle)
         Assert.NotEmpty(charging)
         Assert.Empty(W.Explosions)
         Host.Hold(Attack, False)
@@ -137,7 +137,7 @@ Public Class AttackTests
 
     ''' <summary>The chain's pieces (the props its flames burn on), once it is out.</summary>
     Private Function ChainPieces() As List(Of EntityData)
-        Dim pieces = Function() W.LoopedEffects.Where(Function(x) x.Fx = "ent_amb_fbi_fire_lg" AndAlso Not x.Stopped).Select(Function(x) W.Data(x.Entity)).ToList()
+        Dim pieces = Function() LiveFx(Function(x) x.Fx = "ent_amb_fbi_fire_lg").Select(Function(x) W.Data(x.Entity)).ToList()
         Assert.True(RunUntil(Function() pieces().Count > 0, 3000))
         Assert.All(pieces(), Sub(p) Assert.True(p.Exists))
         Return pieces()

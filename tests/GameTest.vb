@@ -47,6 +47,11 @@ Public MustInherit Class GameTest
         Return True
     End Function
 
+    ''' <summary>The looped effects still running that match.</summary>
+    Protected Function LiveFx(where As Func(Of Effect, Boolean)) As List(Of Effect)
+        Return W.LoopedEffects.Where(Function(e) Not e.Stopped AndAlso where(e)).ToList()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Assert.Empty(Host.Errors)
     End Sub

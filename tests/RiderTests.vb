@@ -5,23 +5,19 @@ Imports Xunit
 Public Class RiderTests
     Inherits GameTest
 
-    Private Function LiveFx(where As Func(Of Effect, Boolean)) As Boolean
-        Return W.LoopedEffects.Any(Function(e) Not e.Stopped AndAlso where(e))
-    End Function
-
     <Fact>
     Public Sub HellGunHasMuzzleFireAndSetsItsImpactPointsOnFire()
         Transform()
         Host.GiveWeapon("PumpShotgun")
         Dim gun = W.Data(W.Player.WeaponProp)
-        Assert.True(RunUntil(Function() LiveFx(Function(e) e.Entity = gun.Handle AndAlso e.Bone = gun.BoneIndex("gun_muzzle")), 2000))
+        Assert.True(RunUntil(Function() LiveFx(Function(e) e.Entity = gun.Handle AndAlso e.Bone = gun.BoneIndex("gun_muzzle")).Any(), 2000))
         Dim target As New Vector3(0, 10, 0), decals = W.Decals.Count
         Host.Aim(target)
         Host.Hold(THelper.controls.INPUT_ATTACK, True)
         Assert.True(RunUntil(Function() W.Decals.Skip(decals).Any(Function(d) d.Position.DistanceTo(target) < 0.5), 2000))
         Host.Hold(THelper.controls.INPUT_ATTACK, False)
         Host.Run(400) ' the shot's tracer is gone by now; the impact fire stays
-        Assert.True(LiveFx(Function(e) e.Entity <> gun.Handle AndAlso W.Data(e.Entity).ToWorld(e.Offset).DistanceTo(target) < 0.5))
+        Assert.True(LiveFx(Function(e) e.Entity <> gun.Handle AndAlso W.Data(e.Entity).ToWorld(e.Offset).DistanceTo(target) < 0.5).Any())
     End Sub
 
     <Fact>

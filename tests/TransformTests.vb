@@ -25,10 +25,6 @@ Public Class TransformTests
         Return String.Join(",", W.Player.Weapons.OrderBy(Function(w) w.Key))
     End Function
 
-    Private Function LiveFx() As List(Of Effect)
-        Return W.LoopedEffects.Where(Function(e) e.Entity = W.Player.Handle AndAlso Not e.Stopped).ToList()
-    End Function
-
     Private Function Crosshair() As ScreenTexture
         Return W.Drawn.Textures.FirstOrDefault(Function(t) t.File.EndsWith("crosshair.png"))
     End Function
@@ -40,7 +36,7 @@ Public Class TransformTests
         Assert.Equal({"out", "in"}, W.Fades.Select(Function(f) f.Split(" "c)(0)))
         Assert.False(W.FadedOut)
         Assert.True(W.Player.Weapons.ContainsKey(Shotgun))
-        Assert.Contains(LiveFx(), Function(e) e.Bone = GTA.Bone.SKEL_Head)
+        Assert.Contains(LiveFx(Function(e) e.Entity = W.Player.Handle), Function(e) e.Bone = GTA.Bone.SKEL_Head)
         Assert.Equal("1", Ini("lastPowerOnChangedModel"))
     End Sub
 
@@ -54,7 +50,7 @@ Public Class TransformTests
         Assert.Equal("player_zero", W.Player.Model.Name)
         Assert.Equal(arms0, Arms())
         Assert.Equal(outfit0, Outfit())
-        Assert.Empty(LiveFx())
+        Assert.Empty(LiveFx(Function(e) e.Entity = W.Player.Handle))
         Assert.DoesNotContain(W.Entities, Function(e) e.AttachedTo = W.Player.Handle)
         Host.Run(200)
         Assert.Null(Crosshair())

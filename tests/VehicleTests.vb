@@ -17,7 +17,7 @@ Public Class VehicleTests
     End Function
 
     Private Function WheelFx(v As EntityData, bone As String) As IEnumerable(Of Effect)
-        Return W.LoopedEffects.Where(Function(e) e.Entity = v.Handle AndAlso e.Bone = v.BoneIndex(bone) AndAlso Not e.Stopped)
+        Return LiveFx(Function(e) e.Entity = v.Handle AndAlso e.Bone = v.BoneIndex(bone))
     End Function
 
     Private Function Speed(v As EntityData) As Single
@@ -135,8 +135,8 @@ Public Class VehicleTests
         v.Position = New Vector3(0, 10, 8)
         Assert.True(RunUntil(Function() W.Explosions.Count >= 2, 3000))
         Assert.All(W.Explosions, Sub(e) Assert.True(e.Position.DistanceTo(landing) < 2))
-        Assert.Contains(W.LoopedEffects, Function(e) Not e.Stopped AndAlso e.Entity <> v.Handle AndAlso e.Entity <> W.Player.Handle AndAlso
-                            W.Data(e.Entity).ToWorld(e.Offset).DistanceTo(landing) < 1.5)
+        Assert.NotEmpty(LiveFx(Function(e) e.Entity <> v.Handle AndAlso e.Entity <> W.Player.Handle AndAlso
+                            W.Data(e.Entity).ToWorld(e.Offset).DistanceTo(landing) < 1.5))
         Dim ped = W.Data(Host.Spawn("ped", "a_m_y_genstreet_01", New Vector3(0.5F, 40, 0)).Handle)
         v.Velocity = New Vector3(0, 33, 0)
         Host.Hold(Accel, True)
