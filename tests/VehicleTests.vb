@@ -60,6 +60,10 @@ Public Class VehicleTests
         Assert.True(RunUntil(Function() W.Fires.Count >= before + 4, 3000))
         Host.Hold(Accel, False)
         Assert.All(W.Fires.Skip(before), Sub(f) Assert.True(f.Position.Y < v.Position.Y))
+        Host.Aim(v.Position + New Vector3(0, 12, -v.Position.Z))
+        Host.Press(THelper.controls.INPUT_VEH_ATTACK, 800)
+        Assert.True(RunUntil(Function() W.Explosions.Any(), 3000))
+        Assert.Equal(v.Handle, W.Player.InVehicle)
     End Sub
 
     <Fact>

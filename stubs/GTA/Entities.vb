@@ -141,9 +141,10 @@ Namespace GTA
             End Get
         End Property
 
+        ''' <summary>As in the game, a ped sitting in a vehicle counts as attached to it.</summary>
         Public ReadOnly Property IsAttached As Boolean
             Get
-                Return D.AttachedTo <> 0
+                Return D.AttachedTo <> 0 OrElse D.InVehicle <> 0
             End Get
         End Property
 

@@ -19,6 +19,8 @@ Namespace Hook
 
         Private ReadOnly slots As New List(Of Slot)
         Private lastStep As Date = Date.Now
+        ''' <summary>How many triggered effects the previous State had counted.</summary>
+        Private triggeredSeen As Integer
 
         Private Class Slot
             Public Script As GTA.Script
@@ -128,6 +130,17 @@ Namespace Hook
             Hold(control, False)
         End Sub
 
+        ''' <summary>Holds or lets go a control (INPUT_* name or number), else a key (by name).</summary>
+        Private Sub HoldNamed(name As String, down As Boolean)
+            Dim c = ControlIndex(name)
+            If c >= 0 Then Hold(c, down) Else HoldKey(DirectCast([Enum].Parse(GetType(Keys), name, True), Keys), down)
+        End Sub
+
+        ''' <summary>A hit as in the game: a ped's on SKEL_Spine3 (24818), which becomes its last damage bone; a vehicle's on body and engine.</summary>
+        Public Function DamageEntity(d As EntityData, amount As Integer) As Boolean
+            Return World.Damage(d, amount, "hit", If(d.Kind = EntityKind.Ped, 24818, 0))
+        End Function
+
         ''' <summary>Creates a ped, vehicle or prop (not below the ground); Nothing (and a printed line) when the model is not of that kind.</summary>
         Public Function Spawn(kind As String, model As String, pos As Vector3) As GTA.Entity
             Dim m = Models.Get(model)
@@ -180,7 +193,16 @@ Namespace Hook
             World.PendingMouseY = v
         End Sub
 
-        ''' <summary>The player, then one line per entity.</summary>
+        ''' <summary>A bone's name where the model names it, else its index.</summary>
+        Private Shared Function BoneName(e As EntityData, bone As Integer) As String
+            If e.Kind = EntityKind.Ped Then Return If(Models.PedBoneNames.FirstOrDefault(Function(b) b.Value = bone).Key, CStr(bone))
+            Return If(bone > 0 AndAlso bone <= e.Model.Bones.Count, e.Model.Bones(bone - 1).Key, CStr(bone))
+        End Function
+
+        ''' <summary>
+        ''' The player, then one line per entity: with its running looped effects, the one-shot effects triggered
+        ''' on it since the previous State, a vehicle's proofs and top-speed modifier, an attachment's rotation.
+        ''' </summary>
         Public Function State() As String
             Dim p = World.Player
             Dim lines As New List(Of String) From {
@@ -196,14 +218,27 @@ Namespace Hook
                 If e.OnFire Then s &= " on-fire"
                 If e.Ragdoll Then s &= " ragdoll"
                 If e.Alpha <> 255 Then s &= " alpha " & e.Alpha
-                If e.AttachedTo <> 0 Then s &= String.Format(" attached to #{0} bone {1}", e.AttachedTo, e.AttachBone)
+                If e.AttachedTo <> 0 Then s &= String.Format(" attached to #{0} bone {1} rotation {2}", e.AttachedTo, e.AttachBone, e.AttachRotation)
                 If e.InVehicle <> 0 Then s &= String.Format(" in #{0} seat {1}", e.InVehicle, e.Seat)
                 If e.Weapon <> GTA.Native.WeaponHash.Unarmed Then s &= " weapon " & CType(e.Weapon, GTA.Native.WeaponHash).ToString()
                 For Each a In e.Anims
                     s &= String.Format(CultureInfo.InvariantCulture, " anim {0}/{1}@{2:0.00}", a.Dict, a.Name, a.Time)
                 Next
+                For Each fx In World.LoopedEffects.Where(Function(x) x.Entity = e.Handle AndAlso Not x.Stopped)
+                    s &= " fx " & fx.Fx & If(fx.Bone = 0, "", " on " & BoneName(e, fx.Bone))
+                Next
+                For Each g In World.TriggeredEffects.Skip(triggeredSeen).Where(Function(x) x.Entity = e.Handle).GroupBy(Function(x) x.Fx & If(x.Bone = 0, "", " on " & BoneName(e, x.Bone)))
+                    s &= String.Format(" triggered {0}x {1}", g.Count(), g.Key)
+                Next
+                If e.Kind = EntityKind.Vehicle Then
+                    Dim proofs = {If(e.BulletProof, "bullet", ""), If(e.FireProof, "fire", ""), If(e.ExplosionProof, "explosion", ""),
+                                  If(e.CollisionProof, "collision", ""), If(e.MeleeProof, "melee", ""), If(e.DrownProof, "drown", "")}.Where(Function(x) x <> "")
+                    If proofs.Any() Then s &= " proofs " & String.Join(",", proofs)
+                    If e.TopSpeedModifier <> 0 Then s &= String.Format(CultureInfo.InvariantCulture, " top speed {0:+0.#;-0.#}%", e.TopSpeedModifier)
+                End If
                 lines.Add(s)
             Next
+            triggeredSeen = World.TriggeredEffects.Count
             Return String.Join(vbLf, lines)
         End Function
 
@@ -257,13 +292,11 @@ Namespace Hook
                 Select Case p(0).ToLowerInvariant()
                     Case "key" : Key(DirectCast([Enum].Parse(GetType(Keys), p(1), True), Keys))
                     Case "press"
-                        Dim c = ControlIndex(p(1)), ms = Integer.Parse(p(2))
-                        If c >= 0 Then
-                            Press(c, ms)
-                        Else
-                            Dim k = DirectCast([Enum].Parse(GetType(Keys), p(1), True), Keys)
-                            HoldKey(k, True) : RunFrames(ms) : HoldKey(k, False)
-                        End If
+                        Dim ms = Integer.Parse(p(2))
+                        HoldNamed(p(1), True) : RunFrames(ms) : HoldNamed(p(1), False)
+                    Case "hold" : HoldNamed(p(1), True)
+                    Case "release" : HoldNamed(p(1), False)
+                    Case "damage" : ok = DamageEntity(If(p.Length > 2, World.Data(Integer.Parse(p(2).TrimStart("#"c))), World.Player), Integer.Parse(p(1)))
                     Case "wait" : Run(Integer.Parse(p(1)))
                     Case "spawn" : ok = Spawn(p(1), p(2), New Vector3(num(3), num(4), num(5))) IsNot Nothing
                     Case "enter" : ok = Enter()
@@ -311,7 +344,7 @@ Namespace Hook
             Catch ex As Exception When TypeOf ex Is BadImageFormatException OrElse TypeOf ex Is IO.IOException
             End Try
             If h Is Nothing OrElse h.Scripts.Count + h.Errors.Count = 0 Then
-                Console.WriteLine("usage: mono GTA.exe <script.dll>  (run in the game folder; commands on standard input: key, press, wait, spawn, enter, exit, aim, weapon, water, controller, state, screen, quit)")
+                Console.WriteLine("usage: mono GTA.exe <script.dll>  (run in the game folder; commands on standard input: key, press, hold, release, wait, spawn, enter, exit, aim, weapon, water, controller, damage, state, screen, quit)")
                 Environment.ExitCode = 1
                 Return
             End If
