@@ -239,7 +239,8 @@ Partial Public Class GhostRider
         End Sub
 
         Private Function C1AA1() As Prop
-            ' This is the chain tip. It throws when chainPieces is empty.
+            ' This is the chain tip. removeChain lets go what the chain holds, so no grab or lift reads
+            ' it once the chain is gone.
             Return chainPieces(chainPieces.Count - 1).chain
         End Function
 

@@ -134,6 +134,11 @@ Partial Public Class GhostRider
         End Sub
 
         Private Sub removeChain()
+            ' What the chain holds is let go with it: a grab, and a lifted entity still on the hold
+            ' (hr below 1), whose throw then ends; an entity already thrown flies on.
+            iq()
+            If hr < 1 Then iv()
+            If hr = 0 Then hr = 2
             For Each cpiece In chainPieces
                 ' Each piece's effects are stopped before its props are deleted.
                 cpiece.stopChainFX()

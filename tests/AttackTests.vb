@@ -166,12 +166,20 @@ Public Class AttackTests
     End Sub
 
     <Fact>
-    Public Sub AimLiftsAnEntityAndAttackThrowsItAtTheTarget()
+    Public Sub AimLiftsAnEntityAndAttackThrowsItAtTheTargetOrAModeSwitchLetsItGo()
         Rider(1)
+        Dim lift = Function(p As EntityData) As Boolean
+                       Host.Press(CInt(THelper.controls.INPUT_VEH_AIM), 50)
+                       Return RunUntil(Function() p.Position.Z > p.RestHeight + 0.3 AndAlso p.Position.DistanceTo(W.Player.Position) < 3, 3000)
+                   End Function
+        Dim other = Target(-4, 6)
+        Assert.True(lift(other))
+        Switch(2)
+        Assert.True(RunUntil(Function() other.AttachedTo = 0 AndAlso other.Visible AndAlso other.Collision, 3000))
+        Switch(2)
         Dim ped = Target(0, 6)
         Dim car = Spawn("vehicle", "blista", 10, 10)
-        Host.Press(CInt(THelper.controls.INPUT_VEH_AIM), 50)
-        Assert.True(RunUntil(Function() ped.Position.Z > ped.RestHeight + 0.3 AndAlso ped.Position.DistanceTo(W.Player.Position) < 3, 3000))
+        Assert.True(lift(ped))
         AimAt(car)
         Host.Press(Attack, 50)
         Assert.True(RunUntil(Function() ped.Position.DistanceTo(car.Position) < 3, 4000))
