@@ -193,10 +193,13 @@ Namespace Hook
             World.PendingMouseY = v
         End Sub
 
-        ''' <summary>A bone's name where the model names it, else its index.</summary>
-        Private Shared Function BoneName(e As EntityData, bone As Integer) As String
-            If e.Kind = EntityKind.Ped Then Return If(Models.PedBoneNames.FirstOrDefault(Function(b) b.Value = bone).Key, CStr(bone))
-            Return If(bone > 0 AndAlso bone <= e.Model.Bones.Count, e.Model.Bones(bone - 1).Key, CStr(bone))
+        ''' <summary>An effect's name, and for one on a bone "on" the bone's name where the model names it, else its index.</summary>
+        Private Shared Function FxLabel(e As EntityData, fx As Effect) As String
+            Dim bone = fx.Bone
+            If bone = 0 Then Return fx.Fx
+            Dim name = If(e.Kind = EntityKind.Ped, Models.PedBoneNames.FirstOrDefault(Function(b) b.Value = bone).Key,
+                          If(bone > 0 AndAlso bone <= e.Model.Bones.Count, e.Model.Bones(bone - 1).Key, Nothing))
+            Return fx.Fx & " on " & If(name, CStr(bone))
         End Function
 
         ''' <summary>
@@ -225,9 +228,9 @@ Namespace Hook
                     s &= String.Format(CultureInfo.InvariantCulture, " anim {0}/{1}@{2:0.00}", a.Dict, a.Name, a.Time)
                 Next
                 For Each fx In World.LoopedEffects.Where(Function(x) x.Entity = e.Handle AndAlso Not x.Stopped)
-                    s &= " fx " & fx.Fx & If(fx.Bone = 0, "", " on " & BoneName(e, fx.Bone))
+                    s &= " fx " & FxLabel(e, fx)
                 Next
-                For Each g In World.TriggeredEffects.Skip(triggeredSeen).Where(Function(x) x.Entity = e.Handle).GroupBy(Function(x) x.Fx & If(x.Bone = 0, "", " on " & BoneName(e, x.Bone)))
+                For Each g In World.TriggeredEffects.Skip(triggeredSeen).Where(Function(x) x.Entity = e.Handle).GroupBy(Function(x) FxLabel(e, x))
                     s &= String.Format(" triggered {0}x {1}", g.Count(), g.Key)
                 Next
                 If e.Kind = EntityKind.Vehicle Then
