@@ -134,9 +134,10 @@ Partial Public Class GhostRider
         End Sub
 
         Private Sub removeChain()
-            ' What the chain holds is let go with it: a grab, and a lifted entity still on the hold
-            ' (hr below 1), whose throw then ends; an entity already thrown flies on.
-            iq()
+            ' What the chain holds is let go with it: a grab still being pulled in (hf 0 to 2), and a
+            ' lifted entity still on the hold (hr below 1), whose throw then ends. An entity already
+            ' thrown flies on, and a grab past its pull (hf -1) stays with the stare that holds it.
+            If hf >= 0 Then iq()
             If hr < 1 Then iv()
             If hr = 0 Then hr = 2
             For Each cpiece In chainPieces
