@@ -39,10 +39,10 @@ Partial Public Class GhostRider
             End If
             If waterFound Then
                 pos.Z = CSng(THelper.getWaterHeight(pos))
-                ' The vehicle counts as on water when it or the carrier is in water, or when the
-                ' surface is above a point one unit below the vehicle. For example, a surface at Z
-                ' 9.5 and a vehicle at Z 10 gives -0.5, which passes.
-                If inWater OrElse pos.Z - veh.Position.Z > -1 OrElse pos.Z > -600 Then
+                ' The vehicle counts as on water when it or the carrier is in water, or when a
+                ' surface was found above a point one unit below the vehicle. For example, a surface
+                ' at Z 9.5 and a vehicle at Z 10 gives -0.5, which passes.
+                If inWater OrElse (pos.Z - veh.Position.Z > -1 AndAlso pos.Z > -600) Then
                     la = Now
                 End If
             End If

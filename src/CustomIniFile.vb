@@ -35,10 +35,9 @@ Public Class CustomIniFile
         ' The sentinel separates a missing key from an empty value, because the API hands back the
         ' default when the key or the file is absent.
         Dim sValue As String = ReadINI(sOption, sCategory, "-666.666.666")
-        ' The default is written and returned only when the key is absent and bWriteDefault is
-        ' set.
-        If bWriteDefault AndAlso sValue = "-666.666.666" Then
-            WriteINI(sOption, sCategory, sDefault)
+        ' An absent key gives the default, which is written only when bWriteDefault is set.
+        If sValue = "-666.666.666" Then
+            If bWriteDefault Then WriteINI(sOption, sCategory, sDefault)
             Return sDefault
         End If
         Return sValue
@@ -60,8 +59,8 @@ Public Class CustomIniFile
 
     Public Function settingsGetDouble(sOption As String, sCategory As String, dDefault As Double, Optional bWriteDefault As Boolean = True) As Double
         Dim sValue As String = ReadINI(sOption, sCategory, "-666.666.666")
-        If bWriteDefault AndAlso sValue = "-666.666.666" Then
-            WriteINI(sOption, sCategory, dDefault)
+        If sValue = "-666.666.666" Then
+            If bWriteDefault Then WriteINI(sOption, sCategory, dDefault)
             Return dDefault
         Else
             Dim dOut As Double
@@ -70,8 +69,11 @@ Public Class CustomIniFile
             WriteINI("aux", "general", 0.1)
             Dim sTest As String = ReadINI("aux", "general", "0")
             If sTest.Contains(".") Then
-                ' With "." as the separator, "1,5" becomes "1.5" before parsing.
+                ' With "." as the separator, "1,5" becomes "1.5" before parsing, and with "," "1.5"
+                ' becomes "1,5".
                 sValue = sValue.Replace(",", ".")
+            Else
+                sValue = sValue.Replace(".", ",")
             End If
             ' If parsing fails, dots are swapped to commas and then back again. If all three
             ' attempts fail, dDefault is returned.

@@ -39,8 +39,9 @@ Partial Public Class GhostRider
             Return
         End If
 
-        ' Powering on again tears down the existing rider first. Its clothes and props are
-        ' restored here so the new backups at 134-137 record the normal outfit, not the rider's.
+        ' Powering on again tears down the existing rider first. The model (when this power-on
+        ' changed it) with its weapons, the clothes and the props are restored here, so the
+        ' originalModel, weapons and backups saved below are the player's own, not the rider's.
         If activeRider IsNot Nothing Then
             If THelper.Exists(activeRider.bike) Then
                 Dim vehBackup As GhostRider.TVehicleBackup = getVehicleBackup(activeRider.bike.Handle)
@@ -50,6 +51,11 @@ Partial Public Class GhostRider
                 End If
             End If
             activeRider.remove()
+            If powerChangedModel Then
+                Native.Function.Call(45540521788082230L, New InputArgument() {Game.Player, originalModel.Hash})
+                Script.Wait(500)
+                THelper.restorePedWeapons(Game.Player.Character, Game.Player.Character.Model.Hash)
+            End If
             clothesBackup.restoreCompVars(Game.Player.Character)
             propsBackup.restorePropVars(Game.Player.Character)
             riders.Remove(activeRider)

@@ -12,8 +12,8 @@ Partial Public Class GhostRider
         Private Shared he As List(Of flame) = New List(Of flame)
 
         Private Sub Flamethrower()
-            ' If the target is lost at any stage, the attack resets. Unlike FlamethrowerL, this
-            ' branch leaves FreezePosition as it is.
+            ' If the target is lost at any stage, the attack resets: the user is unfrozen and the
+            ' effects started so far are stopped, as at the end of the hold.
             If Not Exists(target) Then
                 gz = False
                 attacking = False
@@ -22,6 +22,10 @@ Partial Public Class GhostRider
                 B8AAA = False
                 anim_stopPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 2)
                 anim_stopPedAnim(user, "move_action@mp_female@unarmed@core", "idle", 2)
+                user.FreezePosition = False
+                For Each effect As Integer In CDAA1
+                    If Not effect = -1 Then ptfx_stop(effect)
+                Next
             Else
                 If gy = 0 Then
                     ft = target.Position
@@ -266,6 +270,9 @@ Partial Public Class GhostRider
                 anim_stopPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 2)
                 anim_stopPedAnim(user, "move_action@mp_female@unarmed@core", "idle", 2)
                 user.FreezePosition = False
+                For Each effect As Integer In CDAA1
+                    If Not effect = -1 Then ptfx_stop(effect)
+                Next
             Else
                 If gy = 0 Then
                     ft = target.Position

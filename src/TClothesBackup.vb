@@ -14,6 +14,7 @@ Public Class TClothesBackup
         End Sub
     End Class
     Public drawableList As New List(Of TDrawablePart)
+    Public propList As New List(Of TDrawablePart)
 
     Public Sub New(pUser As Ped)
         user = pUser
@@ -29,13 +30,13 @@ Public Class TClothesBackup
         End If
     End Sub
     ''' <summary>
-    ''' Props reuse slot numbers 0–3 in the same list as components. Both restore methods apply
-    ''' every entry in that list.
+    ''' Props (slots 0–3) are kept apart from the components, so each restore method applies only
+    ''' its own kind.
     ''' </summary>
     Public Sub loadProps()
         If THelper.Exists(user) Then
             For i As Integer = 0 To 3
-                drawableList.Add(New TDrawablePart(i, THelper.getPedPropVar(user, i), THelper.getPedPropTexVar(user, i)))
+                propList.Add(New TDrawablePart(i, THelper.getPedPropVar(user, i), THelper.getPedPropTexVar(user, i)))
             Next
         End If
     End Sub
@@ -53,7 +54,7 @@ Public Class TClothesBackup
     Public Sub restorePropVars(pUser As Ped)
         user = pUser
         If THelper.Exists(user) Then
-            For Each item As TDrawablePart In drawableList
+            For Each item As TDrawablePart In propList
                 THelper.setPedPropVar(user, item.component, item.var, item.tex, True)
             Next
         End If

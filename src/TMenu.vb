@@ -224,8 +224,9 @@ Public Class TMenu
                 End If
                 Return menuResult.navigate
             ElseIf e = Keys.Enter OrElse e = Keys.NumPad5 Then
-                ' A "close" item shuts the menu, but its answerMode is still returned so the
-                ' caller sees the pick.
+                ' An empty page has nothing to pick. A "close" item shuts the menu, but its
+                ' answerMode is still returned so the caller sees the pick.
+                If selectedItem() Is Nothing Then Return menuResult.none
                 If selectedItem.name = "close" Then
                     closeMenu()
                 End If

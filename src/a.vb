@@ -507,14 +507,14 @@ Partial Public Class GhostRider
             ' every tick.
             If (userVelocity.Length > 15) Then
                 If (Not CBAA1) Then
-                    startHeadFX()
                     CBAA1 = True
+                    startHeadFX()
                 End If
 
             Else
                 If (CBAA1) Then
-                    startHeadFX()
                     CBAA1 = False
+                    startHeadFX()
                 End If
 
             End If

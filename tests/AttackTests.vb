@@ -133,6 +133,14 @@ Public Class AttackTests
         Assert.True(RunUntil(Function() Not burnt.Visible, 9000))
         Assert.True(burnt.Health < burnt.MaxHealth)
         Assert.True(RunUntil(Function() Not burnt.Exists, 4000))
+
+        ' A target gone in the burn lets the rider go and puts out his flames.
+        Dim gone = Target(-2, 10)
+        Charge(30)
+        Assert.True(RunUntil(Function() Fx(W.Player, "ent_sht_flame").Any(), 5000))
+        Dim flames = Fx(W.Player, "ent_sht_flame")
+        W.Delete(gone)
+        Assert.True(RunUntil(Function() flames.All(Function(x) x.Stopped) AndAlso Not W.Player.Frozen, 1000))
     End Sub
 
     ''' <summary>The chain's pieces (the props its flames burn on), once it is out.</summary>

@@ -26,6 +26,8 @@ Public Class IniAndMenuRulesTests
         Assert.Equal("7", ini.ReadINI("i", "general", "?"))
         Assert.Equal(8, ini.settingsGetInt32("j", "general", 8, False))
         Assert.Equal(Keys.F5, ini.settingsGetKey("k", "general", Keys.F5, False))
+        Assert.Equal("off", ini.settingsGetString("l", "general", "off", False))
+        Assert.Equal(2.5, ini.settingsGetDouble("m", "general", 2.5, False))
         Assert.Equal("?", ini.ReadINI("j", "general", "?"))
         Assert.Equal("?", ini.ReadINI("k", "general", "?"))
     End Sub
@@ -38,6 +40,14 @@ Public Class IniAndMenuRulesTests
         Assert.Equal(1.5, ini.settingsGetDouble("comma", "general", 0))
         Assert.Equal(1.5, ini.settingsGetDouble("dot", "general", 0))
         Assert.Equal(2.0, ini.settingsGetDouble("word", "general", 2))
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal(1.5, ini.settingsGetDouble("comma", "general", 0))
+            Assert.Equal(1.5, ini.settingsGetDouble("dot", "general", 0))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         ini.WriteINI("key", "general", "F7")
         Assert.Equal(Keys.F7, ini.settingsGetKey("key", "general", Keys.N))
         Assert.Equal(Keys.N, ini.settingsGetKey("word", "general", Keys.N))
@@ -78,6 +88,7 @@ Public Class IniAndMenuRulesTests
         Dim m = NewMenu()
         Assert.Null(m.selectedItem())
         Assert.Single(W.Subtitles)
+        Assert.Equal(TMenu.menuResult.none, m.keyDown(Keys.Enter))
         Add(m, Enumerable.Range(1, 25).Select(Function(i) "Item" & i))
         Assert.Null(m.addItem("item25", "Again"))
         Assert.Equal("item25", Press(m, Enumerable.Repeat(Keys.Down, 24).ToArray()))

@@ -110,6 +110,13 @@ Public Class VehicleTests
         Transform()
         Dim v = Ride("daemon", New Vector3(0, 4, 0))
         Host.SetWater(True)
+        ' Held 3 m above the water, as on a bridge, it drives on its own wheels.
+        Dim bridge = Date.Now.AddMilliseconds(600)
+        RunUntil(Function()
+                     v.Position = New Vector3(0, 4, 3) : v.Velocity = Vector3.Zero
+                     Return Date.Now > bridge
+                 End Function, 1000)
+        Assert.Equal(0, v.AttachedTo)
         Assert.True(RunUntil(Function() v.AttachedTo <> 0, 3000))
         Dim ski = W.Data(v.AttachedTo)
         Assert.Equal("seashark", ski.Model.Name)
@@ -144,6 +151,8 @@ Public Class VehicleTests
         Dim ped = W.Data(Host.Spawn("ped", "a_m_y_genstreet_01", New Vector3(0.5F, 40, 0)).Handle)
         v.Velocity = New Vector3(0, 33, 0)
         Host.Hold(Accel, True)
+        ' Above speed 15 the rider's spine flame is the smaller one.
+        Assert.True(RunUntil(Function() Speed(v) > 15 AndAlso LiveFx(Function(e) e.Entity = W.Player.Handle AndAlso e.Fx = "fire_wrecked_car_vent").Any(Function(e) e.Scale < 0.5), 1000))
         Assert.True(RunUntil(Function() ped.Position.Z > ped.RestHeight + 0.5, 3000))
         Assert.True(ped.Health < ped.MaxHealth)
     End Sub
