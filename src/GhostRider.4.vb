@@ -24,7 +24,7 @@ Partial Public Class GhostRider
                 anim_stopPedAnim(user, "move_action@mp_female@unarmed@core", "idle", 2)
                 user.FreezePosition = False
                 For Each effect As Integer In CDAA1
-                    If Not effect = -1 Then ptfx_stop(effect)
+                    ptfx_stop(effect)
                 Next
             Else
                 If gy = 0 Then
@@ -271,7 +271,7 @@ Partial Public Class GhostRider
                 anim_stopPedAnim(user, "move_action@mp_female@unarmed@core", "idle", 2)
                 user.FreezePosition = False
                 For Each effect As Integer In CDAA1
-                    If Not effect = -1 Then ptfx_stop(effect)
+                    ptfx_stop(effect)
                 Next
             Else
                 If gy = 0 Then
