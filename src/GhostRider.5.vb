@@ -239,8 +239,8 @@ Partial Public Class GhostRider
         End Sub
 
         Private Function C1AA1() As Prop
-            ' This is the chain tip. removeChain lets go what the chain holds, so no grab or lift reads
-            ' it once the chain is gone.
+            ' This is the chain tip. removeChain lets go what the chain holds, and hideChain waits for a
+            ' chain attack to end, so no grab, lift or attack reads it once the chain is gone.
             Return chainPieces(chainPieces.Count - 1).chain
         End Function
 

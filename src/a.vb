@@ -102,10 +102,11 @@ Partial Public Class GhostRider
         End Sub
 
         ''' <summary>
-        ''' Starts the pull-in of a chain that is out. updateChain removes it once it is caught.
+        ''' Starts the pull-in of a chain that is out, once no chain attack (gz) still pulls with it.
+        ''' updateChain removes it once it is caught.
         ''' </summary>
         Public Sub hideChain()
-            If chainPhysical AndAlso Not B9AAA Then
+            If chainPhysical AndAlso Not B9AAA AndAlso Not gz Then
                 B9AAA = True
                 C9AA1 = Now
             End If

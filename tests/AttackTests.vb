@@ -119,6 +119,7 @@ Public Class AttackTests
         Assert.NotEmpty(W.Decals)
 
         ' A middle one pulls the target in and hurts it.
+        ChainPieces()
         Dim hit = Target(-5, 6), from = hit.Position
         Charge(12)
         Assert.True(RunUntil(Function() hit.Health < hit.MaxHealth, 4000))
@@ -127,6 +128,7 @@ Public Class AttackTests
         Assert.True(RunUntil(Function() hit.Position.DistanceTo(from) > 3, 1000))
 
         ' A long one holds the target burning, then bursts it.
+        ChainPieces()
         Dim burnt = Target(5, 6)
         Charge(30)
         Assert.True(RunUntil(Function() burnt.Invincible AndAlso Fx(burnt, "scr_ojdg4_train_fire").Any(), 5000))
@@ -135,18 +137,27 @@ Public Class AttackTests
         Assert.True(RunUntil(Function() Not burnt.Exists, 4000))
 
         ' A target gone in the burn lets the rider go and puts out his flames.
+        ChainPieces()
         Dim gone = Target(-2, 10)
         Charge(30)
         Assert.True(RunUntil(Function() Fx(W.Player, "ent_sht_flame").Any(), 5000))
         Dim flames = Fx(W.Player, "ent_sht_flame")
         W.Delete(gone)
         Assert.True(RunUntil(Function() flames.All(Function(x) x.Stopped) AndAlso Not W.Player.Frozen, 1000))
+
+        ' Leaving the chain modes in a hit pulls the chain in only once the hit has landed and the rider is let go.
+        ChainPieces()
+        Dim cut = Target(-3, 8)
+        Charge(12)
+        Assert.True(RunUntil(Function() W.Player.Frozen, 1000))
+        Switch(2)
+        Assert.True(RunUntil(Function() cut.Health < cut.MaxHealth AndAlso Not W.Player.Frozen, 4000))
     End Sub
 
-    ''' <summary>The chain's pieces (the props its flames burn on), once it is out.</summary>
+    ''' <summary>The chain's pieces (the props its flames burn on), once it is out and hangs at the rider, as a user sees it before a charge.</summary>
     Private Function ChainPieces() As List(Of EntityData)
         Dim pieces = Function() LiveFx(Function(x) x.Fx = "ent_amb_fbi_fire_lg").Select(Function(x) W.Data(x.Entity)).ToList()
-        Assert.True(RunUntil(Function() pieces().Count > 0, 3000))
+        Assert.True(RunUntil(Function() pieces().Count > 0 AndAlso pieces().All(Function(p) p.Position.DistanceTo(W.Player.Position) < 5), 8000))
         Assert.All(pieces(), Sub(p) Assert.True(p.Exists))
         Return pieces()
     End Function
