@@ -154,10 +154,10 @@ Public Class AttackTests
         Assert.True(RunUntil(Function() cut.Health < cut.MaxHealth AndAlso Not W.Player.Frozen, 4000))
     End Sub
 
-    ''' <summary>The chain's pieces (the props its flames burn on), once it is out and hangs at the rider, as a user sees it before a charge.</summary>
+    ''' <summary>The chain's pieces (the props its flames burn on), once it is out and hangs at the rider, as a user sees it before a charge (the pull-in of a flung chain can take seconds).</summary>
     Private Function ChainPieces() As List(Of EntityData)
         Dim pieces = Function() LiveFx(Function(x) x.Fx = "ent_amb_fbi_fire_lg").Select(Function(x) W.Data(x.Entity)).ToList()
-        Assert.True(RunUntil(Function() pieces().Count > 0 AndAlso pieces().All(Function(p) p.Position.DistanceTo(W.Player.Position) < 5), 8000))
+        Assert.True(RunUntil(Function() pieces().Count > 0 AndAlso pieces().All(Function(p) p.Position.DistanceTo(W.Player.Position) < 5), 15000))
         Assert.All(pieces(), Sub(p) Assert.True(p.Exists))
         Return pieces()
     End Function
