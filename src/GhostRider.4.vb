@@ -6,49 +6,49 @@ Partial Public Class GhostRider
     Inherits Script
 
     Private Partial Class TGhostRider
-        Private BDAAA As Vector3
-        Private hb As Double
-        Private hd As Vector3
-        Private Shared he As List(Of flame) = New List(Of flame)
+        Private throwDir As Vector3
+        Private holdAnimTime As Double
+        Private holdOffset As Vector3
+        Private Shared flameList As List(Of flame) = New List(Of flame)
 
-        Private Sub Flamethrower()
+        Private Sub chainFlamesAttack()
             ' If the target is lost at any stage, the attack resets: the user is unfrozen and the
             ' effects started so far are stopped, as at the end of the hold.
             If Not Exists(target) Then
-                gz = False
+                chainAttacking = False
                 attacking = False
-                fv = 1
-                ft = Vector3.Zero
-                B8AAA = False
+                chainSpeed = 1
+                chainTarget = Vector3.Zero
+                chainTipLeads = False
                 anim_stopPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 2)
                 anim_stopPedAnim(user, "move_action@mp_female@unarmed@core", "idle", 2)
                 user.FreezePosition = False
-                For Each effect As Integer In CDAA1
+                For Each effect As Integer In chainAttackFx
                     ptfx_stop(effect)
                 Next
             Else
-                If gy = 0 Then
-                    ft = target.Position
-                    fv = 1.5
-                    B8AAA = True
+                If chainAttackStage = 0 Then
+                    chainTarget = target.Position
+                    chainSpeed = 1.5
+                    chainTipLeads = True
                     user.FreezePosition = True
                     ' The throw anim is restarted only while it is not playing and less than 2000
-                    ' ms have passed since ha. Past 2000 ms the next branch takes over even if the
+                    ' ms have passed since chainStageTime. Past 2000 ms the next branch takes over even if the
                     ' anim never reached 0.22, so the grab cannot stall.
-                    If Not anim_isPlayingPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1) AndAlso Now.Subtract(ha).TotalMilliseconds < 2000 Then
+                    If Not anim_isPlayingPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1) AndAlso Now.Subtract(chainStageTime).TotalMilliseconds < 2000 Then
                         If timeSinceLastAnimPlay(user) > 100 Then
                             user.Task.ClearAll()
                             anim_playPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 8, animFlags.normal, False)
                         End If
-                    ElseIf anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward") > 0.22 OrElse Now.Subtract(ha).TotalMilliseconds > 2000 Then
-                        ' Slowing the anim to 0.1 holds the user near the throw pose. hb keeps
+                    ElseIf anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward") > 0.22 OrElse Now.Subtract(chainStageTime).TotalMilliseconds > 2000 Then
+                        ' Slowing the anim to 0.1 holds the user near the throw pose. holdAnimTime keeps
                         ' this anim time, and stage 2 winds it back by 0.0055 per call. For
                         ' example, from 0.25 it reaches 0 after about 45 calls.
                         anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 0.1)
                         If isPed(target) Then
                             ptfx_triggerOnEntity(Me.target, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 1)
                             ptfx_setAlpha(-1, 10)
-                            CDAA1.Add(ptfx_startOnEntity(Me.target, "ent_sht_blood", "core", Vector3.Zero, Vector3.Zero, 1))
+                            chainAttackFx.Add(ptfx_startOnEntity(Me.target, "ent_sht_blood", "core", Vector3.Zero, Vector3.Zero, 1))
                             playPainSound(CType(Me.target, Ped), TPainType.pain_long)
                             playSoundFromEntity(-1, "Architect_Fall", Me.target, "FBI_HEIST_SOUNDSET")
                             setPedToRagdoll(CType(Me.target, Ped), 2000, 2000, 0, True, True, False)
@@ -64,32 +64,32 @@ Partial Public Class GhostRider
                         ' This gives a small shove away from the user, applied off-centre so the
                         ' target also spins.
                         target.ApplyForce(Vector3.Normalize(target.Position - user.Position) * 1.5, Vector3.WorldNorth * 0.25 + Vector3.WorldEast * 0.25)
-                        hb = anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward")
+                        holdAnimTime = anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward")
                         ' This is the hold point in the user's frame: 0.2 right, 0.45 up and 2.5
                         ' forward.
-                        hd = Vector3.RelativeRight * 0.2 + Vector3.RelativeTop * 0.45 + Vector3.RelativeFront * 2.5
+                        holdOffset = Vector3.RelativeRight * 0.2 + Vector3.RelativeTop * 0.45 + Vector3.RelativeFront * 2.5
                         If isVehicle(Me.target) Then
                             ' Vehicles are held further out by half their Y dimension and higher
                             ' by 0.3 of it. For example, Y = 4.8 gives 4.9 forward and 1.89 up.
-                            hd += Vector3.RelativeFront * Me.target.Model.GetDimensions().Y * 0.5 + Vector3.RelativeTop * Me.target.Model.GetDimensions().Y * 0.3
+                            holdOffset += Vector3.RelativeFront * Me.target.Model.GetDimensions().Y * 0.5 + Vector3.RelativeTop * Me.target.Model.GetDimensions().Y * 0.3
                         End If
-                        BDAAA = Vector3.Normalize(user.GetOffsetInWorldCoords(hd) - Me.target.Position)
-                        ha = Now
-                        gy = 1
+                        throwDir = Vector3.Normalize(user.GetOffsetInWorldCoords(holdOffset) - Me.target.Position)
+                        chainStageTime = Now
+                        chainAttackStage = 1
                     Else
                         anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1.2)
                     End If
-                ElseIf gy = 1 Then
-                    If Now.Subtract(ha).TotalMilliseconds > 350 Then
-                        ha = Now
-                        gy = 2
+                ElseIf chainAttackStage = 1 Then
+                    If Now.Subtract(chainStageTime).TotalMilliseconds > 350 Then
+                        chainStageTime = Now
+                        chainAttackStage = 2
                     End If
-                ElseIf gy = 2 Then
-                    ft = user.GetOffsetInWorldCoords(hd)
-                    B8AAA = True
-                    fv = 3
-                    hb -= 0.0055
-                    If hb > 0 Then anim_setAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", hb)
+                ElseIf chainAttackStage = 2 Then
+                    chainTarget = user.GetOffsetInWorldCoords(holdOffset)
+                    chainTipLeads = True
+                    chainSpeed = 3
+                    holdAnimTime -= 0.0055
+                    If holdAnimTime > 0 Then anim_setAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", holdAnimTime)
                     If isPed(target) Then
                         If target.IsAlive = False Then
                             setPedToRagdoll(CType(target, Ped), 1000, 1000, 0, True, True, False)
@@ -98,26 +98,26 @@ Partial Public Class GhostRider
                         End If
                     End If
                     ' The velocity is ten times the gap per second. A 0.5 gap gives a speed of 5.
-                    target.Velocity = (C1AA1().Position - target.Position) * 10
+                    target.Velocity = (chainTip().Position - target.Position) * 10
                     ' After 1000 ms in stage 2, the flames start and stage 3 begins.
-                    If Now.Subtract(ha).TotalMilliseconds > 1000 Then
-                        gy = 3
-                        ha = Now
+                    If Now.Subtract(chainStageTime).TotalMilliseconds > 1000 Then
+                        chainAttackStage = 3
+                        chainStageTime = Now
                         ' Only helicopters and planes get this extra call.
                         If isVehicle(target) AndAlso (target.Model.IsHelicopter OrElse target.Model.IsPlane) Then
                             Native.Function.Call(CType(&HF19D095E42D430CCUL, Hash), target, 1, 1)
                         End If
                         anim_stopPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 2)
-                        CDAA1.Add(ptfx_startOnPedBone(user, 31086, "ent_sht_flame", "core", New Vector3(0, 0.15, 0), New Vector3(0, 90, 90), 2.25))
-                        CDAA1.Add(ptfx_startOnPedBone(user, 31086, "ent_sht_flame", "core", New Vector3(0, 1.2, 0), New Vector3(0, 90, 80), 3.5))
-                        CDAA1.Add(ptfx_startOnPedBone(user, 31086, "ent_sht_flame", "core", New Vector3(0, 2.5, 0), New Vector3(0, 90, 75), 5))
-                        CDAA1.Add(ptfx_startOnPedBone(user, 31086, "ent_amb_fire_ring", "core", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.001))
-                        CDAA1.Add(ptfx_startOnEntity(target, "scr_sol1_fire_drip", "scr_martin1", New Vector3(0, 0, -0.1), New Vector3(0, 0, 0), 1))
-                        CDAA1.Add(ptfx_startOnEntity(target, "scr_ojdg4_train_fire", "scr_oddjobtraffickingair", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.35))
-                        ' This sets the alpha of the last handle in CDAA1, which is the train fire
+                        chainAttackFx.Add(ptfx_startOnPedBone(user, 31086, "ent_sht_flame", "core", New Vector3(0, 0.15, 0), New Vector3(0, 90, 90), 2.25))
+                        chainAttackFx.Add(ptfx_startOnPedBone(user, 31086, "ent_sht_flame", "core", New Vector3(0, 1.2, 0), New Vector3(0, 90, 80), 3.5))
+                        chainAttackFx.Add(ptfx_startOnPedBone(user, 31086, "ent_sht_flame", "core", New Vector3(0, 2.5, 0), New Vector3(0, 90, 75), 5))
+                        chainAttackFx.Add(ptfx_startOnPedBone(user, 31086, "ent_amb_fire_ring", "core", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.001))
+                        chainAttackFx.Add(ptfx_startOnEntity(target, "scr_sol1_fire_drip", "scr_martin1", New Vector3(0, 0, -0.1), New Vector3(0, 0, 0), 1))
+                        chainAttackFx.Add(ptfx_startOnEntity(target, "scr_ojdg4_train_fire", "scr_oddjobtraffickingair", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.35))
+                        ' This sets the alpha of the last handle in chainAttackFx, which is the train fire
                         ' started just above. Adding another effect after it would change which
                         ' one gets the alpha.
-                        ptfx_setAlpha(CDAA1(CDAA1.Count - 1), 100)
+                        ptfx_setAlpha(chainAttackFx(chainAttackFx.Count - 1), 100)
                         setEntityProofs(Me.target, False, True, True, False, False, False, False, False)
                         Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), target)
                         Me.target.IsInvincible = True
@@ -131,10 +131,10 @@ Partial Public Class GhostRider
                             anim_playPedAnim(CType(target, Ped), "ragdoll@human", "on_fire", 8, CType(9, animFlags), False)
                         End If
                     End If
-                ElseIf gy = 3 Then
-                    ft = user.GetOffsetInWorldCoords(hd)
-                    B8AAA = True
-                    fv = 1
+                ElseIf chainAttackStage = 3 Then
+                    chainTarget = user.GetOffsetInWorldCoords(holdOffset)
+                    chainTipLeads = True
+                    chainSpeed = 1
                     user.Task.LookAt(target)
                     If Not anim_isPlayingPedAnim(user, "move_action@mp_female@unarmed@core", "idle", 1) Then
                         If timeSinceLastAnimPlay(user) > 100 Then
@@ -151,17 +151,17 @@ Partial Public Class GhostRider
                             anim_setAnimTime(CType(target, Ped), "ragdoll@human", "on_fire", 0.104)
                         End If
                     End If
-                    ' Below 350 health, hc drops by 1 on every 10th mGhostRiderPedModelTimer. The player
+                    ' Below 350 health, targetAlpha drops by 1 on every 10th mGhostRiderPedModelTimer. The player
                     ' character never gets this call.
                     If isPed(target) AndAlso target.Health < 350 Then
                         If mGhostRiderPedModelTimer Mod 10 = 0 Then
-                            hc -= 1
-                            If target.Handle <> Game.Player.Character.Handle Then Native.Function.Call(CType(&H44A0870B7E92D7C0UL, Hash), target, CInt(hc))
+                            targetAlpha -= 1
+                            If target.Handle <> Game.Player.Character.Handle Then Native.Function.Call(CType(&H44A0870B7E92D7C0UL, Hash), target, CInt(targetAlpha))
                         End If
                     End If
                     ' The gap here is not scaled, which gives a softer hold than the ten times gap
                     ' used in stage 2.
-                    target.Velocity = user.GetOffsetInWorldCoords(hd) - target.Position
+                    target.Velocity = user.GetOffsetInWorldCoords(holdOffset) - target.Position
                     ' Smoke and vehicle damage fire only on every 100th mGhostRiderPedModelTimer.
                     If mGhostRiderPedModelTimer Mod 100 = 0 Then
                         Dim sizeMult As Double = 1
@@ -194,7 +194,7 @@ Partial Public Class GhostRider
                     End If
                     ' The hold ends after 5000 ms in stage 3. Proofs and invincibility are cleared
                     ' before damagePed, so the 350 damage can land.
-                    If Now.Subtract(ha).TotalMilliseconds > 5000 Then
+                    If Now.Subtract(chainStageTime).TotalMilliseconds > 5000 Then
                         user.FreezePosition = False
                         setEntityProofs(Me.target, False, False, False, False, False, False, False, False)
                         Me.target.IsInvincible = False
@@ -202,7 +202,7 @@ Partial Public Class GhostRider
                             damagePed(CType(Me.target, Ped), 350, 1)
                         End If
                         ' Handles of -1 are skipped.
-                        For Each effect As Integer In CDAA1
+                        For Each effect As Integer In chainAttackFx
                             If Not effect = -1 Then ptfx_stop(effect)
                         Next
                         If isPed(target) Then
@@ -247,49 +247,49 @@ Partial Public Class GhostRider
                             Me.target.Velocity = Vector3.Normalize(Me.target.Position - user.Position) * 15
                         End If
                         ' This resets every field the start of the grab set, so that attacking and
-                        ' gz read as idle again.
+                        ' chainAttacking read as idle again.
                         anim_stopPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 2)
                         anim_stopPedAnim(user, "move_action@mp_female@unarmed@core", "idle", 2)
                         user.Task.ClearLookAt()
-                        ft = Vector3.Zero
-                        fv = 1
-                        B8AAA = False
+                        chainTarget = Vector3.Zero
+                        chainSpeed = 1
+                        chainTipLeads = False
                         attacking = False
-                        gz = False
+                        chainAttacking = False
                     End If
                 End If
             End If
         End Sub
-        Private Sub FlamethrowerL()
+        Private Sub chainHitAttack()
             If Not Exists(target) Then
-                gz = False
+                chainAttacking = False
                 attacking = False
-                fv = 1
-                ft = Vector3.Zero
-                B8AAA = False
+                chainSpeed = 1
+                chainTarget = Vector3.Zero
+                chainTipLeads = False
                 anim_stopPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 2)
                 anim_stopPedAnim(user, "move_action@mp_female@unarmed@core", "idle", 2)
                 user.FreezePosition = False
-                For Each effect As Integer In CDAA1
+                For Each effect As Integer In chainAttackFx
                     ptfx_stop(effect)
                 Next
             Else
-                If gy = 0 Then
-                    ft = target.Position
-                    fv = 2
-                    B8AAA = True
+                If chainAttackStage = 0 Then
+                    chainTarget = target.Position
+                    chainSpeed = 2
+                    chainTipLeads = True
                     user.FreezePosition = True
-                    If Not anim_isPlayingPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1) AndAlso Now.Subtract(ha).TotalMilliseconds < 2000 Then
+                    If Not anim_isPlayingPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1) AndAlso Now.Subtract(chainStageTime).TotalMilliseconds < 2000 Then
                         If timeSinceLastAnimPlay(user) > 100 Then
                             user.Task.ClearAll()
                             anim_playPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 8, animFlags.normal, False)
                         End If
-                    ElseIf anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward") > 0.22 OrElse Now.Subtract(ha).TotalMilliseconds > 2000 Then
+                    ElseIf anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward") > 0.22 OrElse Now.Subtract(chainStageTime).TotalMilliseconds > 2000 Then
                         anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 0.1)
                         If isPed(target) Then
                             ptfx_triggerOnEntity(Me.target, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 1)
                             ptfx_setAlpha(-1, 10)
-                            CDAA1.Add(ptfx_startOnEntity(Me.target, "ent_sht_blood", "core", Vector3.Zero, Vector3.Zero, 1))
+                            chainAttackFx.Add(ptfx_startOnEntity(Me.target, "ent_sht_blood", "core", Vector3.Zero, Vector3.Zero, 1))
                             playScream(CType(Me.target, Ped))
                             playSoundFromEntity(-1, "Architect_Fall", Me.target, "FBI_HEIST_SOUNDSET")
                             setPedToRagdoll(CType(Me.target, Ped), 2000, 2000, 0, True, True, False)
@@ -300,52 +300,52 @@ Partial Public Class GhostRider
                             ptfx_triggerOnEntity(target, "ent_dst_rocks_small", "core", Vector3.Zero, Vector3.Zero, 1)
                         End If
                         target.ApplyForce(Vector3.Normalize(target.Position - user.Position) * 1.5, Vector3.WorldNorth * 0.25 + Vector3.WorldEast * 0.25)
-                        hb = anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward")
+                        holdAnimTime = anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward")
                         ' The light throw's hold point is 1 right, 2.5 up and 1 behind the user.
                         ' Vehicles add 1 up and 1 forward.
-                        hd = Vector3.RelativeRight + Vector3.RelativeTop * 2.5 + Vector3.RelativeBack
-                        If isVehicle(Me.target) Then hd += Vector3.RelativeTop + Vector3.RelativeFront
-                        ' BDAAA is fixed here as a unit vector from the target towards the hold
+                        holdOffset = Vector3.RelativeRight + Vector3.RelativeTop * 2.5 + Vector3.RelativeBack
+                        If isVehicle(Me.target) Then holdOffset += Vector3.RelativeTop + Vector3.RelativeFront
+                        ' throwDir is fixed here as a unit vector from the target towards the hold
                         ' point. Stage 2 keeps pushing along it without recomputing it.
-                        BDAAA = Vector3.Normalize(user.GetOffsetInWorldCoords(hd) - Me.target.Position)
-                        ha = Now
-                        gy = 1
+                        throwDir = Vector3.Normalize(user.GetOffsetInWorldCoords(holdOffset) - Me.target.Position)
+                        chainStageTime = Now
+                        chainAttackStage = 1
                     Else
                         anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1.2)
                     End If
-                ElseIf gy = 1 Then
-                    If Now.Subtract(ha).TotalMilliseconds > 350 Then
-                        ha = Now
-                        gy = 2
+                ElseIf chainAttackStage = 1 Then
+                    If Now.Subtract(chainStageTime).TotalMilliseconds > 350 Then
+                        chainStageTime = Now
+                        chainAttackStage = 2
                         ' The camera shakes once, at the moment the throw starts.
                         GameplayCamera.Shake(CameraShake.SmallExplosion, 0.1)
                     End If
-                ElseIf gy = 2 Then
-                    ft = user.GetOffsetInWorldCoords(hd)
-                    B8AAA = True
-                    fv = 3
+                ElseIf chainAttackStage = 2 Then
+                    chainTarget = user.GetOffsetInWorldCoords(holdOffset)
+                    chainTipLeads = True
+                    chainSpeed = 3
                     ' Force is added only while the target's speed is under 35, which caps the
                     ' throw speed.
                     If target.Velocity.Length() < 35 Then
-                        target.ApplyForce(BDAAA * 25)
+                        target.ApplyForce(throwDir * 25)
                     End If
                     ' The anim rewinds at 0.01 per call, twice the rate of the burning grab.
-                    hb -= 0.01
-                    If hb > 0 Then anim_setAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", hb)
-                    ' The throw ends when C1AA1's position comes within 0.3 of ft, or after 1000
+                    holdAnimTime -= 0.01
+                    If holdAnimTime > 0 Then anim_setAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", holdAnimTime)
+                    ' The throw ends when chainTip's position comes within 0.3 of chainTarget, or after 1000
                     ' ms.
-                    If C1AA1().Position.DistanceTo(ft) < 0.3 OrElse Now.Subtract(ha).TotalMilliseconds > 1000 Then
+                    If chainTip().Position.DistanceTo(chainTarget) < 0.3 OrElse Now.Subtract(chainStageTime).TotalMilliseconds > 1000 Then
                         If isPed(target) Then
                             damagePed(CType(target, Ped), 150, 1)
                         End If
-                        For Each effect As Integer In CDAA1
+                        For Each effect As Integer In chainAttackFx
                             If Not effect = -1 Then ptfx_stop(effect)
                         Next
-                        ft = Vector3.Zero
-                        fv = 1
-                        B8AAA = False
+                        chainTarget = Vector3.Zero
+                        chainSpeed = 1
+                        chainTipLeads = False
                         attacking = False
-                        gz = False
+                        chainAttacking = False
                         user.FreezePosition = False
                         anim_stopPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 2)
                     End If
@@ -355,10 +355,10 @@ Partial Public Class GhostRider
         End Sub
 
         Private Sub flamesTick()
-            ' Counting down keeps the indices still ahead valid if an entry is removed from he
+            ' Counting down keeps the indices still ahead valid if an entry is removed from flameList
             ' during its own tick. An empty list gives a start of -1, so the loop body never runs.
-            For index As Short = CShort(he.Count - 1) To 0 Step -1
-                he(index).tick()
+            For index As Short = CShort(flameList.Count - 1) To 0 Step -1
+                flameList(index).tick()
             Next
         End Sub
 

@@ -10,32 +10,32 @@ Partial Public Class GhostRider
 
     Partial Private Class TGhostRider
         Public bike As Vehicle
-        Private gg As Weapon
+        Private currentWeapon As Weapon
         Public entGrabbed As Entity
-        Private hf As Short
-        Private hg As Date
-        Private hh As String
-        Private hi As Double
-        Private hj As Short
-        Private hk As Double
-        Private BEAAA As Boolean
-        Private CEAA1 As Entity
-        Private hl As List(Of Integer)
-        Private hm As d
-        Private ho As Date
+        Private grabStage As Short
+        Private grabPullStart As Date
+        Private grabClip As String
+        Private grabClipEnd As Double
+        Private grabClipDir As Short
+        Private grabClipTime As Double
+        Private grabHoldsChain As Boolean
+        Private rammedEntity As Entity
+        Private rammedHandles As List(Of Integer)
+        Private gun As d
+        Private lastShotFx As Date
         Public entityToLift As Entity
         Public liftEntFlightDir As Vector3
-        Private hr As Short
-        Private hs As Boolean
-        Private ht As Integer
+        Private throwStage As Short
+        Private firstHoldTick As Boolean
+        Private liftFx As Integer
 
 
-        Private Sub ip(ByVal target As Entity)
+        Private Sub grabEntity(ByVal target As Entity)
 
             ' Any previous grab is released first, so its collision, ragdoll and clipset are
             ' restored before entGrabbed is overwritten.
             If THelper.Exists(entGrabbed) Then
-                iq()
+                releaseGrab()
             End If
 
             entGrabbed = target
@@ -46,30 +46,30 @@ Partial Public Class GhostRider
             Next
             user.Task.ClearAllImmediately()
             THelper.anim_playPedAnim(user, "melee@knife@streamed_core_fps", "plyr_knife_rear_takedown", 8.0, THelper.animFlags.normal, False)
-            B8AAA = True
-            ft = entGrabbed.Position
+            chainTipLeads = True
+            chainTarget = entGrabbed.Position
 
-            BEAAA = True
-            ' Each ragdoll clip has its own turn point hi for the ping-pong loop in B1AAA.
+            grabHoldsChain = True
+            ' Each ragdoll clip has its own turn point grabClipEnd for the ping-pong loop in grabTick.
             If GhostRider.rnd.NextDouble() < 0.5 Then
-                hh = "electrocute_cuffed"
-                hi = 0.3
+                grabClip = "electrocute_cuffed"
+                grabClipEnd = 0.3
             Else
-                hh = "on_fire_cuffed"
-                hi = 0.24
+                grabClip = "on_fire_cuffed"
+                grabClipEnd = 0.24
             End If
             user.Heading = CSng(THelper.directionToHeading(Vector3.Normalize(entGrabbed.Position - user.Position)))
 
             Native.Function.Call(Hash.SET_PED_MOVEMENT_CLIPSET, user, "move_action@generic@core", 1.0)
 
-            ' hf = 0 starts the wind-up stage in B1AAA.
-            hf = 0
+            ' grabStage = 0 starts the wind-up stage in grabTick.
+            grabStage = 0
 
             THelper.play3DSound(GhostRider.soundsPath & "ChainDrag.wav", user, False, 1.0, 150.0)
 
         End Sub
 
-        Private Sub iq()
+        Private Sub releaseGrab()
             If THelper.Exists(entGrabbed) Then
                 THelper.anim_stopPedAnim(user, "melee@knife@streamed_core_fps", "plyr_knife_rear_takedown", 2.0)
 
@@ -81,20 +81,20 @@ Partial Public Class GhostRider
                 THelper.setCollision(entGrabbed, True, True)
                 Native.Function.Call(Hash.SET_PED_MOVEMENT_CLIPSET, user, "move_m@brave", 1.0)
 
-                If BEAAA Then
-                    BEAAA = False
-                    B8AAA = False
-                    ft = Vector3.Zero
+                If grabHoldsChain Then
+                    grabHoldsChain = False
+                    chainTipLeads = False
+                    chainTarget = Vector3.Zero
                 End If
 
-                ' -1 falls to the hold branch in B1AAA, but entGrabbed is cleared next, so that
+                ' -1 falls to the hold branch in grabTick, but entGrabbed is cleared next, so that
                 ' branch is not reached.
-                hf = -1
+                grabStage = -1
                 entGrabbed = Nothing
             End If
         End Sub
 
-        Private Sub B1AAA()
+        Private Sub grabTick()
             Dim veh As Vehicle = Native.Function.Call(Of Vehicle)(Hash.GET_VEHICLE_PED_IS_TRYING_TO_ENTER, user)
             ' The chain is released only in chain or stare mode, on foot, when isUnarmed(user) holds, and
             ' when not entering a vehicle. Otherwise it is hidden.
@@ -104,21 +104,21 @@ Partial Public Class GhostRider
                 hideChain()
             End If
 
-            ' While fw or B9AAA is set, the whole grab update is skipped and hf and ft stay as
+            ' While releasingChain or chainPullingIn is set, the whole grab update is skipped and grabStage and chainTarget stay as
             ' they are.
-            If Me.fw OrElse Me.B9AAA Then
+            If Me.releasingChain OrElse Me.chainPullingIn Then
             Else
                 ' A stare that is no longer executing releases the grab and drops the stare.
-                If (Me.gi IsNot Nothing) AndAlso (Not Me.gi.bExecute) Then
-                    iq()
-                    Me.gi = Nothing
+                If (Me.currentStare IsNot Nothing) AndAlso (Not Me.currentStare.bExecute) Then
+                    releaseGrab()
+                    Me.currentStare = Nothing
                 End If
 
                 If THelper.Exists(entGrabbed) Then
-                    If hf = 0 Then
+                    If grabStage = 0 Then
                         user.Heading = CSng(THelper.directionToHeading(Vector3.Normalize(entGrabbed.Position - user.Position)))
-                        ft = entGrabbed.Position
-                        B8AAA = True
+                        chainTarget = entGrabbed.Position
+                        chainTipLeads = True
 
                         If Not THelper.anim_isPlayingPedAnim(user, "melee@knife@streamed_core_fps", "plyr_knife_rear_takedown", 1.0) Then
                             ' Restarting waits 100 ms after the last play, so the clip is not
@@ -128,25 +128,25 @@ Partial Public Class GhostRider
                             End If
                         Else
                             ' Past 0.16 of the clip, the grab moves to the pull stage, timed from
-                            ' hg.
+                            ' grabPullStart.
                             If THelper.anim_getAnimTime(user, "melee@knife@streamed_core_fps", "plyr_knife_rear_takedown") > 0.16 Then
-                                hf = 1
-                                hg = Now
+                                grabStage = 1
+                                grabPullStart = Now
                             End If
                         End If
-                    ElseIf hf = 1 Then
-                        Me.ft = entGrabbed.Position
-                        Me.B8AAA = True
+                    ElseIf grabStage = 1 Then
+                        Me.chainTarget = entGrabbed.Position
+                        Me.chainTipLeads = True
                         ' A speed of 0.0001 holds the wind-up pose while the chain travels.
                         THelper.anim_setAnimSpeed(user, "melee@knife@streamed_core_fps", "plyr_knife_rear_takedown", 0.0001)
                         ' The pull stage ends after 200 ms or once the last chain piece is within
                         ' 0.5 of the target, whichever comes first.
-                        If Now.Subtract(hg).TotalMilliseconds > 200.0 OrElse C1AA1().Position.DistanceTo(entGrabbed.Position) < 0.5 Then
+                        If Now.Subtract(grabPullStart).TotalMilliseconds > 200.0 OrElse chainTip().Position.DistanceTo(entGrabbed.Position) < 0.5 Then
                             THelper.anim_setAnimTime(user, "melee@knife@streamed_core_fps", "plyr_knife_rear_takedown", 0.339)
                             THelper.anim_setAnimSpeed(user, "melee@knife@streamed_core_fps", "plyr_knife_rear_takedown", 1.0)
 
                             If THelper.isPed(entGrabbed) Then
-                                THelper.anim_playPedAnim(CType(entGrabbed, Ped), "ragdoll@human", Me.hh, 8.0, THelper.animFlags.unk2_air, False)
+                                THelper.anim_playPedAnim(CType(entGrabbed, Ped), "ragdoll@human", Me.grabClip, 8.0, THelper.animFlags.unk2_air, False)
                                 THelper.playSoundFromEntity(-1, "Architect_Fall", entGrabbed, "FBI_HEIST_SOUNDSET")
                             End If
 
@@ -163,7 +163,7 @@ Partial Public Class GhostRider
                             ' m/s toward the user. It is set only on this tick.
                             entGrabbed.Velocity = (user.Position - entGrabbed.Position) * 20.0F
 
-                            hf = 2
+                            grabStage = 2
                         End If
                     Else
                         If THelper.anim_isPlayingPedAnim(user, "melee@knife@streamed_core_fps", "plyr_knife_rear_takedown", 1.0) Then
@@ -179,84 +179,84 @@ Partial Public Class GhostRider
                         If Me.attackMode = TAttackMode.penanceStare Then
                             ' In penance stare the target is held 0.7 m in front while the level
                             ' is between 33% and 66% of max, and 2.3 m in front otherwise.
-                            If (Me.gi IsNot Nothing) AndAlso Me.gi.level > Me.gi.maxLevel * 0.33 AndAlso Me.gi.level < Me.gi.maxLevel * 0.66 Then
-                                Me.ft = user.GetOffsetInWorldCoords(Vector3.RelativeFront * 0.7F)
+                            If (Me.currentStare IsNot Nothing) AndAlso Me.currentStare.level > Me.currentStare.maxLevel * 0.33 AndAlso Me.currentStare.level < Me.currentStare.maxLevel * 0.66 Then
+                                Me.chainTarget = user.GetOffsetInWorldCoords(Vector3.RelativeFront * 0.7F)
                             Else
-                                Me.ft = user.GetOffsetInWorldCoords(Vector3.RelativeFront * 2.3F)
+                                Me.chainTarget = user.GetOffsetInWorldCoords(Vector3.RelativeFront * 2.3F)
                             End If
-                            Me.B8AAA = True
+                            Me.chainTipLeads = True
                         ElseIf Me.attackMode = TAttackMode.chain Then
                             ' In chain mode the target hangs 1 m behind the user and 3.5 m above.
-                            Me.ft = user.GetOffsetInWorldCoords(Vector3.RelativeBack * 1.0F + Vector3.RelativeTop * 3.5F)
-                            Me.B8AAA = True
+                            Me.chainTarget = user.GetOffsetInWorldCoords(Vector3.RelativeBack * 1.0F + Vector3.RelativeTop * 3.5F)
+                            Me.chainTipLeads = True
                         End If
 
                         If THelper.isPed(entGrabbed) Then
                             Dim ent As Ped = CType(Me.entGrabbed, Ped)
-                            ' The pull is proportional to the distance from the spine bone to ft.
+                            ' The pull is proportional to the distance from the spine bone to chainTarget.
                             ' At 2 m off it gives 10 m/s, and it eases as the gap closes.
-                            ent.Velocity = (Me.ft - ent.GetBoneCoord(Bone.SKEL_Spine2)) * 5.0F
+                            ent.Velocity = (Me.chainTarget - ent.GetBoneCoord(Bone.SKEL_Spine2)) * 5.0F
                             ent.Rotation = New Vector3(0.0F, 0.0F, user.Heading + 130.0F)
                             ' The ragdoll loop stops only once the level reaches 85% of max and
                             ' finishStep is nonzero.
-                            If (Me.gi Is Nothing) OrElse Me.gi.level < Me.gi.maxLevel * 0.85 OrElse Me.gi.finishStep = 0 Then
-                                If Not THelper.anim_isPlayingPedAnim(Me.entGrabbed, "ragdoll@human", Me.hh, 1.0) Then
+                            If (Me.currentStare Is Nothing) OrElse Me.currentStare.level < Me.currentStare.maxLevel * 0.85 OrElse Me.currentStare.finishStep = 0 Then
+                                If Not THelper.anim_isPlayingPedAnim(Me.entGrabbed, "ragdoll@human", Me.grabClip, 1.0) Then
                                     If THelper.timeSinceLastAnimPlay(Me.entGrabbed) > 100.0 Then
-                                        THelper.anim_playPedAnim(CType(Me.entGrabbed, Ped), "ragdoll@human", Me.hh, 8.0, THelper.animFlags.unk2_air, False)
+                                        THelper.anim_playPedAnim(CType(Me.entGrabbed, Ped), "ragdoll@human", Me.grabClip, 8.0, THelper.animFlags.unk2_air, False)
                                     End If
                                 Else
-                                    ' The clip time ping-pongs between 0 and hi in steps of 0.002
-                                    ' per tick, and hj gives the direction. With hi at 0.3, one
+                                    ' The clip time ping-pongs between 0 and grabClipEnd in steps of 0.002
+                                    ' per tick, and grabClipDir gives the direction. With grabClipEnd at 0.3, one
                                     ' sweep takes 150 ticks.
-                                    If Me.hk > Me.hi OrElse Me.hk < 0.0 Then
-                                        Me.hj = CShort(Me.hj * -1)
-                                        THelper.anim_setAnimTime(Me.entGrabbed, "ragdoll@human", Me.hh, Me.hi)
-                                        If Me.hk < 0.0 Then
-                                            Me.hk = 0.0
-                                        ElseIf Me.hk > Me.hi Then
-                                            Me.hk = Me.hi
+                                    If Me.grabClipTime > Me.grabClipEnd OrElse Me.grabClipTime < 0.0 Then
+                                        Me.grabClipDir = CShort(Me.grabClipDir * -1)
+                                        THelper.anim_setAnimTime(Me.entGrabbed, "ragdoll@human", Me.grabClip, Me.grabClipEnd)
+                                        If Me.grabClipTime < 0.0 Then
+                                            Me.grabClipTime = 0.0
+                                        ElseIf Me.grabClipTime > Me.grabClipEnd Then
+                                            Me.grabClipTime = Me.grabClipEnd
                                         End If
                                     End If
 
-                                    Me.hk += 0.002 * Me.hj
-                                    THelper.anim_setAnimSpeed(Me.entGrabbed, "ragdoll@human", Me.hh, 1.0)
-                                    THelper.anim_setAnimTime(Me.entGrabbed, "ragdoll@human", Me.hh, Me.hk)
+                                    Me.grabClipTime += 0.002 * Me.grabClipDir
+                                    THelper.anim_setAnimSpeed(Me.entGrabbed, "ragdoll@human", Me.grabClip, 1.0)
+                                    THelper.anim_setAnimTime(Me.entGrabbed, "ragdoll@human", Me.grabClip, Me.grabClipTime)
                                 End If
                             End If
                         Else
-                            Me.entGrabbed.Velocity = (Me.ft - Me.entGrabbed.Position) * 5.0F
+                            Me.entGrabbed.Velocity = (Me.chainTarget - Me.entGrabbed.Position) * 5.0F
                         End If
-                        ' hf set to 2 lasts one tick. Any value other than 0 or 1 takes this hold
-                        ' branch, so -1 keeps the target held until iq runs.
-                        Me.hf = -1
+                        ' grabStage set to 2 lasts one tick. Any value other than 0 or 1 takes this hold
+                        ' branch, so -1 keeps the target held until releaseGrab runs.
+                        Me.grabStage = -1
                     End If
-                ElseIf Me.BEAAA Then
-                    Me.BEAAA = False
-                    Me.B8AAA = False
-                    Me.ft = Vector3.Zero
+                ElseIf Me.grabHoldsChain Then
+                    Me.grabHoldsChain = False
+                    Me.chainTipLeads = False
+                    Me.chainTarget = Vector3.Zero
                 End If
             End If
         End Sub
 
-        Private Function C1AA1() As Prop
+        Private Function chainTip() As Prop
             ' This is the chain tip. removeChain lets go what the chain holds, and hideChain waits for a
             ' chain attack to end, so no grab, lift or attack reads it once the chain is gone.
             Return chainPieces(chainPieces.Count - 1).chain
         End Function
 
-        Private Function ir() As Prop
+        Private Function chainBase() As Prop
             ' This is the second piece, or the first when fxRange is 1. With fxRange at 0 the index is -1
             ' and the call throws.
             Return chainPieces(System.Math.Min(1, GhostRider.fxRange - 1)).chain
         End Function
 
-        Private Sub it()
+        Private Sub rammingTick()
             If Not GhostRider.dh Then
             Else
-                ' Each entity is rammed at most once until hl is cleared, which happens whenever
+                ' Each entity is rammed at most once until rammedHandles is cleared, which happens whenever
                 ' mGhostRiderPedModelTimer is a multiple of 1000.
                 If GhostRider.mGhostRiderPedModelTimer Mod 1000 = 0 Then
-                    hl.Clear()
+                    rammedHandles.Clear()
                 End If
                 If THelper.Exists(bike) AndAlso THelper.Exists(user.CurrentVehicle) AndAlso user.CurrentVehicle.Handle = bike.Handle Then
                     ' Ramming needs the user on this bike and a speed above 30.
@@ -285,35 +285,35 @@ Partial Public Class GhostRider
                                 ' m, and from about 34.3 m/s up it stays at 12.
                                 l = System.Math.Min(12.0, System.Math.Max(3.0, bike.Speed * 0.35))
 
-                                ' CEAA1, the entity hit last, is excluded from the ray.
-                                result2 = World.Raycast(bike.GetOffsetInWorldCoords(Vector3.RelativeTop + Vector3.RelativeFront), bike.Position + k2 * CSng(l) + m_predWpnSpread * CSng(k) + Vector3.WorldUp * CSng(j), IntersectOptions.Everything, Me.CEAA1)
-                                If result2.DitHitEntity AndAlso result2.HitEntity.Handle <> user.Handle AndAlso result2.HitEntity.Handle <> bike.Handle AndAlso Me.hl.Contains(result2.HitEntity.Handle) = False Then
-                                    Me.hl.Add(result2.HitEntity.Handle)
-                                    Me.CEAA1 = result2.HitEntity
+                                ' rammedEntity, the entity hit last, is excluded from the ray.
+                                result2 = World.Raycast(bike.GetOffsetInWorldCoords(Vector3.RelativeTop + Vector3.RelativeFront), bike.Position + k2 * CSng(l) + m_predWpnSpread * CSng(k) + Vector3.WorldUp * CSng(j), IntersectOptions.Everything, Me.rammedEntity)
+                                If result2.DitHitEntity AndAlso result2.HitEntity.Handle <> user.Handle AndAlso result2.HitEntity.Handle <> bike.Handle AndAlso Me.rammedHandles.Contains(result2.HitEntity.Handle) = False Then
+                                    Me.rammedHandles.Add(result2.HitEntity.Handle)
+                                    Me.rammedEntity = result2.HitEntity
                                     Dim fxScale As Double = 0.5
-                                    If THelper.isVehicle(Me.CEAA1) Then
-                                        THelper.playSoundFromEntity(-1, "CRASH", Me.CEAA1, "NIGEL_03_SOUNDSET")
-                                        THelper.playSoundFromEntity(-1, "Explosion_02", Me.CEAA1, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
+                                    If THelper.isVehicle(Me.rammedEntity) Then
+                                        THelper.playSoundFromEntity(-1, "CRASH", Me.rammedEntity, "NIGEL_03_SOUNDSET")
+                                        THelper.playSoundFromEntity(-1, "Explosion_02", Me.rammedEntity, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
                                         fxScale = 0.8
-                                    ElseIf THelper.isPed(Me.CEAA1) Then
-                                        Dim ent4 As Ped = CType(Me.CEAA1, Ped)
+                                    ElseIf THelper.isPed(Me.rammedEntity) Then
+                                        Dim ent4 As Ped = CType(Me.rammedEntity, Ped)
                                         THelper.setPedToRagdoll(ent4, 1000, 1000, 0, True, True, False)
                                         THelper.damagePed(ent4, 50, 1)
                                         THelper.playSoundFromEntity(-1, "Architect_Fall", ent4, "FBI_HEIST_SOUNDSET")
                                         THelper.playScream(ent4)
                                         fxScale = 0.5
                                     Else
-                                        THelper.playSoundFromEntity(-1, "CRASH", Me.CEAA1, "PAPARAZZO_03A")
+                                        THelper.playSoundFromEntity(-1, "CRASH", Me.rammedEntity, "PAPARAZZO_03A")
                                     End If
-                                    THelper.ptfx_triggerOnEntity(Me.CEAA1, "ent_ray_ch2_farm_exp", "des_farmhouse", Vector3.RelativeBottom, Vector3.Zero, fxScale)
+                                    THelper.ptfx_triggerOnEntity(Me.rammedEntity, "ent_ray_ch2_farm_exp", "des_farmhouse", Vector3.RelativeBottom, Vector3.Zero, fxScale)
                                     ' vector4 lies on the bike's heading line at the hit entity's
                                     ' distance. vector5 points from there to the entity, so the
                                     ' kick pushes it off the path and upward.
-                                    Dim vector4 As Vector3 = bike.Position + THelper.HeadingToDirection(bike.Heading) * Me.CEAA1.Position.DistanceTo(bike.Position)
-                                    Dim vector5 As Vector3 = Vector3.Normalize(Me.CEAA1.Position - vector4)
-                                    Dim hitEntity As Entity = Me.CEAA1
+                                    Dim vector4 As Vector3 = bike.Position + THelper.HeadingToDirection(bike.Heading) * Me.rammedEntity.Position.DistanceTo(bike.Position)
+                                    Dim vector5 As Vector3 = Vector3.Normalize(Me.rammedEntity.Position - vector4)
+                                    Dim hitEntity As Entity = Me.rammedEntity
                                     hitEntity.Velocity = hitEntity.Velocity + (Vector3.WorldUp * 5.0F + vector5 * 5.0F)
-                                    Me.CEAA1.ApplyForce(Vector3.WorldUp * 5.0F + vector5 * 5.0F, Vector3.WorldNorth + Vector3.WorldEast)
+                                    Me.rammedEntity.ApplyForce(Vector3.WorldUp * 5.0F + vector5 * 5.0F, Vector3.WorldNorth + Vector3.WorldEast)
                                 End If
 
                                 k += 1.0
@@ -325,38 +325,38 @@ Partial Public Class GhostRider
             End If
         End Sub
 
-        Private Sub iu()
+        Private Sub gunTick()
             Dim muzzlePos As Vector3
-            Me.gg = Me.user.Weapons.Current
+            Me.currentWeapon = Me.user.Weapons.Current
 
             Native.Function.Call(Hash.SET_PED_INFINITE_AMMO_CLIP, Me.user, True)
 
 
             ' The gun state is rebuilt when the weapon model changes. The old muzzle fire is
             ' stopped, so only one runs.
-            If (Me.hm Is Nothing) OrElse (Me.hm.hash <> Me.gg.Model.Hash) Then
-                Me.hm = New d(Me.user)
+            If (Me.gun Is Nothing) OrElse (Me.gun.hash <> Me.currentWeapon.Model.Hash) Then
+                Me.gun = New d(Me.user)
 
-                If Me.hn <> -1 Then
-                    THelper.ptfx_stop(Me.hn)
-                    Me.hn = -1
+                If Me.muzzleFx <> -1 Then
+                    THelper.ptfx_stop(Me.muzzleFx)
+                    Me.muzzleFx = -1
                 End If
 
-                If Me.hm.isOk() AndAlso Me.hm.gunObj.GetBoneIndex("gun_muzzle") > -1 Then
-                    Me.hn = THelper.ptfx_startOnEntityBone(Me.hm.gunObj, "ent_ray_heli_aprtmnt_h_fire", "core", Me.hm.gunObj.GetBoneIndex("gun_muzzle"), New Vector3(-0.05F, 0.0F, 0.0F), New Vector3(180.0F, 0.0F, 0.0F), 0.025)
+                If Me.gun.isOk() AndAlso Me.gun.gunObj.GetBoneIndex("gun_muzzle") > -1 Then
+                    Me.muzzleFx = THelper.ptfx_startOnEntityBone(Me.gun.gunObj, "ent_ray_heli_aprtmnt_h_fire", "core", Me.gun.gunObj.GetBoneIndex("gun_muzzle"), New Vector3(-0.05F, 0.0F, 0.0F), New Vector3(180.0F, 0.0F, 0.0F), 0.025)
                 End If
             End If
 
 
-            If Me.gg.Hash <> WeaponHash.Unarmed Then
+            If Me.currentWeapon.Hash <> WeaponHash.Unarmed Then
                 Dim num As Integer = -1
-                If Me.hm IsNot Nothing AndAlso THelper.Exists(Me.hm.gunObj) Then
-                    muzzlePos = THelper.getEntityBoneCoord(Me.hm.gunObj, "gun_muzzle")
-                    num = Me.hm.gunObj.GetBoneIndex("gun_muzzle")
+                If Me.gun IsNot Nothing AndAlso THelper.Exists(Me.gun.gunObj) Then
+                    muzzlePos = THelper.getEntityBoneCoord(Me.gun.gunObj, "gun_muzzle")
+                    num = Me.gun.gunObj.GetBoneIndex("gun_muzzle")
                     ' ec keeps one pre-started effect at alpha 0 near the muzzle, and it is
                     ' refilled whenever ec is empty.
                     If GhostRider.ec.Count = 0 Then
-                        If Me.hm.gunObj.GetBoneIndex("gun_muzzle") > -1 Then
+                        If Me.gun.gunObj.GetBoneIndex("gun_muzzle") > -1 Then
                             Dim num4 As Integer = THelper.ptfx_startOnEntity(GhostRider.remoteProp, "ent_ray_heli_aprtmnt_h_fire", "core", GhostRider.remoteProp.GetOffsetFromWorldCoords(muzzlePos), Vector3.Zero, 0.035 + GhostRider.rnd.NextDouble() * 0.05)
                             THelper.ptfx_setAlpha(num4, 0.0)
                             GhostRider.ec.Add(num4)
@@ -368,15 +368,15 @@ Partial Public Class GhostRider
                     Next
                 End If
                 ' At most one shot effect fires per 200 ms.
-                If Now.Subtract(Me.ho).TotalMilliseconds >= 200.0 Then
+                If Now.Subtract(Me.lastShotFx).TotalMilliseconds >= 200.0 Then
 
                     If Me.user.IsShooting Then
 
-                        Me.ho = Now
+                        Me.lastShotFx = Now
 
-                        If Me.hm.isOk() Then
+                        If Me.gun.isOk() Then
                             ' The shotgun push applies only to the player's character.
-                            If Me.user.Handle = Game.Player.Character.Handle AndAlso (Me.gg.Hash = WeaponHash.SawnOffShotgun OrElse Me.gg.Hash = WeaponHash.PumpShotgun OrElse Me.gg.Hash = WeaponHash.HeavyShotgun OrElse Me.gg.Hash = WeaponHash.DoubleBarrelShotgun OrElse Me.gg.Hash = WeaponHash.BullpupShotgun OrElse Me.gg.Hash = WeaponHash.AssaultShotgun) Then
+                            If Me.user.Handle = Game.Player.Character.Handle AndAlso (Me.currentWeapon.Hash = WeaponHash.SawnOffShotgun OrElse Me.currentWeapon.Hash = WeaponHash.PumpShotgun OrElse Me.currentWeapon.Hash = WeaponHash.HeavyShotgun OrElse Me.currentWeapon.Hash = WeaponHash.DoubleBarrelShotgun OrElse Me.currentWeapon.Hash = WeaponHash.BullpupShotgun OrElse Me.currentWeapon.Hash = WeaponHash.AssaultShotgun) Then
                                 Dim result As RaycastResult = World.Raycast(GameplayCamera.Position, GameplayCamera.Position + GameplayCamera.Direction * 30.0F, IntersectOptions.Everything, Me.user)
                                 If result.DitHitEntity Then
                                     If THelper.isPed(result.HitEntity) Then
@@ -456,8 +456,8 @@ Partial Public Class GhostRider
                                 End If
                             End If
                         Else
-                            ' hm is rebuilt next tick.
-                            Me.hm = Nothing
+                            ' gun is rebuilt next tick.
+                            Me.gun = Nothing
                         End If
                     End If
                 End If
@@ -469,23 +469,23 @@ Partial Public Class GhostRider
         ''' </summary>
         Public Sub liftEntity(ByVal ent As Entity)
             If THelper.Exists(entityToLift) Then
-                iq()
-                iv()
+                releaseGrab()
+                dropLiftedEntity()
             End If
 
             entityToLift = ent
             If THelper.isPed(entityToLift) Then
                 CType(entityToLift, Ped).Task.ClearAllImmediately()
             End If
-            ' The entity is detached before ip grabs it.
+            ' The entity is detached before grabEntity grabs it.
             entityToLift.Detach()
-            hr = -1
-            ip(ent)
+            throwStage = -1
+            grabEntity(ent)
             liftEntFlightDir = Vector3.Zero
-            hs = True
+            firstHoldTick = True
         End Sub
 
-        Private Sub iv()
+        Private Sub dropLiftedEntity()
             If THelper.Exists(entityToLift) Then
                 entityToLift.Detach()
                 Native.Function.Call(Hash.RESET_ENTITY_ALPHA, entityToLift)
@@ -497,13 +497,13 @@ Partial Public Class GhostRider
                 ' The dropped entity does not collide with the user.
                 Native.Function.Call(Hash.SET_ENTITY_NO_COLLISION_ENTITY, entityToLift, user, True)
             End If
-            If ht <> -1 Then
-                THelper.ptfx_stop(ht)
+            If liftFx <> -1 Then
+                THelper.ptfx_stop(liftFx)
             End If
             entityToLift = Nothing
-            ft = Vector3.Zero
-            B8AAA = False
-            fv = 1.0
+            chainTarget = Vector3.Zero
+            chainTipLeads = False
+            chainSpeed = 1.0
             liftEntFlightDir = Vector3.Zero
         End Sub
 

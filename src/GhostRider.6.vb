@@ -10,26 +10,26 @@ Partial Public Class GhostRider
     Partial Private Class TGhostRider
 
         'lift
-        Private hq As Date
-        Private hu As Integer
-        Private BFAAA As Date
+        Private throwStart As Date
+        Private hitFx As Integer
+        Private lastHitTime As Date
 
         ''' <summary>
         ''' Aims at target only when it exists and is not the lifted entity itself; otherwise the
-        ''' throw follows pDir. hq starts the 1000 ms push window and hr = 0 restarts the throw
+        ''' throw follows pDir. throwStart starts the 1000 ms push window and throwStage = 0 restarts the throw
         ''' sequence.
         ''' </summary>
         Public Sub thrownLiftedEntity(pDir As Vector3)
             If THelper.Exists(entityToLift) Then
-                iq()
+                releaseGrab()
                 entityToLift.Detach()
                 If THelper.Exists(target) AndAlso target.Handle <> entityToLift.Handle Then
                     liftEntFlightDir = Vector3.Normalize(target.Position - entityToLift.Position)
                 Else
                     liftEntFlightDir = pDir
                 End If
-                hq = Now
-                hr = 0
+                throwStart = Now
+                throwStage = 0
                 user.Heading = THelper.directionToHeading(pDir)
                 Native.Function.Call(Hash.RESET_ENTITY_ALPHA, entityToLift)
                 entityToLift.IsVisible = True
@@ -38,52 +38,52 @@ Partial Public Class GhostRider
                     THelper.setPedToRagdoll(CType(entityToLift, Ped), 1000, 1000, 0, True, True, False)
                 End If
                 ' The user stays frozen while the thrown entity is pushed; liftEntityTick
-                ' unfreezes when hr reaches 2.
+                ' unfreezes when throwStage reaches 2.
                 user.FreezePosition = True
                 THelper.play3DSound(soundsPath & "ChainDrag.wav", user, False, 1, 150)
             End If
         End Sub
 
         Private Sub liftEntityHold()
-            iq()
-            If hs Then
-                hs = False
+            releaseGrab()
+            If firstHoldTick Then
+                firstHoldTick = False
                 THelper.setCollision(entityToLift, False, True)
                 If THelper.isPed(entityToLift) Then
                     CType(entityToLift, Ped).CanRagdoll = False
                     ' For a ped on the first hold tick, this attaches, detaches, ragdolls and then
                     ' attaches physically. Script.Wait(0) between the steps gives each step its
                     ' own frame before the next one runs.
-                    THelper.attachEntToEnt(entityToLift, C1AA1(), 0, entityToLift.GetBoneIndex(Bone.RB_Neck_1), Vector3.Zero, Vector3.Zero, False, False, False, False, True)
+                    THelper.attachEntToEnt(entityToLift, chainTip(), 0, entityToLift.GetBoneIndex(Bone.RB_Neck_1), Vector3.Zero, Vector3.Zero, False, False, False, False, True)
                     Script.Wait(0)
                     entityToLift.Detach()
                     Script.Wait(0)
                     THelper.setPedToRagdoll(CType(entityToLift, Ped), -1, -1, 0, True, True, False)
                     Script.Wait(0)
-                    THelper.attachEntToEntPhysically(entityToLift, C1AA1(), entityToLift.GetBoneIndex(Bone.RB_Neck_1), 0, New Vector3(0, 0, 0), Vector3.Zero, New Vector3(0, 0, 180), False, 0, False, False, False, 0)
+                    THelper.attachEntToEntPhysically(entityToLift, chainTip(), entityToLift.GetBoneIndex(Bone.RB_Neck_1), 0, New Vector3(0, 0, 0), Vector3.Zero, New Vector3(0, 0, 180), False, 0, False, False, False, 0)
                 End If
             End If
             Native.Function.Call(Hash.SET_ENTITY_ALPHA, entityToLift, 150)
-            B8AAA = True
-            ' Hold point relative to the user: 1 right, 2 up and 1.5 back while hr is 0, otherwise
+            chainTipLeads = True
+            ' Hold point relative to the user: 1 right, 2 up and 1.5 back while throwStage is 0, otherwise
             ' 1 right and 2.5 up.
-            If hr = 0 Then
-                ft = user.GetOffsetInWorldCoords(Vector3.RelativeRight + Vector3.RelativeTop * 2.0F + Vector3.RelativeBack * 1.5F)
+            If throwStage = 0 Then
+                chainTarget = user.GetOffsetInWorldCoords(Vector3.RelativeRight + Vector3.RelativeTop * 2.0F + Vector3.RelativeBack * 1.5F)
             Else
-                ft = user.GetOffsetInWorldCoords(Vector3.RelativeRight + Vector3.RelativeTop * 2.5F)
+                chainTarget = user.GetOffsetInWorldCoords(Vector3.RelativeRight + Vector3.RelativeTop * 2.5F)
             End If
             If THelper.isPed(entityToLift) AndAlso Not CType(entityToLift, Ped).IsRagdoll Then
                 THelper.setPedToRagdoll(CType(entityToLift, Ped), -1, -1, 0, True, True, False)
             End If
-            ' A ped attached to C1AA1() is carried by the attachment, so velocity steering runs
-            ' only for other entities. Velocity is the gap to ft times 20 beyond 1 m and times 10
+            ' A ped attached to chainTip() is carried by the attachment, so velocity steering runs
+            ' only for other entities. Velocity is the gap to chainTarget times 20 beyond 1 m and times 10
             ' within it. A 2 m gap gives 40 m/s; a 0.5 m gap gives 5 m/s, which slows the entity
             ' as it settles.
-            If Not (THelper.isPed(entityToLift) AndAlso entityToLift.IsAttachedTo(C1AA1())) Then
-                If entityToLift.Position.DistanceTo(ft) > 1.0F Then
-                    entityToLift.Velocity = (ft - entityToLift.Position) * 20.0F
+            If Not (THelper.isPed(entityToLift) AndAlso entityToLift.IsAttachedTo(chainTip())) Then
+                If entityToLift.Position.DistanceTo(chainTarget) > 1.0F Then
+                    entityToLift.Velocity = (chainTarget - entityToLift.Position) * 20.0F
                 Else
-                    entityToLift.Velocity = (ft - entityToLift.Position) * 10.0F
+                    entityToLift.Velocity = (chainTarget - entityToLift.Position) * 10.0F
                 End If
             End If
             entityToLift.IsVisible = True
@@ -91,31 +91,31 @@ Partial Public Class GhostRider
 
         Private Sub liftEntityTick()
             Dim animTime As Double = -1
-            ' animTime stays -1 once hr is -1, so every later phase comparison on it is false.
-            If hr <> -1 Then animTime = THelper.anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward")
+            ' animTime stays -1 once throwStage is -1, so every later phase comparison on it is false.
+            If throwStage <> -1 Then animTime = THelper.anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward")
             If THelper.Exists(entityToLift) Then
                 If liftEntFlightDir <> Vector3.Zero Then
-                    If hf <> -1 Then
+                    If grabStage <> -1 Then
                         Exit Sub
                     End If
                     Native.Function.Call(Hash.RESET_ENTITY_ALPHA, entityToLift)
                     entityToLift.IsVisible = True
-                    If hr = 0 Then
+                    If throwStage = 0 Then
                         liftEntityHold()
                         If Not THelper.anim_isPlayingPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1) Then
                             If THelper.timeSinceLastAnimPlay(user) > 100 Then THelper.anim_playPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 8, THelper.animFlags.normal, False)
                         ElseIf animTime > 0.1659 Then
-                            hr = 1
-                            ht = THelper.ptfx_startOnEntity(entityToLift, "ent_amb_fire_ring", "core", Vector3.Zero, Vector3.Zero, 0.001)
+                            throwStage = 1
+                            liftFx = THelper.ptfx_startOnEntity(entityToLift, "ent_amb_fire_ring", "core", Vector3.Zero, Vector3.Zero, 0.001)
                             GameplayCamera.Shake(CameraShake.SmallExplosion, 0.2F)
                             THelper.setCollision(entityToLift, True, True)
                             Native.Function.Call(Hash.SET_ENTITY_NO_COLLISION_ENTITY, entityToLift, user, False)
                             entityToLift.Velocity = Vector3.Zero
                         End If
-                    ElseIf hr = 1 Then
-                        If Now.Subtract(hq).TotalMilliseconds > 1000 Then
-                            iv()
-                            hr = 2
+                    ElseIf throwStage = 1 Then
+                        If Now.Subtract(throwStart).TotalMilliseconds > 1000 Then
+                            dropLiftedEntity()
+                            throwStage = 2
                             THelper.anim_setAnimSpeed(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1)
                             user.FreezePosition = False
                         Else
@@ -129,7 +129,7 @@ Partial Public Class GhostRider
                             ' where forceCoef is 2 for a ped, 1.5 for an object and 0.7 otherwise.
                             ' With a mass coefficient of 1, a ped gets a force of 10 along the
                             ' flight direction. It is reapplied every tick for the 1000 ms window
-                            ' started by hq.
+                            ' started by throwStart.
                             entityToLift.ApplyForce(liftEntFlightDir * 5.0F * CSng(THelper.getMassCoef(entityToLift)) * CSng(forceCoef))
                             ' Near 0.25 of the animation it plays at 0.35 speed, giving a pause at
                             ' the release pose.
@@ -140,18 +140,18 @@ Partial Public Class GhostRider
                             End If
                         End If
                     End If
-                ElseIf hf = -1 Then
+                ElseIf grabStage = -1 Then
                     liftEntityHold()
                 End If
             End If
             ' Once the throw phase ends, the animation is cut after 0.55. When it is no longer
-            ' playing, hr goes to -1 and collision between the entity and the user is restored.
-            If hr = 2 Then
+            ' playing, throwStage goes to -1 and collision between the entity and the user is restored.
+            If throwStage = 2 Then
                 user.FreezePosition = False
                 If THelper.anim_isPlayingPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1) Then
                     If animTime > 0.55 Then THelper.anim_stopPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 2)
                 Else
-                    hr = -1
+                    throwStage = -1
                     Native.Function.Call(Hash.SET_ENTITY_NO_COLLISION_ENTITY, entityToLift, user, True)
                 End If
             End If
@@ -162,14 +162,14 @@ Partial Public Class GhostRider
             ' something else changes them.
             THelper.setEntityProofs(user, False, True, True, True, True, False, False, False)
             Native.Function.Call(Hash.STOP_ENTITY_FIRE, user)
-            hz()
+            tickJawAnims()
             updateRagingBullFX()
-            B0AAA()
-            B1AAA()
-            it()
-            iu()
+            attackTick()
+            grabTick()
+            rammingTick()
+            gunTick()
             updateChain()
-            ij()
+            chainAttackTick()
             flamesTick()
             liftEntityTick()
             healthAndHitFXTick()
@@ -177,7 +177,7 @@ Partial Public Class GhostRider
             If user.IsInWater Then
                 Native.Function.Call(Hash.SET_PED_CAN_BE_KNOCKED_OFF_VEHICLE, user, 1)
             End If
-            If gh IsNot Nothing AndAlso Not gh.released Then gh.objAux.IsVisible = False
+            If heldFireball IsNot Nothing AndAlso Not heldFireball.released Then heldFireball.objAux.IsVisible = False
         End Sub
 
         Private Sub healthAndHitFXTick()
@@ -192,23 +192,23 @@ Partial Public Class GhostRider
             Dim damagedBone As New OutputArgument()
             If Native.Function.Call(Of Boolean)(Hash.GET_PED_LAST_DAMAGE_BONE, user, damagedBone) Then
                 Dim hitBone As Bone = CType(damagedBone.GetResult(Of Integer)(), Bone)
-                ' The previous hit fire effect is stopped first, so at most one runs at a time; hu
+                ' The previous hit fire effect is stopped first, so at most one runs at a time; hitFx
                 ' stays -1 when none is active.
-                If hu <> -1 Then
-                    THelper.ptfx_stop(hu)
+                If hitFx <> -1 Then
+                    THelper.ptfx_stop(hitFx)
                 End If
                 THelper.ptfx_triggerOnPedBone(user, hitBone, "ent_ray_shipwreck_sparks", "des_shipwreck", Vector3.Zero, New Vector3(rnd.Next(0, 45), 0, rnd.Next(0, 45)), 0.05 + rnd.NextDouble() * 0.1)
-                hu = THelper.ptfx_startOnPedBone(user, hitBone, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", Vector3.Zero, Vector3.Zero, 0.35 + rnd.NextDouble() * 0.1)
-                BFAAA = Now
+                hitFx = THelper.ptfx_startOnPedBone(user, hitBone, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", Vector3.Zero, Vector3.Zero, 0.35 + rnd.NextDouble() * 0.1)
+                lastHitTime = Now
                 ' Clearing the damage bone keeps the same hit from spawning effects again on the
                 ' next tick.
                 Native.Function.Call(Hash.CLEAR_PED_LAST_DAMAGE_BONE, user)
             End If
             ' The hit fire effect ends 3 seconds after the most recent hit.
-            If hu <> -1 Then
-                If Now.Subtract(BFAAA).TotalSeconds > 3 Then
-                    THelper.ptfx_stop(hu)
-                    hu = -1
+            If hitFx <> -1 Then
+                If Now.Subtract(lastHitTime).TotalSeconds > 3 Then
+                    THelper.ptfx_stop(hitFx)
+                    hitFx = -1
                 End If
             End If
         End Sub
@@ -388,9 +388,9 @@ Partial Public Class GhostRider
 
                     THelper.play3DSound(soundsPath & "you.wav", user, False, 1, 150)
 
-                    If THelper.Exists(gr.fm) Then
-                        Dim a1 As New TPenancePaintJaw(gr.fm, user, 1)
-                        gr.fs.Add(a1)
+                    If THelper.Exists(gr.jaw) Then
+                        Dim a1 As New TPenancePaintJaw(gr.jaw, user, 1)
+                        gr.jawAnims.Add(a1)
                     End If
 
                     victim.Task.TurnTo(user)

@@ -22,10 +22,10 @@ Partial Public Class GhostRider
                     If Now.Subtract(Me.lastUpdateTime).TotalMilliseconds > 700 Then
                         Me.liftingVictim = False
                         THelper.play3DSound(GhostRider.soundsPath & "guilty.wav", Me.user, False, 1, 150)
-                        If THelper.Exists(Me.gr.fm) Then
-                            Dim lipSync As New TPenancePaintJaw(Me.gr.fm, Me.user, 2)
+                        If THelper.Exists(Me.gr.jaw) Then
+                            Dim lipSync As New TPenancePaintJaw(Me.gr.jaw, Me.user, 2)
                             lipSync.speedCoef = 1.3
-                            Me.gr.fs.Add(lipSync)
+                            Me.gr.jawAnims.Add(lipSync)
                         End If
                     End If
                 End If
@@ -97,10 +97,10 @@ Partial Public Class GhostRider
                             ElseIf Me.bitCounter = 2 Then
                                 THelper.anim_setAnimSpeed(Me.user, "mp_fib_grab", "rappel_jump_b", 0.35)
                                 THelper.play3DSound(GhostRider.soundsPath & "lookIntoMyEyes.wav", Me.user, False, 1, 150)
-                                If THelper.Exists(Me.gr.fm) Then
-                                    Dim lipSync As New TPenancePaintJaw(Me.gr.fm, Me.user, 4)
+                                If THelper.Exists(Me.gr.jaw) Then
+                                    Dim lipSync As New TPenancePaintJaw(Me.gr.jaw, Me.user, 4)
                                     lipSync.speedCoef = 2
-                                    Me.gr.fs.Add(lipSync)
+                                    Me.gr.jawAnims.Add(lipSync)
                                 End If
                                 ' The effects start only while finishFXList is empty, so a second pass
                                 ' through stage 2 does not stack them. Flames on user go in finishFXList, fire
@@ -149,10 +149,10 @@ Partial Public Class GhostRider
                                 If Me.doAbs AndAlso Now.Subtract(Me.lastUpdateTime).TotalMilliseconds > 2600 Then
                                     Me.doAbs = False
                                     THelper.play3DSound(GhostRider.soundsPath & "lookIntoMyEyes.wav", Me.user, False, 1, 150)
-                                    If THelper.Exists(Me.gr.fm) Then
-                                        Dim lipSync As New TPenancePaintJaw(Me.gr.fm, Me.user, 4)
+                                    If THelper.Exists(Me.gr.jaw) Then
+                                        Dim lipSync As New TPenancePaintJaw(Me.gr.jaw, Me.user, 4)
                                         lipSync.speedCoef = 2
-                                        Me.gr.fs.Add(lipSync)
+                                        Me.gr.jawAnims.Add(lipSync)
                                     End If
                                 End If
                                 If Not Me.doAbs Then Me.drawQuickBloodFX()
@@ -424,13 +424,13 @@ Partial Public Class GhostRider
 
 
             ''' <summary>
-            ''' Each instance adds itself to he when created and removes itself in tick. A loop over
-            ''' he that calls tick must allow the list to shrink.
+            ''' Each instance adds itself to flameList when created and removes itself in tick. A loop over
+            ''' flameList that calls tick must allow the list to shrink.
             ''' </summary>
             Public Sub New(ByVal pEnt As GTA.Entity)
                 Me.ent = pEnt
                 Me.createdAt = Now
-                he.Add(Me)
+                flameList.Add(Me)
             End Sub
 
             Public Sub tick()
@@ -439,7 +439,7 @@ Partial Public Class GhostRider
                     If THelper.Exists(Me.ent) Then
                         Me.ent.Delete()
                     End If
-                    he.Remove(Me)
+                    flameList.Remove(Me)
                 End If
             End Sub
         End Class

@@ -9,18 +9,18 @@ Partial Public Class GhostRider
 	Partial Private Class TGhostRider
 
 		''' <summary>
-		''' Three-stage slam driven by gy, with ha as the stage timer: 0 is the wind-up, 1 is the
+		''' Three-stage slam driven by chainAttackStage, with chainStageTime as the stage timer: 0 is the wind-up, 1 is the
 		''' strike and 2 is the recovery.
 		''' </summary>
-		Private Sub ik()
-			If gy = 0 Then
+		Private Sub chainSmashAttack()
+			If chainAttackStage = 0 Then
 				If user.Handle = Game.Player.Character.Handle Then
 					user.Heading = THelper.directionToHeading(GameplayCamera.Direction)
 				End If
 
-				ft = user.GetOffsetInWorldCoords(Vector3.RelativeFront * 1.0F + Vector3.RelativeTop * 3.0F)
-				B8AAA = True
-				fv = 1.0R
+				chainTarget = user.GetOffsetInWorldCoords(Vector3.RelativeFront * 1.0F + Vector3.RelativeTop * 3.0F)
+				chainTipLeads = True
+				chainSpeed = 1.0R
 				If Not THelper.anim_isPlayingPedAnim(user, "melee@large_wpn@streamed_core", "ground_attack_on_spot", 1.0R) Then
 					If THelper.timeSinceLastAnimPlay(user) > 100.0R Then
 						THelper.anim_playPedAnim(user, "melee@large_wpn@streamed_core", "ground_attack_on_spot", 8.0R, THelper.animFlags.normal, False)
@@ -33,14 +33,14 @@ Partial Public Class GhostRider
 					End If
 				End If
 
-				If Now.Subtract(ha).TotalMilliseconds > 750.0R Then
-					gy = 1
+				If Now.Subtract(chainStageTime).TotalMilliseconds > 750.0R Then
+					chainAttackStage = 1
 					THelper.anim_setAnimSpeed(user, "melee@large_wpn@streamed_core", "ground_attack_on_spot", 0.95R)
-					ft = user.GetOffsetInWorldCoords(Vector3.RelativeFront * 4.0F + Vector3.RelativeBottom * 0.5F)
-					fv = 1.0R
-					ha = Now
+					chainTarget = user.GetOffsetInWorldCoords(Vector3.RelativeFront * 4.0F + Vector3.RelativeBottom * 0.5F)
+					chainSpeed = 1.0R
+					chainStageTime = Now
 				End If
-			ElseIf gy = 1 Then
+			ElseIf chainAttackStage = 1 Then
 				If Not THelper.anim_isPlayingPedAnim(user, "melee@large_wpn@streamed_core", "ground_attack_on_spot", 1.0R) Then
 					If THelper.timeSinceLastAnimPlay(user) > 100.0R Then
 						THelper.anim_playPedAnim(user, "melee@large_wpn@streamed_core", "ground_attack_on_spot", 8.0R, THelper.animFlags.normal, False)
@@ -49,9 +49,9 @@ Partial Public Class GhostRider
 
 				' Advance at 1000 ms or past 38% of the clip, so a stalled animation cannot hold
 				' this stage.
-				If Now.Subtract(ha).TotalMilliseconds > 1000.0R OrElse THelper.anim_getAnimTime(user, "melee@large_wpn@streamed_core", "ground_attack_on_spot") > 0.38 Then
-					gy = 2
-					ha = Now
+				If Now.Subtract(chainStageTime).TotalMilliseconds > 1000.0R OrElse THelper.anim_getAnimTime(user, "melee@large_wpn@streamed_core", "ground_attack_on_spot") > 0.38 Then
+					chainAttackStage = 2
+					chainStageTime = Now
 					THelper.anim_setAnimSpeed(user, "melee@large_wpn@streamed_core", "ground_attack_on_spot", 0.1R)
 
 					THelper.playSoundFromEntity(-1, "Explosion_02", user, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
@@ -138,18 +138,18 @@ Partial Public Class GhostRider
 						End Try
 					Next
 				End If
-			ElseIf gy = 2 Then
-				If Now.Subtract(ha).TotalMilliseconds > 300.0R Then
+			ElseIf chainAttackStage = 2 Then
+				If Now.Subtract(chainStageTime).TotalMilliseconds > 300.0R Then
 					THelper.anim_setAnimSpeed(user, "melee@large_wpn@streamed_core", "ground_attack_on_spot", 1.0R)
 				End If
 
-				If Now.Subtract(ha).TotalMilliseconds > 1000.0R OrElse THelper.anim_getAnimTime(user, "melee@large_wpn@streamed_core", "ground_attack_on_spot") > 0.59 Then
-					gz = False
+				If Now.Subtract(chainStageTime).TotalMilliseconds > 1000.0R OrElse THelper.anim_getAnimTime(user, "melee@large_wpn@streamed_core", "ground_attack_on_spot") > 0.59 Then
+					chainAttacking = False
 
 					attacking = False
-					ft = Vector3.Zero
-					B8AAA = False
-					fv = 1.0R
+					chainTarget = Vector3.Zero
+					chainTipLeads = False
+					chainSpeed = 1.0R
 					THelper.anim_stopPedAnim(user, "melee@large_wpn@streamed_core", "ground_attack_on_spot", 2.0R)
 				End If
 			End If

@@ -9,84 +9,84 @@ Partial Public Class GhostRider
     Partial Private Class TGhostRider
         Public user As Ped
 
-        Private B8AAA As Boolean
+        Private chainTipLeads As Boolean
         Private C8AA1 As Prop
-        Private fm As Prop
+        Private jaw As Prop
         Private fn As Prop
         Private fo As Prop
         Private fp As Prop
-        Private fq As Prop
-        Private fr As List(Of Prop)
-        Private fs As List(Of TPenancePaintJaw)
+        Private jerrycan As Prop
+        Private chainAuxProps As List(Of Prop)
+        Private jawAnims As List(Of TPenancePaintJaw)
 
         Public chainPieces As List(Of TChainPiece)
         Public lastVehHandle As Integer = -1
 
         Public chainPhysical As Boolean
-        Private ft As Vector3
-        Private fu As Boolean
-        Private fv As Double
-        Private B9AAA As Boolean
-        Private C9AA1 As DateTime
-        Private fw As Boolean
-        Private fx As Boolean
-        Private fy As DateTime
+        Private chainTarget As Vector3
+        Private chainGravityOff As Boolean
+        Private chainSpeed As Double
+        Private chainPullingIn As Boolean
+        Private pullInStart As DateTime
+        Private releasingChain As Boolean
+        Private unholstering As Boolean
+        Private chainOutTime As DateTime
 
-        Private ga As List(Of Integer)
+        Private auraFx As List(Of Integer)
         Private gb As Integer
         Private gc As Integer
-        Private gd As Integer
-        Private ge As Integer
+        Private rightHandFx As Integer
+        Private leftHandFx As Integer
         Private gf As Integer
         Private BBAAA As Integer
-        Private CBAA1 As Boolean
+        Private movingFast As Boolean
 
         Public attackMode As TAttackMode
-        Private gh As f
+        Private heldFireball As f
         Public penanceStareList As List(Of TPenanceStare)
-        Private hn As Integer
-        Private hp As List(Of f)
+        Private muzzleFx As Integer
+        Private fireballs As List(Of f)
 
         Public Sub New(pUser As Ped)
             user = pUser
-            fr = New List(Of Prop)
-            fs = New List(Of TPenancePaintJaw)
+            chainAuxProps = New List(Of Prop)
+            jawAnims = New List(Of TPenancePaintJaw)
             chainPieces = New List(Of TChainPiece)
-            ga = New List(Of Integer)
+            auraFx = New List(Of Integer)
             penanceStareList = New List(Of TPenanceStare)
-            hp = New List(Of f)
-            gp = New List(Of Integer)
-            BCAAA = New List(Of Integer)
-            gu = New List(Of Entity)
-            gv = New List(Of ᙄ)
-            CDAA1 = New List(Of Integer)
-            hl = New List(Of Integer)
+            fireballs = New List(Of f)
+            flameRingFx = New List(Of Integer)
+            flameFx = New List(Of Integer)
+            nearbyEntities = New List(Of Entity)
+            burnVictims = New List(Of ᙄ)
+            chainAttackFx = New List(Of Integer)
+            rammedHandles = New List(Of Integer)
             ' -1 marks an effect handle with nothing running.
             gb = -1
             gc = -1
-            gd = -1
-            ge = -1
+            rightHandFx = -1
+            leftHandFx = -1
             gf = -1
             BBAAA = -1
-            hn = -1
-            ht = -1
-            hu = -1
-            ' go is True while the flame thrower is off; gx is the full chain charge.
-            go = True
-            gx = 100
-            hj = 1
-            fv = 1
+            muzzleFx = -1
+            liftFx = -1
+            hitFx = -1
+            ' The flame thrower starts off; maxChainCharge is the full chain charge.
+            flameThrowerOff = True
+            maxChainCharge = 100
+            grabClipDir = 1
+            chainSpeed = 1
         End Sub
 
         ''' <summary>
         ''' Ticks the jaw animations; each one ends by throwing, which drops it.
         ''' </summary>
-        Private Sub hz()
-            For i As Integer = fs.Count - 1 To 0 Step -1
+        Private Sub tickJawAnims()
+            For i As Integer = jawAnims.Count - 1 To 0 Step -1
                 Try
-                    fs(i).tick()
+                    jawAnims(i).tick()
                 Catch e As Exception
-                    fs.RemoveAt(i)
+                    jawAnims.RemoveAt(i)
                 End Try
             Next
         End Sub
@@ -95,20 +95,20 @@ Partial Public Class GhostRider
         ''' Starts the unholster, which spawns the chain, unless a chain is out, coming or going.
         ''' </summary>
         Private Sub releaseChain()
-            If Not chainPhysical AndAlso Not fw AndAlso Not B9AAA Then
-                fw = True
-                fx = True
+            If Not chainPhysical AndAlso Not releasingChain AndAlso Not chainPullingIn Then
+                releasingChain = True
+                unholstering = True
             End If
         End Sub
 
         ''' <summary>
-        ''' Starts the pull-in of a chain that is out, once no chain attack (gz) still pulls with it.
+        ''' Starts the pull-in of a chain that is out, once no chain attack (chainAttacking) still pulls with it.
         ''' updateChain removes it once it is caught.
         ''' </summary>
         Public Sub hideChain()
-            If chainPhysical AndAlso Not B9AAA AndAlso Not gz Then
-                B9AAA = True
-                C9AA1 = Now
+            If chainPhysical AndAlso Not chainPullingIn AndAlso Not chainAttacking Then
+                chainPullingIn = True
+                pullInStart = Now
             End If
         End Sub
 
@@ -116,14 +116,14 @@ Partial Public Class GhostRider
         ''' Spawns the chain at the right hand: fxRange pieces, the first held by the hand, each
         ''' with a flame and a visible aux prop that rides on it.
         ''' </summary>
-        Private Sub hy()
+        Private Sub spawnChain()
             Dim handPos As Vector3 = user.GetBoneCoord(Bone.PH_R_Hand)
             For i As Short = 1 To fxRange
                 Dim chain As Prop = World.CreateProp(THOR_LightObj, handPos, False, False)
                 Dim aux As Prop = World.CreateProp(THOR_LightObj, handPos, False, False)
                 If Exists(chain) AndAlso Exists(aux) Then
                     aux.AttachTo(chain, 0)
-                    fr.Add(aux)
+                    chainAuxProps.Add(aux)
                     Dim piece As New TChainPiece(chain, aux)
                     piece.startChainFX()
                     chainPieces.Add(piece)
@@ -131,22 +131,22 @@ Partial Public Class GhostRider
             Next
             If chainPieces.Count > 0 Then chainPieces(0).chain.AttachTo(user, getPedBoneIndex(user, Bone.PH_R_Hand), Vector3.Zero, Vector3.Zero)
             chainPhysical = True
-            fy = Now
+            chainOutTime = Now
         End Sub
 
         Private Sub removeChain()
-            ' What the chain holds is let go with it: a grab still being pulled in (hf 0 to 2), and a
-            ' lifted entity still on the hold (hr below 1), whose throw then ends. An entity already
-            ' thrown flies on, and a grab past its pull (hf -1) stays with the stare that holds it.
-            If hf >= 0 Then iq()
-            If hr < 1 Then iv()
-            If hr = 0 Then hr = 2
+            ' What the chain holds is let go with it: a grab still being pulled in (grabStage 0 to 2), and a
+            ' lifted entity still on the hold (throwStage below 1), whose throw then ends. An entity already
+            ' thrown flies on, and a grab past its pull (grabStage -1) stays with the stare that holds it.
+            If grabStage >= 0 Then releaseGrab()
+            If throwStage < 1 Then dropLiftedEntity()
+            If throwStage = 0 Then throwStage = 2
             For Each cpiece In chainPieces
                 ' Each piece's effects are stopped before its props are deleted.
                 cpiece.stopChainFX()
                 If Exists(cpiece.auxProp) Then cpiece.auxProp.Delete()
                 If Exists(cpiece.chain) Then cpiece.chain.Delete()
-                fr.Remove(cpiece.auxProp)
+                chainAuxProps.Remove(cpiece.auxProp)
             Next
             chainPieces.Clear()
             chainPhysical = False
@@ -158,17 +158,17 @@ Partial Public Class GhostRider
             Dim maxTickLength As Short
             Dim isCatching As Boolean
 
-            If (B9AAA) Then
+            If (chainPullingIn) Then
                 'define target world pos
                 newChainState = True
                 hookPos = user.GetBoneCoord(Bone.SKEL_Spine3)
                 maxTickLength = 12
 
                 isCatching = False
-                ' For 500 ms after C9AA1 the hook point moves above and in front of the user, and
+                ' For 500 ms after pullInStart the hook point moves above and in front of the user, and
                 ' isCatching keeps the last piece pulling, so the pull-in cannot finish inside
                 ' that window.
-                If ((Now.Subtract(C9AA1).TotalMilliseconds < 500)) Then
+                If ((Now.Subtract(pullInStart).TotalMilliseconds < 500)) Then
                     isCatching = True
                     maxTickLength = 10
                     hookPos = user.GetOffsetInWorldCoords(Vector3.RelativeFront * 0.5 + Vector3.RelativeTop * 2 + Vector3.RelativeRight * 0.5)
@@ -236,38 +236,38 @@ Partial Public Class GhostRider
                 Next
 
                 ' The pull-in ends only when the last piece reached the hook point on this tick.
-                B9AAA = Not newChainState
-                If (Not B9AAA) Then                            'it is visual again
-                    If (Exists(fq)) Then fq.IsVisible = True      'show jerrycan again
+                chainPullingIn = Not newChainState
+                If (Not chainPullingIn) Then                            'it is visual again
+                    If (Exists(jerrycan)) Then jerrycan.IsVisible = True      'show jerrycan again
                     removeChain()
                 End If
 
                 ' Attacking stays disabled while the chain is being pulled in.
                 toggleControl(controls.INPUT_ATTACK, False)
-            ElseIf (fw) Then
-                If (fx) Then
+            ElseIf (releasingChain) Then
+                If (unholstering) Then
                     If (Not anim_isPlayingPedAnim(user, "weapon@w_sp_jerrycan", "unholster", 1)) Then
                         ' The unholster animation is restarted at most once per 100 ms.
                         If (timeSinceLastAnimPlay() > 100) Then anim_playPedAnim(user, "weapon@w_sp_jerrycan", "unholster", 8, animFlags.UpperBodyOnly Or animFlags.AllowRotation, False)
                     Else
-                        fx = anim_isPlayingPedAnim(user, "weapon@w_sp_jerrycan", "unholster", 0.219)
+                        unholstering = anim_isPlayingPedAnim(user, "weapon@w_sp_jerrycan", "unholster", 0.219)
                     End If
                 Else
-                    ' fw is cleared before hy() runs, so this branch is left after one call.
-                    fw = False
-                    hy()
+                    ' releasingChain is cleared before spawnChain() runs, so this branch is left after one call.
+                    releasingChain = False
+                    spawnChain()
                 End If
                 toggleControl(controls.INPUT_ATTACK, False)
             ElseIf (chainPhysical) Then
                 Dim lastChain As Prop = Nothing
-                ' With B8AAA each piece follows the piece after it (iPiece + 1), so the loop stops
+                ' With chainTipLeads each piece follows the piece after it (iPiece + 1), so the loop stops
                 ' at Count - 2 to keep that index in range. Otherwise each piece follows the one
                 ' before it and the loop runs to Count - 1.
                 Dim lastIndex As Short = 1
-                If (B8AAA) Then lastIndex = 2
+                If (chainTipLeads) Then lastIndex = 2
                 Dim farAway As Boolean = False
 
-                If (ft = Vector3.Zero) Then
+                If (chainTarget = Vector3.Zero) Then
                     For iPiece As Short = 0 To chainPieces.Count - lastIndex
                         Dim piece As TChainPiece = chainPieces(iPiece)
                         Try
@@ -277,7 +277,7 @@ Partial Public Class GhostRider
                                 If (farAway OrElse piece.chain.Position.DistanceTo(user.Position) > 20) Then farAway = True
 
                                 If (iPiece > 0) Then
-                                    If (B8AAA) Then
+                                    If (chainTipLeads) Then
                                         lastChain = chainPieces(iPiece + 1).chain
                                     Else
                                         lastChain = chainPieces(iPiece - 1).chain
@@ -312,9 +312,9 @@ Partial Public Class GhostRider
                         End Try
                     Next
                 Else
-                    ' The target is fxRange * 0.1 units from ir() toward ft. For example, a fxRange of 50
+                    ' The target is fxRange * 0.1 units from chainBase() toward chainTarget. For example, a fxRange of 50
                     ' puts it 5 units out.
-                    Dim targetPos As Vector3 = ir().Position + Vector3.Normalize(ft - ir().Position) * GhostRider.fxRange * 0.1
+                    Dim targetPos As Vector3 = chainBase().Position + Vector3.Normalize(chainTarget - chainBase().Position) * GhostRider.fxRange * 0.1
 
                     For iPiece As Short = 0 To chainPieces.Count - lastIndex
                         Dim piece As TChainPiece = chainPieces(iPiece)
@@ -325,7 +325,7 @@ Partial Public Class GhostRider
                                 If (farAway OrElse piece.chain.Position.DistanceTo(user.Position) > 20) Then farAway = True
 
                                 If (iPiece > 0) Then
-                                    If (B8AAA) Then
+                                    If (chainTipLeads) Then
                                         lastChain = chainPieces(iPiece + 1).chain
                                     Else
                                         lastChain = chainPieces(iPiece - 1).chain
@@ -341,16 +341,16 @@ Partial Public Class GhostRider
                                         minDist = 0.2
                                     End If
 
-                                    ' Pieces are driven only while C1AA1 is more than 1 unit from
-                                    ' the target. Beyond 1.5 they move at a fixed 15.5 * fv.
+                                    ' Pieces are driven only while chainTip is more than 1 unit from
+                                    ' the target. Beyond 1.5 they move at a fixed 15.5 * chainSpeed.
                                     ' Between 1 and 1.5 the speed is proportional to the gap, so
                                     ' they slow near the end.
-                                    If (C1AA1().Position.DistanceTo(targetPos) > 1) Then
+                                    If (chainTip().Position.DistanceTo(targetPos) > 1) Then
                                         If (actDist > minDist) Then
-                                            If (C1AA1().Position.DistanceTo(targetPos) > 1.5) Then
-                                                piece.chain.Velocity = Vector3.Normalize(goalPos - piece.chain.Position) * 15.5 * fv
+                                            If (chainTip().Position.DistanceTo(targetPos) > 1.5) Then
+                                                piece.chain.Velocity = Vector3.Normalize(goalPos - piece.chain.Position) * 15.5 * chainSpeed
                                             Else
-                                                piece.chain.Velocity = (goalPos - piece.chain.Position) * 15.5 * fv
+                                                piece.chain.Velocity = (goalPos - piece.chain.Position) * 15.5 * chainSpeed
                                             End If
                                         End If
                                     End If
@@ -371,30 +371,30 @@ Partial Public Class GhostRider
 
                 If (farAway) Then
                     ' When the chain is far from the user, it is hidden only if more than 1000 ms
-                    ' have passed since fy.
-                    If (Now.Subtract(fy).TotalMilliseconds > 1000) Then hideChain()
+                    ' have passed since chainOutTime.
+                    If (Now.Subtract(chainOutTime).TotalMilliseconds > 1000) Then hideChain()
                 End If
 
-                If (ft <> Vector3.Zero) Then
-                    ' This uses the same formula as targetPos, so C1AA1 heads for the point the
+                If (chainTarget <> Vector3.Zero) Then
+                    ' This uses the same formula as targetPos, so chainTip heads for the point the
                     ' pieces are aiming at.
-                    Dim endPos As Vector3 = ir().Position + Vector3.Normalize(ft - ir().Position) * GhostRider.fxRange * 0.1
-                    ' fu records that gravity is off, so gravity is switched only when ft changes
+                    Dim endPos As Vector3 = chainBase().Position + Vector3.Normalize(chainTarget - chainBase().Position) * GhostRider.fxRange * 0.1
+                    ' chainGravityOff records that gravity is off, so gravity is switched only when chainTarget changes
                     ' between zero and non-zero.
-                    If (Not fu) Then
-                        fu = True
+                    If (Not chainGravityOff) Then
+                        chainGravityOff = True
                         For Each gPiece In chainPieces
                             gPiece.chain.HasGravity = False
                         Next
                     End If
 
-                    ' C1AA1 is pushed at a fixed 25 toward the end point until it is within 0.5 of
+                    ' chainTip is pushed at a fixed 25 toward the end point until it is within 0.5 of
                     ' it.
-                    If (Not (C1AA1().Position.DistanceTo(endPos) < 0.5)) Then
-                        C1AA1().Velocity = Vector3.Normalize(endPos - C1AA1().Position) * 25
+                    If (Not (chainTip().Position.DistanceTo(endPos) < 0.5)) Then
+                        chainTip().Velocity = Vector3.Normalize(endPos - chainTip().Position) * 25
                     End If
-                ElseIf (fu) Then
-                    fu = False
+                ElseIf (chainGravityOff) Then
+                    chainGravityOff = False
                     For Each gPiece In chainPieces
                         gPiece.chain.HasGravity = True
                     Next
@@ -419,29 +419,29 @@ Partial Public Class GhostRider
             removeAura()
             ' -1 marks that no effect is running, and the field is reset after stopping so a
             ' second call does nothing.
-            If (hn <> -1) Then
-                ptfx_stop(hn)
-                hn = -1
+            If (muzzleFx <> -1) Then
+                ptfx_stop(muzzleFx)
+                muzzleFx = -1
             End If
 
             If Exists(C8AA1) Then C8AA1.Delete()
-            If Exists(fm) Then fm.Delete()
+            If Exists(jaw) Then jaw.Delete()
             If Exists(fn) Then fn.Delete()
             If Exists(fo) Then fo.Delete()
             If Exists(fp) Then fp.Delete()
-            If Exists(fq) Then fq.Delete()
+            If Exists(jerrycan) Then jerrycan.Delete()
             ' Aux props are deleted before the list is cleared, so none are left behind without a
             ' reference.
-            For Each aux In fr
+            For Each aux In chainAuxProps
                 If Exists(aux) Then aux.Delete()
             Next
             C8AA1 = Nothing
-            fm = Nothing
+            jaw = Nothing
             fn = Nothing
             fo = Nothing
             fp = Nothing
-            fq = Nothing
-            fr.Clear()
+            jerrycan = Nothing
+            chainAuxProps.Clear()
 
             removeChain()
 
@@ -449,8 +449,8 @@ Partial Public Class GhostRider
             user.MaxHealth = 200
             user.Health = 100
 
-            For Each stare In hp
-                stare.remove()
+            For Each fireball In fireballs
+                fireball.remove()
             Next
 
             Native.Function.Call(Hash.SET_PED_INFINITE_AMMO_CLIP, user, False)
@@ -464,30 +464,30 @@ Partial Public Class GhostRider
             ' instead of stacking them.
             removeAura()
 
-            ' CBAA1 chooses the spine flame: larger and brighter when False, smaller and fainter
+            ' movingFast chooses the spine flame: larger and brighter when False, smaller and fainter
             ' when True.
-            If Not CBAA1 Then
-                ga.Add(ptfx_startOnPedBone(user, Bone.SKEL_Spine3, "fire_wrecked_car_vent", "core", New Vector3(0.45, 0.1, -0.05), New Vector3(0, 90, 0), 0.65))
-                ' The handle just added is always the last entry of ga.
-                ptfx_setAlpha(ga(ga.Count - 1), 1.35)
+            If Not movingFast Then
+                auraFx.Add(ptfx_startOnPedBone(user, Bone.SKEL_Spine3, "fire_wrecked_car_vent", "core", New Vector3(0.45, 0.1, -0.05), New Vector3(0, 90, 0), 0.65))
+                ' The handle just added is always the last entry of auraFx.
+                ptfx_setAlpha(auraFx(auraFx.Count - 1), 1.35)
             Else
-                ga.Add(ptfx_startOnPedBone(user, Bone.SKEL_Spine3, "fire_wrecked_car_vent", "core", New Vector3(0.35, 0.03, -0.05), New Vector3(0, 90, 0), 0.45))
-                ptfx_setAlpha(ga(ga.Count - 1), 0.5)
+                auraFx.Add(ptfx_startOnPedBone(user, Bone.SKEL_Spine3, "fire_wrecked_car_vent", "core", New Vector3(0.35, 0.03, -0.05), New Vector3(0, 90, 0), 0.45))
+                ptfx_setAlpha(auraFx(auraFx.Count - 1), 0.5)
             End If
 
 
-            ga.Add(ptfx_startOnPedBone(user, Bone.SKEL_Head, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2, 0, 0.35), New Vector3(0, 90, 0), 0.0005))
-            ptfx_setAlpha(ga(ga.Count - 1), 1.35)
+            auraFx.Add(ptfx_startOnPedBone(user, Bone.SKEL_Head, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2, 0, 0.35), New Vector3(0, 90, 0), 0.0005))
+            ptfx_setAlpha(auraFx(auraFx.Count - 1), 1.35)
 
 
-            ga.Add(ptfx_startOnPedBone(user, Bone.SKEL_Head, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2, 0.15, -0.15), New Vector3(0, 90, 0), 0.0005))
-            ptfx_setAlpha(ga(ga.Count - 1), 1.35)
+            auraFx.Add(ptfx_startOnPedBone(user, Bone.SKEL_Head, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2, 0.15, -0.15), New Vector3(0, 90, 0), 0.0005))
+            ptfx_setAlpha(auraFx(auraFx.Count - 1), 1.35)
 
-            ga.Add(ptfx_startOnPedBone(user, Bone.SKEL_Head, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2, -0.15, -0.15), New Vector3(0, 90, 0), 0.0005))
-            ptfx_setAlpha(ga(ga.Count - 1), 1.35)
+            auraFx.Add(ptfx_startOnPedBone(user, Bone.SKEL_Head, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2, -0.15, -0.15), New Vector3(0, 90, 0), 0.0005))
+            ptfx_setAlpha(auraFx(auraFx.Count - 1), 1.35)
 
-            ge = ptfx_startOnPedBone(user, Bone.PH_L_Hand, "scr_sol1_fire_drip", "scr_martin1", New Vector3(-0.015, 0.035, 0), New Vector3(0, 0, -90), 1.5)
-            gd = ptfx_startOnPedBone(user, Bone.PH_R_Hand, "scr_sol1_fire_drip", "scr_martin1", New Vector3(-0.015, 0.035, 0), New Vector3(0, 0, -90), 1.5)
+            leftHandFx = ptfx_startOnPedBone(user, Bone.PH_L_Hand, "scr_sol1_fire_drip", "scr_martin1", New Vector3(-0.015, 0.035, 0), New Vector3(0, 0, -90), 1.5)
+            rightHandFx = ptfx_startOnPedBone(user, Bone.PH_R_Hand, "scr_sol1_fire_drip", "scr_martin1", New Vector3(-0.015, 0.035, 0), New Vector3(0, 0, -90), 1.5)
 
         End Sub
 
@@ -507,14 +507,14 @@ Partial Public Class GhostRider
             ' The head effects are rebuilt only when vehicle or user speed crosses 15, not on
             ' every tick.
             If (userVelocity.Length > 15) Then
-                If (Not CBAA1) Then
-                    CBAA1 = True
+                If (Not movingFast) Then
+                    movingFast = True
                     startHeadFX()
                 End If
 
             Else
-                If (CBAA1) Then
-                    CBAA1 = False
+                If (movingFast) Then
+                    movingFast = False
                     startHeadFX()
                 End If
 
@@ -532,13 +532,13 @@ Partial Public Class GhostRider
         End Sub
 
         Private Sub removeAura()
-            ' -1 entries in ga are skipped.
-            For Each fxh In ga
+            ' -1 entries in auraFx are skipped.
+            For Each fxh In auraFx
                 If (fxh <> -1) Then
                     ptfx_stop(fxh)
                 End If
             Next
-            ga.Clear()
+            auraFx.Clear()
 
             If (gc <> -1) Then
                 ptfx_stop(gc)
@@ -548,12 +548,12 @@ Partial Public Class GhostRider
                 ptfx_stop(gb)
             End If
 
-            If (ge <> -1) Then
-                ptfx_stop(ge)
+            If (leftHandFx <> -1) Then
+                ptfx_stop(leftHandFx)
             End If
 
-            If (gd <> -1) Then
-                ptfx_stop(gd)
+            If (rightHandFx <> -1) Then
+                ptfx_stop(rightHandFx)
             End If
 
             If (BBAAA <> -1) Then
@@ -567,8 +567,8 @@ Partial Public Class GhostRider
             ' All handles are reset to -1 so a later removeAura does not stop them again.
             gc = -1
             gb = -1
-            ge = -1
-            gd = -1
+            leftHandFx = -1
+            rightHandFx = -1
             BBAAA = -1
             gf = -1
         End Sub
@@ -585,10 +585,10 @@ Partial Public Class GhostRider
         End Function
 
         Private Sub removeChainChallenge()
-            If (gh IsNot Nothing) Then
-                gh.remove()
-                ' gh is cleared so a second call does nothing.
-                gh = Nothing
+            If (heldFireball IsNot Nothing) Then
+                heldFireball.remove()
+                ' heldFireball is cleared so a second call does nothing.
+                heldFireball = Nothing
             End If
         End Sub
 
