@@ -21,7 +21,7 @@ Partial Public Class GhostRider : Inherits Script
         Private extraFlameReach As Double
         Private jawAngle As Short
         Private nearbyEntities As List(Of Entity)
-        Private burnVictims As List(Of ᙄ)
+        Private burnVictims As List(Of TBurnVictim)
         'Chain
         Private chainCharge As Short
         Private maxChainCharge As Short
@@ -63,7 +63,7 @@ Partial Public Class GhostRider : Inherits Script
                         Else
                             GoTo done
                         End If
-                        heldFireball = New f(user)
+                        heldFireball = New TFireball(user)
                         fireballs.Add(heldFireball)
                     End If
                 Else
@@ -98,7 +98,7 @@ done:
                 Try
                     burnVictims(i).tick()
                     ' Throwing here reuses the catch path to drop entries whose ped has died.
-                    If CType(burnVictims(i).p, Entity).IsDead Then Throw New Exception("done")
+                    If burnVictims(i).ped.IsDead Then Throw New Exception("done")
                 Catch e As Exception
                     burnVictims.RemoveAt(i)
                 End Try
@@ -350,10 +350,10 @@ done:
         ''' Keeps one tracker per victim. A second request for the same handle is ignored.
         ''' </summary>
         Private Sub addBurnVictim(victim As Ped, animDict As String, animName As String, Optional duration As Short = 5000)
-            For Each item As ᙄ In burnVictims
-                If THelper.Exists(item.p) AndAlso CType(item.p, Entity).Handle = CType(victim, Entity).Handle Then Exit Sub
+            For Each item As TBurnVictim In burnVictims
+                If THelper.Exists(item.ped) AndAlso item.ped.Handle = victim.Handle Then Exit Sub
             Next
-            Dim e As New ᙄ(victim, animDict, animName, duration)
+            Dim e As New TBurnVictim(victim, animDict, animName, duration)
             burnVictims.Add(e)
         End Sub
 

@@ -241,7 +241,7 @@ Partial Public Class GhostRider
                             ' flame.
                             If Me.target.Handle <> Game.Player.Character.Handle AndAlso Not isVehicle(Me.target) Then
                                 Me.target.IsVisible = False
-                                Dim f As New flame(Me.target)
+                                Dim remains As New flame(Me.target)
                             End If
                             ' The remains are flung away from the user at speed 15.
                             Me.target.Velocity = Vector3.Normalize(Me.target.Position - user.Position) * 15

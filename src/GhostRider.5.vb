@@ -21,7 +21,7 @@ Partial Public Class GhostRider
         Private grabHoldsChain As Boolean
         Private rammedEntity As Entity
         Private rammedHandles As List(Of Integer)
-        Private gun As d
+        Private gun As TWeaponProp
         Private lastShotFx As Date
         Public entityToLift As Entity
         Public liftEntFlightDir As Vector3
@@ -335,7 +335,7 @@ Partial Public Class GhostRider
             ' The gun state is rebuilt when the weapon model changes. The old muzzle fire is
             ' stopped, so only one runs.
             If (Me.gun Is Nothing) OrElse (Me.gun.hash <> Me.currentWeapon.Model.Hash) Then
-                Me.gun = New d(Me.user)
+                Me.gun = New TWeaponProp(Me.user)
 
                 If Me.muzzleFx <> -1 Then
                     THelper.ptfx_stop(Me.muzzleFx)

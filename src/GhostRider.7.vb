@@ -325,25 +325,25 @@ Partial Public Class GhostRider
 
         End Class
 
-        Partial Friend Class f
+        Partial Friend Class TFireball
             Public attackForce As Short
             Public maxAttackForce As Short
             Public released As Boolean
 
-            Private jz As GTA.Ped
-            Private ka As GTA.Entity
-            Private kb As Integer
-            Private kc As Integer
-            Private kd As Integer
-            Private ke As Vector3
-            Private kf As Date
+            Private user As GTA.Ped
+            Private target As GTA.Entity
+            Private fireFx As Integer
+            Private trailFx As Integer
+            Private ringFx As Integer
+            Private direction As Vector3
+            Private launchTime As Date
             Public objAux As GTA.Prop
-            Private kg As Boolean
+            Private firstPush As Boolean
 
         End Class
 
         'Finds the prop of the weapon that a ped is holding
-        Friend Class d
+        Friend Class TWeaponProp
 
             Public hash As Integer
             Public gunObj As GTA.Prop
@@ -386,8 +386,8 @@ Partial Public Class GhostRider
         End Class
 
         'Damages a ped when its animation stops playing or when the time runs out
-        Private Class ᙄ
-            Public p As GTA.Ped
+        Private Class TBurnVictim
+            Public ped As GTA.Ped
 
             Private startTime As DateTime
             Private animName As String = ""
@@ -398,7 +398,7 @@ Partial Public Class GhostRider
             ''' pMaxTime is a Short, so the longest timeout is 32767 ms.
             ''' </summary>
             Public Sub New(ByVal pPed As Ped, ByVal pAnimToCheck As String, pDict As String, Optional pMaxTime As Short = 5000)
-                Me.p = pPed
+                Me.ped = pPed
                 Me.animName = pAnimToCheck
                 Me.animDict = pDict
                 Me.startTime = Now
@@ -410,8 +410,8 @@ Partial Public Class GhostRider
                 ' Damage comes when maxTime has passed, or when the animation is no longer playing
                 ' after a 500 ms grace period. An empty animName leaves only the timeout. The 150
                 ' damage is applied on every tick the condition holds.
-                If ((Now.Subtract(Me.startTime).TotalMilliseconds) > (Me.maxTime)) OrElse ((Me.animName <> "") AndAlso Not THelper.anim_isPlayingPedAnim(Me.p, Me.animName, Me.animDict, 0.95) AndAlso ((Now.Subtract(Me.startTime).TotalMilliseconds) > (500))) Then
-                    THelper.damagePed(Me.p, 150, 1)
+                If ((Now.Subtract(Me.startTime).TotalMilliseconds) > (Me.maxTime)) OrElse ((Me.animName <> "") AndAlso Not THelper.anim_isPlayingPedAnim(Me.ped, Me.animName, Me.animDict, 0.95) AndAlso ((Now.Subtract(Me.startTime).TotalMilliseconds) > (500))) Then
+                    THelper.damagePed(Me.ped, 150, 1)
                 End If
             End Sub
 

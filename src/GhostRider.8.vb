@@ -7,7 +7,7 @@ Partial Public Class GhostRider
     Inherits Script
 
     Partial Private Class TGhostRider
-        Partial Friend Class f
+        Partial Friend Class TFireball
             ''' <summary>
             ''' If the prop cannot be created, everything after CreateProp is skipped and objAux
             ''' stays without a valid prop.
@@ -15,29 +15,29 @@ Partial Public Class GhostRider
             Public Sub New(pUser As Ped)
                 objAux = Nothing
                 released = False
-                ka = Nothing
-                kb = -1
-                kc = -1
-                kd = -1
+                target = Nothing
+                fireFx = -1
+                trailFx = -1
+                ringFx = -1
                 attackForce = 0
                 maxAttackForce = 500
 
-                kg = True
+                firstPush = True
 
-                jz = pUser
+                user = pUser
 
                 objAux = World.CreateProp(THOR_LightObj, getCreationPos(15, 15), False, False)
 
                 If Exists(objAux) Then
-                    Native.Function.Call(Hash.SET_ENTITY_NO_COLLISION_ENTITY, objAux, jz, False)
+                    Native.Function.Call(Hash.SET_ENTITY_NO_COLLISION_ENTITY, objAux, user, False)
 
-                    If Exists(jz.CurrentVehicle) Then
+                    If Exists(user.CurrentVehicle) Then
                         ' Rides half the vehicle's model length ahead of the user, and ignores
                         ' collision with the vehicle so it cannot hit it while attached.
-                        objAux.AttachTo(jz, 0, Vector3.RelativeFront * jz.CurrentVehicle.Model.GetDimensions().Y * 0.5F, Vector3.Zero)
-                        Native.Function.Call(Hash.SET_ENTITY_NO_COLLISION_ENTITY, objAux, jz.CurrentVehicle, False)
+                        objAux.AttachTo(user, 0, Vector3.RelativeFront * user.CurrentVehicle.Model.GetDimensions().Y * 0.5F, Vector3.Zero)
+                        Native.Function.Call(Hash.SET_ENTITY_NO_COLLISION_ENTITY, objAux, user.CurrentVehicle, False)
                     Else
-                        objAux.AttachTo(jz, jz.GetBoneIndex(Bone.SKEL_R_Hand), New Vector3(0.08F, 0.02F, -0.02F), Vector3.Zero)
+                        objAux.AttachTo(user, user.GetBoneIndex(Bone.SKEL_R_Hand), New Vector3(0.08F, 0.02F, -0.02F), Vector3.Zero)
                     End If
 
                     objAux.IsVisible = False
@@ -47,15 +47,15 @@ Partial Public Class GhostRider
                 End If
             End Sub
             Public Sub startAttack()
-                ' Only kc is checked, so all three effects start together on the first call and
+                ' Only trailFx is checked, so all three effects start together on the first call and
                 ' are reused while charging.
-                If kc = -1 Then
-                    kb = ptfx_startOnEntity(objAux, "scr_ojdg4_train_fire", "scr_oddjobtraffickingair", Vector3.Zero, Vector3.Zero, 0.075)
-                    kc = ptfx_startOnEntity(objAux, "ent_ray_paleto_gas_debris_trails", "des_gas_station", Vector3.Zero, Vector3.Zero, 0.35)
-                    kd = ptfx_startOnEntity(objAux, "ent_amb_fire_ring", "core", Vector3.Zero, Vector3.Zero, 0.001)
+                If trailFx = -1 Then
+                    fireFx = ptfx_startOnEntity(objAux, "scr_ojdg4_train_fire", "scr_oddjobtraffickingair", Vector3.Zero, Vector3.Zero, 0.075)
+                    trailFx = ptfx_startOnEntity(objAux, "ent_ray_paleto_gas_debris_trails", "des_gas_station", Vector3.Zero, Vector3.Zero, 0.35)
+                    ringFx = ptfx_startOnEntity(objAux, "ent_amb_fire_ring", "core", Vector3.Zero, Vector3.Zero, 0.001)
 
-                    ptfx_setAlpha(kb, 10.15)
-                    ptfx_setAlpha(kc, 0.15)
+                    ptfx_setAlpha(fireFx, 10.15)
+                    ptfx_setAlpha(trailFx, 0.15)
                 End If
 
                 ' Charges in steps of 2 from 0, so attackForce lands exactly on maxAttackForce
@@ -65,7 +65,7 @@ Partial Public Class GhostRider
 
                     ' The scale is 0.15 at zero charge, 0.5 at half charge (250) and 0.85 at full
                     ' charge.
-                    ptfx_setScale(kc, 0.15 + 0.35 * (attackForce / (maxAttackForce * 0.5)))
+                    ptfx_setScale(trailFx, 0.15 + 0.35 * (attackForce / (maxAttackForce * 0.5)))
                 End If
             End Sub
             Public Sub shoot(pTargetCoord As Vector3)
@@ -73,27 +73,27 @@ Partial Public Class GhostRider
                     objAux.Detach()
                     ' The launch direction is fixed here. In tick it is only recomputed while a
                     ' target entity is being tracked.
-                    ke = (pTargetCoord - objAux.Position).Normalized
+                    direction = (pTargetCoord - objAux.Position).Normalized
 
                     ' The off/on pair is also used in tick after an ignored hit, so hit checks
                     ' start from this moment.
                     setEntRecordsCollision(objAux, False)
                     setEntRecordsCollision(objAux, True)
-                    ' kf is the reference for both the 10 ms arming delay and the 1000 ms lifetime
+                    ' launchTime is the reference for both the 10 ms arming delay and the 1000 ms lifetime
                     ' in tick.
-                    kf = Now
+                    launchTime = Now
                 Else
                     ' With no prop there is nothing to launch. released stays False because the
                     ' lines below do not run.
                     Throw New Exception("ne")
                 End If
 
-                ptfx_setAlpha(kc, 2)
+                ptfx_setAlpha(trailFx, 2)
                 released = True
             End Sub
             Public Sub shoot(pTarget As Entity)
-                ' ka makes tick steer toward the entity's current position on every tick.
-                ka = pTarget
+                ' target makes tick steer toward the entity's current position on every tick.
+                target = pTarget
                 shoot(pTarget.Position)
             End Sub
             ''' <summary>
@@ -101,42 +101,41 @@ Partial Public Class GhostRider
             ''' calls remove() first.
             ''' </summary>
             Public Sub tick()
-                Dim df As Color = Color.FromArgb(255, 255, 150, 0)
                 If released Then
                     objAux.IsVisible = False
 
-                    If Exists(ka) Then
-                        ke = (ka.Position - objAux.Position).Normalized
+                    If Exists(target) Then
+                        direction = (target.Position - objAux.Position).Normalized
 
                         ' Once the fireball is farther from the user than the target is, it has
                         ' passed the target. Tracking stops and it keeps its last direction.
-                        If objAux.Position.DistanceTo(jz.Position) > ka.Position.DistanceTo(jz.Position) Then
-                            ka = Nothing
+                        If objAux.Position.DistanceTo(user.Position) > target.Position.DistanceTo(user.Position) Then
+                            target = Nothing
                         End If
                     End If
 
 
                     ' The user's own speed is added to the push so the fireball outruns a moving
                     ' rider. In a vehicle, the vehicle's speed is used instead.
-                    Dim vel = jz.Velocity, upSpeed As Double = vel.Length
+                    Dim vel = user.Velocity, upSpeed As Double = vel.Length
 
-                    If Exists(jz.CurrentVehicle) Then
-                        upSpeed = jz.CurrentVehicle.Speed
+                    If Exists(user.CurrentVehicle) Then
+                        upSpeed = user.CurrentVehicle.Speed
 
                         Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, objAux, 500.0)
 
-                        ' kg lets the launch velocity be set only once. After that, force is added
+                        ' firstPush lets the launch velocity be set only once. After that, force is added
                         ' every tick.
-                        If kg Then
-                            kg = False
+                        If firstPush Then
+                            firstPush = False
 
-                            objAux.Velocity = ke * CSng(20 + upSpeed)
+                            objAux.Velocity = direction * CSng(20 + upSpeed)
                         End If
                     End If
 
-                    objAux.ApplyForce(ke * CSng(20 + upSpeed))
+                    objAux.ApplyForce(direction * CSng(20 + upSpeed))
 
-                    If objAux.Position.DistanceTo(jz.Position) > 200 Then
+                    If objAux.Position.DistanceTo(user.Position) > 200 Then
                         Throw New Exception("away")
                     End If
 
@@ -145,10 +144,10 @@ Partial Public Class GhostRider
                         ' A hit is ignored during the first 10 ms (minExplodeDist is milliseconds)
                         ' or while touching the user's vehicle. The record is reset and the 10 ms
                         ' window restarts.
-                        If Not (Now.Subtract(kf).TotalMilliseconds >= minExplodeDist AndAlso (Not Exists(jz.CurrentVehicle) OrElse Not objAux.IsTouching(jz.CurrentVehicle))) Then
+                        If Not (Now.Subtract(launchTime).TotalMilliseconds >= minExplodeDist AndAlso (Not Exists(user.CurrentVehicle) OrElse Not objAux.IsTouching(user.CurrentVehicle))) Then
                             setEntRecordsCollision(objAux, False)
                             setEntRecordsCollision(objAux, True)
-                            kf = Now
+                            launchTime = Now
                         Else
                             Dim lastPos As Vector3 = objAux.Position
 
@@ -158,7 +157,7 @@ Partial Public Class GhostRider
 
                             Const upScale As Short = 3
 
-                            Dim gp As Vector3 = getGroundPos(lastPos + Vector3.WorldUp * upScale / 2)
+                            Dim groundPos As Vector3 = getGroundPos(lastPos + Vector3.WorldUp * upScale / 2)
                             ' val is the charge fraction, capped at 1. For example, attackForce
                             ' 250 gives val 0.5, explosion scalars 3.0 and 0.6, and a blast radius
                             ' of 10.5.
@@ -172,7 +171,7 @@ Partial Public Class GhostRider
 
                             For Each o In World.GetNearbyEntities(lastPos, CSng(dist))
 
-                                If Exists(o) AndAlso o.Handle <> jz.Handle Then
+                                If Exists(o) AndAlso o.Handle <> user.Handle Then
                                     ' The push aims at a point 1 m above each entity so things are
                                     ' lifted. It falls off linearly to zero at the edge of the
                                     ' blast radius.
@@ -180,19 +179,19 @@ Partial Public Class GhostRider
 
                                     ' Each entity caught in the blast gets its own fire on the
                                     ' ground below it.
-                                    Dim [cObj] = New TEffect(getGroundPos(o.Position + Vector3.WorldUp * upScale / 2))
+                                    Dim fire = New TEffect(getGroundPos(o.Position + Vector3.WorldUp * upScale / 2))
 
-                                    effects.Add([cObj])
+                                    effects.Add(fire)
                                 End If
 
                             Next
 
                             ' The loop runs CShort(11*val)+1 times. val 0.5 gives CShort(5.5) = 6
-                            ' (rounded to even), so 7 fires scattered up to 5 units around gp.
+                            ' (rounded to even), so 7 fires scattered up to 5 units around groundPos.
                             For i As Short = 0 To CShort(11 * val)
-                                Dim [cObj] = New TEffect(gp.Around(rnd.[Next](0, CInt(11 * val))))
+                                Dim fire = New TEffect(groundPos.Around(rnd.[Next](0, CInt(11 * val))))
 
-                                effects.Add([cObj])
+                                effects.Add(fire)
                             Next
 
                             released = False
@@ -203,16 +202,16 @@ Partial Public Class GhostRider
 
                     ' Without a hit, the projectile ends 1 s after launch or after the last
                     ' ignored hit.
-                    If Now.Subtract(kf).TotalMilliseconds > 1000 Then
+                    If Now.Subtract(launchTime).TotalMilliseconds > 1000 Then
                         Throw New Exception("done2")
                     End If
                 Else
                     If Exists(objAux) Then
                         ' Before release, the prop is put back on the right hand if it came loose.
-                        If Not objAux.IsAttachedTo(jz) Then
+                        If Not objAux.IsAttachedTo(user) Then
                             objAux.Detach()
 
-                            objAux.AttachTo(jz, jz.GetBoneIndex(Bone.SKEL_R_Hand), New Vector3(0.09F, -0.05F, -0.04F), Vector3.Zero)
+                            objAux.AttachTo(user, user.GetBoneIndex(Bone.SKEL_R_Hand), New Vector3(0.09F, -0.05F, -0.04F), Vector3.Zero)
                         End If
 
                         objAux.IsVisible = False
@@ -220,14 +219,14 @@ Partial Public Class GhostRider
                 End If
             End Sub
             Public Sub remove()
-                If kb <> -1 Then
-                    ptfx_stop(kb)
+                If fireFx <> -1 Then
+                    ptfx_stop(fireFx)
                 End If
-                If kc <> -1 Then
-                    ptfx_stop(kc)
+                If trailFx <> -1 Then
+                    ptfx_stop(trailFx)
                 End If
-                If kd <> -1 Then
-                    ptfx_stop(kd)
+                If ringFx <> -1 Then
+                    ptfx_stop(ringFx)
                 End If
 
                 If Exists(objAux) Then

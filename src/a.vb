@@ -42,10 +42,10 @@ Partial Public Class GhostRider
         Private movingFast As Boolean
 
         Public attackMode As TAttackMode
-        Private heldFireball As f
+        Private heldFireball As TFireball
         Public penanceStareList As List(Of TPenanceStare)
         Private muzzleFx As Integer
-        Private fireballs As List(Of f)
+        Private fireballs As List(Of TFireball)
 
         Public Sub New(pUser As Ped)
             user = pUser
@@ -54,11 +54,11 @@ Partial Public Class GhostRider
             chainPieces = New List(Of TChainPiece)
             auraFx = New List(Of Integer)
             penanceStareList = New List(Of TPenanceStare)
-            fireballs = New List(Of f)
+            fireballs = New List(Of TFireball)
             flameRingFx = New List(Of Integer)
             flameFx = New List(Of Integer)
             nearbyEntities = New List(Of Entity)
-            burnVictims = New List(Of ᙄ)
+            burnVictims = New List(Of TBurnVictim)
             chainAttackFx = New List(Of Integer)
             rammedHandles = New List(Of Integer)
             ' -1 marks an effect handle with nothing running.
