@@ -5,25 +5,25 @@ Partial Public Class GhostRider
         Public veh As GTA.Vehicle
 
         Public tmpJetSki As GTA.Vehicle
-        Private kv As Double
+        Private lean As Double
 
-        Private BHAAA As Date
+        Private frontDryTime As Date
         Public timerAccelerating As Date
         Public timerTurningLeft As Date
         Public timerTurningRight As Date
         Public timerBraking As Date
-        Private le As GTA.Math.Vector3
+        Private wallNormal As GTA.Math.Vector3
         Public timerCheckingWall As Date
         Public timerInWall As Date
         Public timerPushAgainstWall As Date
-        Private lf As Date
-        Private lg As Date
+        Private wallBumpTime As Date
+        Private turboTime As Date
 
-        Private Sub lo()
-            If kz Then Exit Sub
+        Private Sub waterTick()
+            If isBoat Then Exit Sub
             Dim driver As GTA.Ped = veh.GetPedOnSeat(GTA.VehicleSeat.Driver)
             If Not THelper.Exists(driver) Then
-                C2AA1()
+                removeCarrier()
                 Exit Sub
             End If
             Dim pos As GTA.Math.Vector3 = veh.Position
@@ -43,14 +43,14 @@ Partial Public Class GhostRider
                 ' surface was found above a point one unit below the vehicle. For example, a surface
                 ' at Z 9.5 and a vehicle at Z 10 gives -0.5, which passes.
                 If inWater OrElse (pos.Z - veh.Position.Z > -1 AndAlso pos.Z > -600) Then
-                    la = Now
+                    lastWaterTime = Now
                 End If
             End If
 
-            ' la is refreshed only when water is found, so this 200 ms window keeps the side
+            ' lastWaterTime is refreshed only when water is found, so this 200 ms window keeps the side
             ' probes running briefly after the water is lost. The 100 ms window below controls the
             ' carrier itself, so the probes outlive it by about 100 ms.
-            If (Now.Subtract(la)).TotalMilliseconds < 200 Then
+            If (Now.Subtract(lastWaterTime)).TotalMilliseconds < 200 Then
                 If Not veh.EngineRunning Then veh.EngineRunning = True
 
                 Dim r As GTA.RaycastResult
@@ -77,21 +77,21 @@ Partial Public Class GhostRider
                 End If
 
                 If hitFront OrElse hitBack OrElse hitLeft OrElse hitRight Then
-                    ' ld mirrors the carrier's collision state, so setCollision is called only
+                    ' sideCollision mirrors the carrier's collision state, so setCollision is called only
                     ' when that state changes.
-                    If Not ld Then
-                        ld = True
+                    If Not sideCollision Then
+                        sideCollision = True
                         THelper.setCollision(tmpJetSki, True, True)
                     End If
                 Else
-                    If ld Then
-                        ld = False
+                    If sideCollision Then
+                        sideCollision = False
                         THelper.setCollision(tmpJetSki, False, True)
                     End If
                 End If
             End If
 
-            If (Now.Subtract(la)).TotalMilliseconds < 100 Then
+            If (Now.Subtract(lastWaterTime)).TotalMilliseconds < 100 Then
                 If Not THelper.Exists(tmpJetSki) Then
                     ' A new carrier is only created on this tick. It is attached on a later tick,
                     ' and only while water is still being found.
@@ -108,16 +108,16 @@ Partial Public Class GhostRider
                         ' This gives one frame between attaching and detaching the carrier.
                         GTA.Script.Wait(0)
                         tmpJetSki.Detach()
-                        ' kv goes into the second rotation component, so changing kv tilts the
+                        ' lean goes into the second rotation component, so changing lean tilts the
                         ' vehicle on the carrier.
-                        veh.AttachTo(tmpJetSki, 0, New GTA.Math.Vector3(0, 0, 0.15F), New GTA.Math.Vector3(4, CSng(kv), 0))
+                        veh.AttachTo(tmpJetSki, 0, New GTA.Math.Vector3(0, 0, 0.15F), New GTA.Math.Vector3(4, CSng(lean), 0))
                         THelper.setCollision(veh, True, True)
 
                         If veh.Model.IsBicycle OrElse veh.Model.IsBike OrElse veh.Model.IsQuadbike Then
-                            ' kx caps how far kv can go in either direction.
-                            kx = 40
+                            ' maxLean caps how far lean can go in either direction.
+                            maxLean = 40
                         Else
-                            kx = 10
+                            maxLean = 10
                         End If
                         tmpJetSki.PrimaryColor = 120
                         tmpJetSki.SecondaryColor = 120
@@ -128,48 +128,48 @@ Partial Public Class GhostRider
 
                         ' Collision was just set up, so this stops the check below from setting it
                         ' again on this tick.
-                        lc = True
+                        frontCollision = True
                     End If
 
                     Dim frontPos As GTA.Math.Vector3 = veh.GetOffsetInWorldCoords(GTA.Math.Vector3.RelativeFront * 1.5F)
                     Dim frontInWater As Boolean = GTA.Native.Function.Call(Of Boolean)(CType(&HFFA5D878809819DBUL, GTA.Native.Hash), New GTA.Native.InputArgument() {
                                                                            frontPos.X, frontPos.Y, frontPos.Z + 1,
                                                                            frontPos.X, frontPos.Y, frontPos.Z - 5, probeResult})
-                    ' BHAAA is refreshed whenever the front probe finds no water. Carrier
+                    ' frontDryTime is refreshed whenever the front probe finds no water. Carrier
                     ' collision stays on while that holds and for one second after the front is
                     ' back over water.
-                    If Not frontInWater Then BHAAA = Now
-                    If (Now.Subtract(BHAAA)).TotalMilliseconds < 1000 Then
+                    If Not frontInWater Then frontDryTime = Now
+                    If (Now.Subtract(frontDryTime)).TotalMilliseconds < 1000 Then
                         'jetski front bumper is still in water, add collision to the jetski
-                        If Not lc Then
-                            lc = True
+                        If Not frontCollision Then
+                            frontCollision = True
                             THelper.setCollision(tmpJetSki, True, True)
                         End If
-                    ElseIf lc Then
-                        lc = False
+                    ElseIf frontCollision Then
+                        frontCollision = False
                         THelper.setCollision(tmpJetSki, False, True)
-                        ld = False 'need to turn right back to False here, or the collision won't be re-activated imediatly
+                        sideCollision = False 'need to turn right back to False here, or the collision won't be re-activated imediatly
                     End If
                     tmpJetSki.IsVisible = False
                     veh.IsVisible = True
 
-                    ' Once no turn has been made for 100 ms, kv shrinks by 10% each tick and snaps
+                    ' Once no turn has been made for 100 ms, lean shrinks by 10% each tick and snaps
                     ' to zero below 0.1. For example, 10 becomes 9, then 8.1. The vehicle is
-                    ' re-attached with the new tilt every tick until kv reaches zero.
-                    If kv <> 0 Then
-                        If (Now.Subtract(kw)).TotalMilliseconds > 100 Then
-                            kv *= 0.9
-                            If Math.Abs(kv) < 0.1 Then kv = 0
+                    ' re-attached with the new tilt every tick until lean reaches zero.
+                    If lean <> 0 Then
+                        If (Now.Subtract(lastTurnTime)).TotalMilliseconds > 100 Then
+                            lean *= 0.9
+                            If Math.Abs(lean) < 0.1 Then lean = 0
                         End If
-                        veh.AttachTo(tmpJetSki, 0, New GTA.Math.Vector3(0, 0, 0.2F), New GTA.Math.Vector3(4, CSng(kv), 0))
+                        veh.AttachTo(tmpJetSki, 0, New GTA.Math.Vector3(0, 0, 0.2F), New GTA.Math.Vector3(4, CSng(lean), 0))
                     End If
 
-                    ' lb only decays while above 0.1, so after the first turn it settles near 0.1
+                    ' turnForce only decays while above 0.1, so after the first turn it settles near 0.1
                     ' rather than zero.
-                    If lb > 0.1 Then
-                        If (Now.Subtract(kw)).TotalMilliseconds > 100 OrElse Not tmpJetSki.IsInWater Then
+                    If turnForce > 0.1 Then
+                        If (Now.Subtract(lastTurnTime)).TotalMilliseconds > 100 OrElse Not tmpJetSki.IsInWater Then
                             'when decelerating, the de-acceleration factor is only applied when the boat isn't accelerating at the same time
-                            lb *= 0.97
+                            turnForce *= 0.97
                         End If
                     End If
 
@@ -182,25 +182,25 @@ Partial Public Class GhostRider
                     End If
 
                     If (Now.Subtract(timerTurningLeft)).TotalMilliseconds < 50 Then
-                        ' lb scales the turning force. Starting from 0, it needs 40 turning ticks
+                        ' turnForce scales the turning force. Starting from 0, it needs 40 turning ticks
                         ' at 0.025 each to reach the cap of 1.
-                        tmpJetSki.ApplyForce(THelper.RotationToDirection(tmpJetSki.Rotation) * 0.01F, GTA.Math.Vector3.WorldEast * 20.0F * CSng(turnFactor) * CSng(lb))
-                        lb += 0.025
-                        If lb > 1 Then lb = 1
+                        tmpJetSki.ApplyForce(THelper.RotationToDirection(tmpJetSki.Rotation) * 0.01F, GTA.Math.Vector3.WorldEast * 20.0F * CSng(turnFactor) * CSng(turnForce))
+                        turnForce += 0.025
+                        If turnForce > 1 Then turnForce = 1
                         ' When the lean points the other way, it first drops by an extra 1, so
-                        ' reversing is twice as fast. For example, kv 5 becomes 3. The second step
-                        ' stops at -kx.
-                        If kv > 0 Then kv -= 1
-                        If kv > -1 * kx Then kv -= 1
-                        kw = Now
+                        ' reversing is twice as fast. For example, lean 5 becomes 3. The second step
+                        ' stops at -maxLean.
+                        If lean > 0 Then lean -= 1
+                        If lean > -1 * maxLean Then lean -= 1
+                        lastTurnTime = Now
                         applyTask = True
                     ElseIf (Now.Subtract(timerTurningRight)).TotalMilliseconds < 50 Then
-                        tmpJetSki.ApplyForce(THelper.RotationToDirection(tmpJetSki.Rotation) * 0.01F, GTA.Math.Vector3.WorldEast * -20.0F * CSng(turnFactor) * CSng(lb))
-                        lb += 0.025
-                        If lb > 1 Then lb = 1
-                        If kv < 0 Then kv += 1
-                        If kv < kx Then kv += 1
-                        kw = Now
+                        tmpJetSki.ApplyForce(THelper.RotationToDirection(tmpJetSki.Rotation) * 0.01F, GTA.Math.Vector3.WorldEast * -20.0F * CSng(turnFactor) * CSng(turnForce))
+                        turnForce += 0.025
+                        If turnForce > 1 Then turnForce = 1
+                        If lean < 0 Then lean += 1
+                        If lean < maxLean Then lean += 1
+                        lastTurnTime = Now
                         applyTask = True
                     End If
 
@@ -219,8 +219,8 @@ Partial Public Class GhostRider
 
                     If applyTask Then
                         ' The driver task lasts 100 ms and is reissued at most once every 100 ms.
-                        If (Now.Subtract(ky)).TotalMilliseconds > 100 Then
-                            ky = Now
+                        If (Now.Subtract(lastDriverTask)).TotalMilliseconds > 100 Then
+                            lastDriverTask = Now
                             driver.AlwaysKeepTask = True
                             THelper.taskVehTempAction(driver, veh, tempAction, 100)
                         End If
@@ -229,16 +229,16 @@ Partial Public Class GhostRider
             Else
                 ' Reached when there is no driver, or when water was last seen more than 100 ms
                 ' ago.
-                C2AA1()
+                removeCarrier()
             End If
         End Sub
-        Private Sub lp()
+        Private Sub wallTick()
             ' The vehicle stays in wall mode for one second after timerInWall was last refreshed.
-            CHAA1 = (Now.Subtract(timerInWall)).TotalMilliseconds < 1000
+            inWallMode = (Now.Subtract(timerInWall)).TotalMilliseconds < 1000
             Dim driver As GTA.Ped = veh.GetPedOnSeat(GTA.VehicleSeat.Driver)
             If Not THelper.Exists(driver) Then Exit Sub
 
-            If Not CHAA1 Then
+            If Not inWallMode Then
                 ' Checks for something 0.5 to 1.5 units above the driver. The native gets 0 on a
                 ' hit and 1 otherwise. In wall mode it always gets 1.
                 Dim r As GTA.RaycastResult = GTA.World.Raycast(driver.GetOffsetInWorldCoords(GTA.Math.Vector3.RelativeTop * 0.5F), driver.GetOffsetInWorldCoords(GTA.Math.Vector3.RelativeTop * 1.5F), GTA.IntersectOptions.Everything, driver)
@@ -249,14 +249,14 @@ Partial Public Class GhostRider
                 End If
             End If
 
-            If CHAA1 Then
+            If inWallMode Then
                 GTA.Native.Function.Call(CType(&H7A6535691B477C48UL, GTA.Native.Hash), New GTA.Native.InputArgument() {driver, 1})
                 'detect first if there's a wall in front
                 Dim r, r2 As GTA.RaycastResult
                 r = GTA.World.Raycast(veh.Position, veh.GetOffsetInWorldCoords(GTA.Math.Vector3.RelativeBottom * 2.0F), GTA.IntersectOptions.Everything, veh)
                 If r.DitHitAnything Then
                     'we hit a wall but could be the floor or the stairs, so get the "outer" normal (0.5 and 1.5)
-                    le = r.SurfaceNormal * -1.0F
+                    wallNormal = r.SurfaceNormal * -1.0F
                 End If
                 Dim hitBelow As Boolean = False
                 r2 = GTA.World.Raycast(veh.GetOffsetInWorldCoords(GTA.Math.Vector3.RelativeTop * 0.5F), veh.GetOffsetInWorldCoords(GTA.Math.Vector3.RelativeBottom * 1.5F), GTA.IntersectOptions.Everything, veh)
@@ -298,10 +298,10 @@ Partial Public Class GhostRider
                     End If
                 End If
             Else
-                ' Steep pitch on all wheels enters wall mode directly and clears le.
+                ' Steep pitch on all wheels enters wall mode directly and clears wallNormal.
                 If Math.Abs(veh.Rotation.X) > 70 AndAlso veh.IsOnAllWheels Then
                     timerInWall = Now
-                    le = GTA.Math.Vector3.Zero
+                    wallNormal = GTA.Math.Vector3.Zero
                     timerPushAgainstWall = Now
                 ElseIf (Now.Subtract(timerCheckingWall)).TotalMilliseconds < 500 Then
                     ' If neither bone exists, the index stays -1.
@@ -319,7 +319,7 @@ Partial Public Class GhostRider
                         If r.DitHitAnything Then
                             timerInWall = Now
                             'the objective is to find the "outside" normal, but hits will return the inside one
-                            le = r.SurfaceNormal * -1.0F
+                            wallNormal = r.SurfaceNormal * -1.0F
                             timerPushAgainstWall = Now
                         End If
                     Else
@@ -329,14 +329,14 @@ Partial Public Class GhostRider
                         ' level with the ground.
                         r = GTA.World.Raycast(THelper.getEntityBoneCoord(veh, "wheel_lr"), veh.Position + dir, GTA.IntersectOptions.Everything, veh)
                         If r.DitHitAnything Then
-                            lf = Now
+                            wallBumpTime = Now
                         End If
                     End If
                 End If
             End If
 
             ' For 500 ms after that hit, a slow vehicle below speed 4 is pushed forward and up.
-            If (Now.Subtract(lf)).TotalMilliseconds < 500 Then
+            If (Now.Subtract(wallBumpTime)).TotalMilliseconds < 500 Then
                 If veh.Velocity.Length() < 4 Then
                     Dim flatDir As GTA.Math.Vector3 = THelper.RotationToDirection(veh.Rotation)
                     flatDir.Z = 0
@@ -346,7 +346,7 @@ Partial Public Class GhostRider
         End Sub
 
 
-        Private Sub lq(ByVal boneName As String)
+        Private Sub drawBoneLight(ByVal boneName As String)
             If THelper.getEntityBoneIndexByName(veh, boneName) > -1 Then
                 Dim v As GTA.Math.Vector3 = THelper.getEntityBoneCoord(veh, boneName)
                 ' Drawn only if the bone exists. The first light's range varies between 5 and 7
@@ -372,11 +372,11 @@ Partial Public Class GhostRider
 
             ' Effect handles use -1 as "none". Stopped handles are reset to -1 so a second call
             ' skips them.
-            If kq.Count > 0 Then
-                For Each int_fx_handle As Integer In kq
+            If wheelFx.Count > 0 Then
+                For Each int_fx_handle As Integer In wheelFx
                     If int_fx_handle <> -1 Then THelper.ptfx_stop(int_fx_handle)
                 Next
-                kq.Clear()
+                wheelFx.Clear()
             End If
             If kr <> -1 Then
                 THelper.ptfx_stop(kr)
@@ -396,34 +396,34 @@ Partial Public Class GhostRider
                 If Not b Then
                     Dim bd As GTA.Math.Vector3 = THelper.getEntityBoneCoord(veh, "wheel_lr")
                     Dim bc As GTA.Native.OutputArgument = New GTA.Native.OutputArgument
-                    ' When not on all wheels, lg is still refreshed if there is water from 1 above
+                    ' When not on all wheels, turboTime is still refreshed if there is water from 1 above
                     ' to 0.5 below the rear-left wheel. Failing that, map geometry within 0.4
                     ' below the wheel also counts.
                     b = GTA.Native.Function.Call(Of Boolean)(CType(&HFFA5D878809819DBUL, GTA.Native.Hash), New GTA.Native.InputArgument() {bd.X, bd.Y, bd.Z + 1, bd.X, bd.Y, bd.Z - 0.5, bc})
                 End If
                 If b Then
-                    lg = Now
+                    turboTime = Now
                 Else
                     Dim bd As GTA.Math.Vector3 = THelper.getEntityBoneCoord(veh, "wheel_lr")
                     Dim r As GTA.RaycastResult = GTA.World.Raycast(bd, bd + GTA.Math.Vector3.WorldDown * 0.4F, GTA.IntersectOptions.Map)
                     If r.DitHitAnything Then
-                        lg = Now
+                        turboTime = Now
                     End If
                 End If
             End If
         End Sub
         Public Sub stopTurbo()
             ' Effect handles are cleared so a repeated call stops nothing twice.
-            li = False
-            If lj.Count > 0 Then
-                For Each int_fx_handle As Integer In lj
+            turboOn = False
+            If turboFx.Count > 0 Then
+                For Each int_fx_handle As Integer In turboFx
                     If int_fx_handle <> -1 Then THelper.ptfx_stop(int_fx_handle)
                 Next
-                lj.Clear()
+                turboFx.Clear()
             End If
-            If ll <> -1 Then
-                THelper.ptfx_stop(ll)
-                ll = -1
+            If turboFlameFx <> -1 Then
+                THelper.ptfx_stop(turboFlameFx)
+                turboFlameFx = -1
             End If
         End Sub
 

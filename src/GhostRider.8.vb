@@ -430,32 +430,32 @@ Partial Public Class GhostRider
     End Class
 
     Partial Private Class TVehicleBackup
-        Private kq As New List(Of Integer)
+        Private wheelFx As New List(Of Integer)
         Private kr As Integer = -1
         Private ks As Integer = -1
 
-        Private kt As Vector3 = Vector3.Zero
+        Private lastFireDropPos As Vector3 = Vector3.Zero
 
         Public bOk As Boolean = False
-        Private BGAAA As Boolean = False 'bike, quad?
-        Private CGAA1 As Boolean = False
-        Private ku As Boolean = False
+        Private isBike As Boolean = False 'bike, quad?
+        Private isDaemon As Boolean = False
+        Private airborne As Boolean = False
 
-        Private kw As DateTime, kx As Short = 40
+        Private lastTurnTime As DateTime, maxLean As Short = 40
 
-        Private ky As DateTime, kz As Boolean = False
-        Private la As DateTime = Now.Subtract(New TimeSpan(0, 0, 2))
-        Private lb As Double = 0.1
+        Private lastDriverTask As DateTime, isBoat As Boolean = False
+        Private lastWaterTime As DateTime = Now.Subtract(New TimeSpan(0, 0, 2))
+        Private turnForce As Double = 0.1
 
-        Private lc As Boolean = False
-        Private ld As Boolean = False
+        Private frontCollision As Boolean = False
+        Private sideCollision As Boolean = False
 
-        Private CHAA1 As Boolean = False
-        Private lh As Boolean = True
-        Private li As Boolean = False
-        Private lj As New List(Of Integer)
-        Private lk As DateTime
-        Private ll As Integer = -1
+        Private inWallMode As Boolean = False
+        Private turboStarting As Boolean = True
+        Private turboOn As Boolean = False
+        Private turboFx As New List(Of Integer)
+        Private turboOffTime As DateTime
+        Private turboFlameFx As Integer = -1
         ''' <summary>
         ''' bOk is True only when the vehicle existed at construction.
         ''' </summary>
@@ -469,12 +469,12 @@ Partial Public Class GhostRider
 
                 ' Each wheel bone that exists gets three effects. Missing wheel bones, as on
                 ' bikes, are skipped.
-                If kq.Count = 0 Then
-                    lm("wheel_lr")
-                    lm("wheel_rr")
+                If wheelFx.Count = 0 Then
+                    startWheelFx("wheel_lr")
+                    startWheelFx("wheel_rr")
 
-                    lm("wheel_lf")
-                    lm("wheel_rf")
+                    startWheelFx("wheel_lf")
+                    startWheelFx("wheel_rf")
                 End If
 
                 veh.CanTiresBurst = False
@@ -490,27 +490,27 @@ Partial Public Class GhostRider
                 veh.FixTire(45)
                 veh.FixTire(47)
 
-                BGAAA = veh.Model.IsBicycle OrElse veh.Model.IsBike OrElse veh.Model.IsQuadbike
+                isBike = veh.Model.IsBicycle OrElse veh.Model.IsBike OrElse veh.Model.IsQuadbike
 
-                CGAA1 = veh.Model.Hash = getHashKey("daemon")
+                isDaemon = veh.Model.Hash = getHashKey("daemon")
 
-                kz = veh.Model.IsBoat
+                isBoat = veh.Model.IsBoat
 
                 bOk = True
             End If
         End Sub
-        Private Sub lm(boneName As String)
+        Private Sub startWheelFx(boneName As String)
             If getEntityBoneIndexByName(veh, boneName) > -1 Then
                 Dim wheelLBone As Vector3 = getEntityBoneCoord(veh, boneName)
                 Dim fxid As Integer
                 fxid = ptfx_startOnEntityBone(veh, "ent_ray_heli_aprtmnt_s_fire", "core", getEntityBoneIndexByName(veh, boneName), Vector3.RelativeLeft * 0.045F, New Vector3(0, 0, 0), 0.3)
-                kq.Add(fxid)
+                wheelFx.Add(fxid)
 
-                kq.Add(ptfx_startOnEntityBone(veh, "scr_ojdg4_train_fire", "scr_oddjobtraffickingair", getEntityBoneIndexByName(veh, boneName), Vector3.RelativeLeft * 0.045F, New Vector3(0, 0, 0), 0.25))
-                ptfx_setAlpha(kq(kq.Count - 1), 7)
+                wheelFx.Add(ptfx_startOnEntityBone(veh, "scr_ojdg4_train_fire", "scr_oddjobtraffickingair", getEntityBoneIndexByName(veh, boneName), Vector3.RelativeLeft * 0.045F, New Vector3(0, 0, 0), 0.25))
+                ptfx_setAlpha(wheelFx(wheelFx.Count - 1), 7)
 
-                kq.Add(ptfx_startOnEntityBone(veh, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", getEntityBoneIndexByName(veh, boneName), Vector3.RelativeLeft * 0.045F, New Vector3(0, 0, 0), 0.0005))
-                ptfx_setAlpha(kq(kq.Count - 1), 10)
+                wheelFx.Add(ptfx_startOnEntityBone(veh, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", getEntityBoneIndexByName(veh, boneName), Vector3.RelativeLeft * 0.045F, New Vector3(0, 0, 0), 0.0005))
+                ptfx_setAlpha(wheelFx(wheelFx.Count - 1), 10)
             End If
         End Sub
         Public Sub tick()
@@ -519,8 +519,8 @@ Partial Public Class GhostRider
 
                 ' A fire is dropped under each rear wheel each time the point 2 m behind the
                 ' vehicle moves more than 0.5 m from the last drop point.
-                If currLBackOffset.DistanceTo(kt) > 0.5 Then
-                    kt = veh.GetOffsetInWorldCoords(Vector3.RelativeBack * 2)
+                If currLBackOffset.DistanceTo(lastFireDropPos) > 0.5 Then
+                    lastFireDropPos = veh.GetOffsetInWorldCoords(Vector3.RelativeBack * 2)
 
                     If getEntityBoneIndexByName(veh, "wheel_lr") > -1 Then
                         Dim posLB As Vector3 = getEntityBoneCoord(veh, "wheel_lr") + Vector3.WorldDown * (0.25F)
@@ -540,7 +540,7 @@ Partial Public Class GhostRider
                 End If
             End If
 
-            If CGAA1 Then
+            If isDaemon Then
                 '' it is jonny!
 
                 If veh.GetBoneIndex("headlight_l") > -1 Then
@@ -572,26 +572,26 @@ Partial Public Class GhostRider
                 End If
             End If
 
-            lr()
+            turboTick()
 
-            lp()
+            wallTick()
 
-            lo()
+            waterTick()
 
-            B2AAA()
+            landingTick()
 
-            ln() '' accelerating, hunt up cars
+            pushAheadTick() '' accelerating, hunt up cars
         End Sub
-        Private Sub B2AAA()
-            ' ku marks that the vehicle was seen with nothing within 1 m below it. The first tick
+        Private Sub landingTick()
+            ' airborne marks that the vehicle was seen with nothing within 1 m below it. The first tick
             ' that finds ground again counts as a landing.
             If veh.IsOnAllWheels Then
             Else
                 Dim raycastResults As RaycastResult = World.RaycastCapsule(veh.Position, veh.Position + Vector3.WorldDown, 0.2F, IntersectOptions.Everything, veh)
 
                 If raycastResults.DitHitAnything Then
-                    If ku Then
-                        ku = False
+                    If airborne Then
+                        airborne = False
 
                         ' Only falls faster than 10 m/s count. For example, Z = -20 gives bof 0.5:
                         ' radius 0.5, shake 0.1 and a 10 s fire patch of size 0.5.
@@ -607,11 +607,11 @@ Partial Public Class GhostRider
                         End If
                     End If
                 Else
-                    ku = True
+                    airborne = True
                 End If
             End If
         End Sub
-        Private Sub C2AA1()
+        Private Sub removeCarrier()
             If Exists(tmpJetSki) AndAlso veh.IsAttachedTo(tmpJetSki) Then
                 ' Collision is restored on the vehicle after detaching, and the jet ski is
                 ' deleted.
@@ -623,7 +623,7 @@ Partial Public Class GhostRider
                 tmpJetSki = Nothing
             End If
         End Sub
-        Private Sub ln()
+        Private Sub pushAheadTick()
             ' Pushing runs only within 100 ms of the last acceleration timestamp.
             If Now.Subtract(timerAccelerating).TotalMilliseconds < 100 Then
                 Dim upScale As Double = 0
