@@ -245,13 +245,13 @@ Partial Public Class GhostRider
         End Function
 
         Private Function chainBase() As Prop
-            ' This is the second piece, or the first when fxRange is 1. With fxRange at 0 the index is -1
+            ' This is the second piece, or the first when chainPieceCount is 1. With chainPieceCount at 0 the index is -1
             ' and the call throws.
-            Return chainPieces(System.Math.Min(1, GhostRider.fxRange - 1)).chain
+            Return chainPieces(System.Math.Min(1, GhostRider.chainPieceCount - 1)).chain
         End Function
 
         Private Sub rammingTick()
-            If Not GhostRider.dh Then
+            If Not GhostRider.bEnableRamming Then
             Else
                 ' Each entity is rammed at most once until rammedHandles is cleared, which happens whenever
                 ' mGhostRiderPedModelTimer is a multiple of 1000.
@@ -353,17 +353,17 @@ Partial Public Class GhostRider
                 If Me.gun IsNot Nothing AndAlso THelper.Exists(Me.gun.gunObj) Then
                     muzzlePos = THelper.getEntityBoneCoord(Me.gun.gunObj, "gun_muzzle")
                     num = Me.gun.gunObj.GetBoneIndex("gun_muzzle")
-                    ' ec keeps one pre-started effect at alpha 0 near the muzzle, and it is
-                    ' refilled whenever ec is empty.
-                    If GhostRider.ec.Count = 0 Then
+                    ' muzzleFxPool keeps one pre-started effect at alpha 0 near the muzzle, and it is
+                    ' refilled whenever muzzleFxPool is empty.
+                    If GhostRider.muzzleFxPool.Count = 0 Then
                         If Me.gun.gunObj.GetBoneIndex("gun_muzzle") > -1 Then
                             Dim num4 As Integer = THelper.ptfx_startOnEntity(GhostRider.remoteProp, "ent_ray_heli_aprtmnt_h_fire", "core", GhostRider.remoteProp.GetOffsetFromWorldCoords(muzzlePos), Vector3.Zero, 0.035 + GhostRider.rnd.NextDouble() * 0.05)
                             THelper.ptfx_setAlpha(num4, 0.0)
-                            GhostRider.ec.Add(num4)
+                            GhostRider.muzzleFxPool.Add(num4)
                         End If
                     End If
                     ' The pending effects are moved with the muzzle each tick.
-                    For Each i As Integer In GhostRider.ec
+                    For Each i As Integer In GhostRider.muzzleFxPool
                         THelper.ptfx_setOffset(i, GhostRider.remoteProp.GetOffsetFromWorldCoords(muzzlePos), Vector3.Zero)
                     Next
                 End If
@@ -446,12 +446,12 @@ Partial Public Class GhostRider
                                         End If
                                         THelper.ptfx_triggerOnEntity(GhostRider.remoteProp, "ent_ray_ch2_farm_exp", "des_farmhouse", GhostRider.remoteProp.GetOffsetFromWorldCoords(zero), New Vector3(0.0F, -90.0F, 0.0F), 0.2 + GhostRider.rnd.NextDouble() * 0.1)
                                         ' The hidden muzzle effect made earlier is handed to TTempFx
-                                        ' with the impact and muzzle points and taken out of ec,
-                                        ' so the next tick starts a fresh one. ec is never empty
-                                        ' here: num > -1 means the muzzle bone exists, so ec was
+                                        ' with the impact and muzzle points and taken out of muzzleFxPool,
+                                        ' so the next tick starts a fresh one. muzzleFxPool is never empty
+                                        ' here: num > -1 means the muzzle bone exists, so muzzleFxPool was
                                         ' refilled above.
-                                        Dim tempPTFX As New GhostRider.TTempFx(GhostRider.ec(0), zero, muzzlePos)
-                                        GhostRider.ec.RemoveAt(0)
+                                        Dim tempPTFX As New GhostRider.TTempFx(GhostRider.muzzleFxPool(0), zero, muzzlePos)
+                                        GhostRider.muzzleFxPool.RemoveAt(0)
                                     End If
                                 End If
                             End If

@@ -213,10 +213,10 @@ Partial Public Class GhostRider
                                     THelper.ptfx_triggerOnEntity(GhostRider.remoteProp, "scr_fam1_blood_headshot", "scr_family1", offset, Vector3.Zero, 1)
                                     THelper.ptfx_setAlpha(-1, 10)
                                     ' The effect columns run from z = i * 0.1 - 1. With 15 steps
-                                    ' that is -0.9 up to +0.5; with B10AA set it is only -0.9 and
+                                    ' that is -0.9 up to +0.5; with bReducedEffects set it is only -0.9 and
                                     ' -0.8.
                                     Dim maxI As Short = 15
-                                    If GhostRider.B10AA Then maxI = 2
+                                    If GhostRider.bReducedEffects Then maxI = 2
                                     For i As Short = 1 To maxI
                                         THelper.ptfx_triggerOnEntity(GhostRider.remoteProp, "ent_dst_paint_cans", "core", offset + New Vector3(0, 0, CSng(i * 0.1 - 1)), rotZero, 1)
                                         THelper.ptfx_setColor(-1, 0, 0, 0)

@@ -514,7 +514,7 @@ Partial Public Class GhostRider
             End If
         End Sub
         Public Sub tick()
-            If di Then
+            If bEnableWheelFires Then
                 Dim currLBackOffset As Vector3 = veh.GetOffsetInWorldCoords(Vector3.RelativeBack * 2)
 
                 ' A fire is dropped under each rear wheel each time the point 2 m behind the

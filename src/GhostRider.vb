@@ -9,10 +9,10 @@ Partial Public Class GhostRider
     Private Shared tmpEff As List(Of TTempPTFX) = New List(Of TTempPTFX)
     Private Shared tmpContainer As Prop = Nothing
     Private Shared ChainMaxSpawnDistance As Double = 2
-    Private Shared ec As List(Of Integer) = New List(Of Integer)
-    Private Shared dh As Boolean = True
-    Private Shared di As Boolean = True
-    Private Shared B10AA As Boolean = False
+    Private Shared muzzleFxPool As List(Of Integer) = New List(Of Integer)
+    Private Shared bEnableRamming As Boolean = True
+    Private Shared bEnableWheelFires As Boolean = True
+    Private Shared bReducedEffects As Boolean = False
 
     Private mScriptVersionStr As String = "Ghost Rider v1.2"
     Private mScriptVersion_Short As String = "grv"
@@ -30,7 +30,7 @@ Partial Public Class GhostRider
     Private ToggleOnKey As Windows.Forms.Keys = Windows.Forms.Keys.N
     Private ToggleOnControllerKeys As Windows.Forms.Keys = Windows.Forms.Keys.LControlKey
     Private ini_File As CustomIniFile
-    Private Shared fxRange As Short = CShort(20)
+    Private Shared chainPieceCount As Short = 20
 
     Private EntityUpdate_interval As Short = 5
     Private bDamageCheck_allAround As Boolean = True

@@ -57,7 +57,7 @@ Partial Public Class GhostRider
 					THelper.playSoundFromEntity(-1, "Explosion_02", user, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
 
 					Dim uuris As Double = 0.5
-					If B10AA Then uuris = 1.0R
+					If bReducedEffects Then uuris = 1.0R
 					' Step 0.5 gives 14 blasts from 0.5 to 7.0, and step 1.0 gives 7, from 0.5 to
 					' 6.5.
 					For pos As Double = 0.5 To 7.0 Step uuris

@@ -113,12 +113,12 @@ Partial Public Class GhostRider
         End Sub
 
         ''' <summary>
-        ''' Spawns the chain at the right hand: fxRange pieces, the first held by the hand, each
+        ''' Spawns the chain at the right hand: chainPieceCount pieces, the first held by the hand, each
         ''' with a flame and a visible aux prop that rides on it.
         ''' </summary>
         Private Sub spawnChain()
             Dim handPos As Vector3 = user.GetBoneCoord(Bone.PH_R_Hand)
-            For i As Short = 1 To fxRange
+            For i As Short = 1 To chainPieceCount
                 Dim chain As Prop = World.CreateProp(THOR_LightObj, handPos, False, False)
                 Dim aux As Prop = World.CreateProp(THOR_LightObj, handPos, False, False)
                 If Exists(chain) AndAlso Exists(aux) Then
@@ -312,9 +312,9 @@ Partial Public Class GhostRider
                         End Try
                     Next
                 Else
-                    ' The target is fxRange * 0.1 units from chainBase() toward chainTarget. For example, a fxRange of 50
+                    ' The target is chainPieceCount * 0.1 units from chainBase() toward chainTarget. For example, a chainPieceCount of 50
                     ' puts it 5 units out.
-                    Dim targetPos As Vector3 = chainBase().Position + Vector3.Normalize(chainTarget - chainBase().Position) * GhostRider.fxRange * 0.1
+                    Dim targetPos As Vector3 = chainBase().Position + Vector3.Normalize(chainTarget - chainBase().Position) * GhostRider.chainPieceCount * 0.1
 
                     For iPiece As Short = 0 To chainPieces.Count - lastIndex
                         Dim piece As TChainPiece = chainPieces(iPiece)
@@ -378,7 +378,7 @@ Partial Public Class GhostRider
                 If (chainTarget <> Vector3.Zero) Then
                     ' This uses the same formula as targetPos, so chainTip heads for the point the
                     ' pieces are aiming at.
-                    Dim endPos As Vector3 = chainBase().Position + Vector3.Normalize(chainTarget - chainBase().Position) * GhostRider.fxRange * 0.1
+                    Dim endPos As Vector3 = chainBase().Position + Vector3.Normalize(chainTarget - chainBase().Position) * GhostRider.chainPieceCount * 0.1
                     ' chainGravityOff records that gravity is off, so gravity is switched only when chainTarget changes
                     ' between zero and non-zero.
                     If (Not chainGravityOff) Then
