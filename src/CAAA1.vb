@@ -265,11 +265,11 @@ Partial Public Class GhostRider
                 ' This is the Z part of the vehicle's downward unit vector. It is -1 when upright,
                 ' about 0 on a vertical wall, and +1 upside down. Above 0.5 means more than 120°
                 ' from upright.
-                Dim nXYlen As Double = targetForwardDirection.Z
+                Dim downZ As Double = targetForwardDirection.Z
                 ' Wall mode is kept alive only while the vehicle is grounded and either pitched
                 ' past 45° or tilted past that 120°.
                 If veh.IsOnAllWheels OrElse hitBelow Then
-                    If Math.Abs(veh.Rotation.X) > 45 OrElse nXYlen > 0.5 Then
+                    If Math.Abs(veh.Rotation.X) > 45 OrElse downZ > 0.5 Then
                         'when in the wall, if on its wheels, reset the "in wall timer"
                         timerInWall = Now
                         timerPushAgainstWall = Now
@@ -392,20 +392,20 @@ Partial Public Class GhostRider
         Public Sub startTurbo()
             ' Only acts within 200 ms of the last acceleration input.
             If (Now.Subtract(timerAccelerating)).TotalMilliseconds < 200 Then
-                Dim b As Boolean = veh.IsOnAllWheels
-                If Not b Then
-                    Dim bd As GTA.Math.Vector3 = THelper.getEntityBoneCoord(veh, "wheel_lr")
-                    Dim bc As GTA.Native.OutputArgument = New GTA.Native.OutputArgument
+                Dim onSurface As Boolean = veh.IsOnAllWheels
+                If Not onSurface Then
+                    Dim wheelPos As GTA.Math.Vector3 = THelper.getEntityBoneCoord(veh, "wheel_lr")
+                    Dim probeOut As GTA.Native.OutputArgument = New GTA.Native.OutputArgument
                     ' When not on all wheels, turboTime is still refreshed if there is water from 1 above
                     ' to 0.5 below the rear-left wheel. Failing that, map geometry within 0.4
                     ' below the wheel also counts.
-                    b = GTA.Native.Function.Call(Of Boolean)(CType(&HFFA5D878809819DBUL, GTA.Native.Hash), New GTA.Native.InputArgument() {bd.X, bd.Y, bd.Z + 1, bd.X, bd.Y, bd.Z - 0.5, bc})
+                    onSurface = GTA.Native.Function.Call(Of Boolean)(CType(&HFFA5D878809819DBUL, GTA.Native.Hash), New GTA.Native.InputArgument() {wheelPos.X, wheelPos.Y, wheelPos.Z + 1, wheelPos.X, wheelPos.Y, wheelPos.Z - 0.5, probeOut})
                 End If
-                If b Then
+                If onSurface Then
                     turboTime = Now
                 Else
-                    Dim bd As GTA.Math.Vector3 = THelper.getEntityBoneCoord(veh, "wheel_lr")
-                    Dim r As GTA.RaycastResult = GTA.World.Raycast(bd, bd + GTA.Math.Vector3.WorldDown * 0.4F, GTA.IntersectOptions.Map)
+                    Dim wheelPos As GTA.Math.Vector3 = THelper.getEntityBoneCoord(veh, "wheel_lr")
+                    Dim r As GTA.RaycastResult = GTA.World.Raycast(wheelPos, wheelPos + GTA.Math.Vector3.WorldDown * 0.4F, GTA.IntersectOptions.Map)
                     If r.DitHitAnything Then
                         turboTime = Now
                     End If

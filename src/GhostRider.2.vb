@@ -70,14 +70,14 @@ Partial Public Class GhostRider
         ' Stored as Double and cast back with CInt when the screen fades in, after the
         ' transformation.
         GhostRider.savedWantedLevel = Game.Player.WantedLevel
-        ' Turned off again at 131, after the animation waits and the effects have ended.
+        ' Turned off again after the animation waits, once the effects have ended.
         Game.Player.Character.IsInvincible = True
         ' About 66% of power-ons use the kneel animation; the rest use the brave idle.
-        Dim flag As Boolean = rnd.NextDouble() < 0.66
+        Dim kneel As Boolean = rnd.NextDouble() < 0.66
 
-        If flag Then
+        If kneel Then
             ' This loop has no time limit. It keeps replaying the animation every 100 ms or more
-            ' until the animation is reported playing. The same holds for the loop at 81.
+            ' until the animation is reported playing. The same holds for the brave idle loop.
             While Not THelper.anim_isPlayingPedAnim(Game.Player.Character, "misstrevor1", "ortega_stand_to_kneel_ort", 1.0)
                 Script.Wait(10)
                 If THelper.timeSinceLastAnimPlay() > 100.0 Then
@@ -101,27 +101,27 @@ Partial Public Class GhostRider
             End While
         End If
 
-        Dim list As List(Of Integer) = New List(Of Integer)()
-        list.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 24818, "fire_wrecked_car_vent", "core", New Vector3(0.35F, 0.03F, (-0.05F)), New Vector3(0.0F, 90.0F, 0.0F), 0.55))
+        Dim transformFx As List(Of Integer) = New List(Of Integer)()
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 24818, "fire_wrecked_car_vent", "core", New Vector3(0.35F, 0.03F, (-0.05F)), New Vector3(0.0F, 90.0F, 0.0F), 0.55))
         ' The alpha is applied to whatever was added last, so each setAlpha must directly follow
-        ' its add. The two drip effects at 108-109 keep the default alpha.
-        THelper.ptfx_setAlpha(list(list.Count - 1), 0.5)
-        list.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 31086, "cs_agency_toaster_smoke", "cut_agencyheist", New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 2.0))
-        THelper.ptfx_setAlpha(list(list.Count - 1), 0.5)
-        list.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 60309, "cs_agency_toaster_smoke", "cut_agencyheist", New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 1.0))
-        THelper.ptfx_setAlpha(list(list.Count - 1), 0.5)
-        list.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 28422, "cs_agency_toaster_smoke", "cut_agencyheist", New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 1.0))
-        THelper.ptfx_setAlpha(list(list.Count - 1), 0.5)
-        list.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 31086, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2F, 0.0F, 0.35F), New Vector3(0.0F, 90.0F, 0.0F), 0.0005))
-        THelper.ptfx_setAlpha(list(list.Count - 1), 1.35)
-        list.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 31086, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2F, 0.15F, (-0.15F)), New Vector3(0.0F, 90.0F, 0.0F), 0.0005))
-        THelper.ptfx_setAlpha(list(list.Count - 1), 1.35)
-        list.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 31086, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2F, (-0.15F), (-0.15F)), New Vector3(0.0F, 90.0F, 0.0F), 0.0005))
-        THelper.ptfx_setAlpha(list(list.Count - 1), 1.35)
-        list.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 60309, "scr_sol1_fire_drip", "scr_martin1", New Vector3((-0.015F), 0.035F, 0.0F), New Vector3(0.0F, 0.0F, (-90.0F)), 1.5))
-        list.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 28422, "scr_sol1_fire_drip", "scr_martin1", New Vector3((-0.015F), 0.035F, 0.0F), New Vector3(0.0F, 0.0F, (-90.0F)), 1.5))
+        ' its add. The two drip effects at the end keep the default alpha.
+        THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 0.5)
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 31086, "cs_agency_toaster_smoke", "cut_agencyheist", New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 2.0))
+        THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 0.5)
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 60309, "cs_agency_toaster_smoke", "cut_agencyheist", New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 1.0))
+        THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 0.5)
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 28422, "cs_agency_toaster_smoke", "cut_agencyheist", New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 1.0))
+        THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 0.5)
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 31086, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2F, 0.0F, 0.35F), New Vector3(0.0F, 90.0F, 0.0F), 0.0005))
+        THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 1.35)
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 31086, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2F, 0.15F, (-0.15F)), New Vector3(0.0F, 90.0F, 0.0F), 0.0005))
+        THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 1.35)
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 31086, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2F, (-0.15F), (-0.15F)), New Vector3(0.0F, 90.0F, 0.0F), 0.0005))
+        THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 1.35)
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 60309, "scr_sol1_fire_drip", "scr_martin1", New Vector3((-0.015F), 0.035F, 0.0F), New Vector3(0.0F, 0.0F, (-90.0F)), 1.5))
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 28422, "scr_sol1_fire_drip", "scr_martin1", New Vector3((-0.015F), 0.035F, 0.0F), New Vector3(0.0F, 0.0F, (-90.0F)), 1.5))
 
-        If flag Then
+        If kneel Then
             THelper.anim_setAnimTime(Game.Player.Character, "misstrevor1", "ortega_stand_to_kneel_ort", 0.32)
             THelper.playPainSound(Game.Player.Character, THelper.TPainType.pain_long)
             Script.Wait(1500)
@@ -136,7 +136,7 @@ Partial Public Class GhostRider
         Script.Wait(500)
 
         ' Handles equal to -1 are skipped.
-        For Each item As Integer In list
+        For Each item As Integer In transformFx
 
             If item <> -1 Then
                 THelper.ptfx_stop(item)
@@ -173,8 +173,8 @@ Partial Public Class GhostRider
                 Script.Wait(1500)
             Next
 
-            ' originalHash is read before the model can change. saveUserWeapons at 179 stores
-            ' weapons under the current model hash, and restorePedWeapons at 199 must look them up
+            ' originalHash is read before the model can change. saveUserWeapons below stores
+            ' weapons under the current model hash, and restorePedWeapons after the swap must look them up
             ' under that same key after the swap.
             Dim originalHash As Integer = CInt(Game.Player.Character.Model.Hash)
             Me.originalModel = Game.Player.Character.Model
@@ -189,7 +189,7 @@ Partial Public Class GhostRider
                 Else
 
                     ' Seats -1 to 14 are scanned for the player. If none matches, the seat stays
-                    ' Driver. The found seat is passed with the vehicle to the call at 194, which
+                    ' Driver. The found seat is passed with the vehicle to SET_PED_INTO_VEHICLE, which
                     ' runs after the model change.
                     For seat As Short = -1S To 14S Step 1
                         Dim pedFromVehicleSeat As GTA.Ped = Native.Function.Call(Of GTA.Ped)(-4953716450117921946L, New InputArgument() {vehicle, seat})
@@ -232,7 +232,7 @@ Partial Public Class GhostRider
         THelper.anim_stopPedAnim(Game.Player.Character, "move_m@brave@idle_a", "idle_a", 2.0)
 
         ' The recovery animation plays only on the kneel path and only when the player is on foot.
-        If flag AndAlso Not THelper.Exists(Game.Player.Character.CurrentVehicle) Then
+        If kneel AndAlso Not THelper.Exists(Game.Player.Character.CurrentVehicle) Then
 
             While Not THelper.anim_isPlayingPedAnim(Game.Player.Character, "nm@recover@", "nm_r_knee_down_recoveries", 1.0)
                 Script.Wait(5)
@@ -378,8 +378,8 @@ Partial Public Class GhostRider
             Next
         End If
 
-        For Each item1 As GhostRider.TVehicleBackup In vehicleBackups
-            item1.tick()
+        For Each backup As GhostRider.TVehicleBackup In vehicleBackups
+            backup.tick()
         Next
 
         If activeRider IsNot Nothing Then

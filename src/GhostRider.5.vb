@@ -262,58 +262,57 @@ Partial Public Class GhostRider
                     ' Ramming needs the user on this bike and a speed above 30.
                     If bike.Velocity.Length() > 30.0F Then
                         Dim j As Double = -1.0
-                        Dim l As Double
+                        Dim reach As Double
                         Dim k As Double
-                        Dim k2 As Vector3
-                        Dim j2 As Vector3
-                        Dim result2 As RaycastResult
+                        Dim forwardDir As Vector3
+                        Dim headingRot As Vector3
+                        Dim hit As RaycastResult
                         ' This makes 3 heights (j = -1, 0, 1) times 11 lateral offsets (k =
                         ' -5..5), which is 33 rays per tick.
                         Do While j <= 1.0
                             k = -5.0
                             Do While k <= 5.0
-                                k2 = Vector3.Normalize(bike.Velocity)
-                                j2 = THelper.directionToRotation(THelper.HeadingToDirection(bike.Heading), 0.0)
-                                j2.Y = 0.0F
+                                forwardDir = Vector3.Normalize(bike.Velocity)
+                                headingRot = THelper.directionToRotation(THelper.HeadingToDirection(bike.Heading), 0.0)
+                                headingRot.Y = 0.0F
                                 ' Adding 90 to the yaw turns the heading sideways, so k spreads
                                 ' the rays across the bike's path.
-                                Dim m_predWpnSpread As Vector3 = j2 + New Vector3(0.0F, 0.0F, 90.0F)
-                                m_predWpnSpread.Y = 0.0F
-                                m_predWpnSpread = THelper.RotationToDirection(m_predWpnSpread)
+                                Dim sideDir As Vector3 = headingRot + New Vector3(0.0F, 0.0F, 90.0F)
+                                sideDir.Y = 0.0F
+                                sideDir = THelper.RotationToDirection(sideDir)
 
                                 ' Ray reach is speed * 0.35 clamped to 3..12. At 30 m/s it is 10.5
                                 ' m, and from about 34.3 m/s up it stays at 12.
-                                l = System.Math.Min(12.0, System.Math.Max(3.0, bike.Speed * 0.35))
+                                reach = System.Math.Min(12.0, System.Math.Max(3.0, bike.Speed * 0.35))
 
                                 ' rammedEntity, the entity hit last, is excluded from the ray.
-                                result2 = World.Raycast(bike.GetOffsetInWorldCoords(Vector3.RelativeTop + Vector3.RelativeFront), bike.Position + k2 * CSng(l) + m_predWpnSpread * CSng(k) + Vector3.WorldUp * CSng(j), IntersectOptions.Everything, Me.rammedEntity)
-                                If result2.DitHitEntity AndAlso result2.HitEntity.Handle <> user.Handle AndAlso result2.HitEntity.Handle <> bike.Handle AndAlso Me.rammedHandles.Contains(result2.HitEntity.Handle) = False Then
-                                    Me.rammedHandles.Add(result2.HitEntity.Handle)
-                                    Me.rammedEntity = result2.HitEntity
+                                hit = World.Raycast(bike.GetOffsetInWorldCoords(Vector3.RelativeTop + Vector3.RelativeFront), bike.Position + forwardDir * CSng(reach) + sideDir * CSng(k) + Vector3.WorldUp * CSng(j), IntersectOptions.Everything, Me.rammedEntity)
+                                If hit.DitHitEntity AndAlso hit.HitEntity.Handle <> user.Handle AndAlso hit.HitEntity.Handle <> bike.Handle AndAlso Me.rammedHandles.Contains(hit.HitEntity.Handle) = False Then
+                                    Me.rammedHandles.Add(hit.HitEntity.Handle)
+                                    Me.rammedEntity = hit.HitEntity
                                     Dim fxScale As Double = 0.5
                                     If THelper.isVehicle(Me.rammedEntity) Then
                                         THelper.playSoundFromEntity(-1, "CRASH", Me.rammedEntity, "NIGEL_03_SOUNDSET")
                                         THelper.playSoundFromEntity(-1, "Explosion_02", Me.rammedEntity, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
                                         fxScale = 0.8
                                     ElseIf THelper.isPed(Me.rammedEntity) Then
-                                        Dim ent4 As Ped = CType(Me.rammedEntity, Ped)
-                                        THelper.setPedToRagdoll(ent4, 1000, 1000, 0, True, True, False)
-                                        THelper.damagePed(ent4, 50, 1)
-                                        THelper.playSoundFromEntity(-1, "Architect_Fall", ent4, "FBI_HEIST_SOUNDSET")
-                                        THelper.playScream(ent4)
+                                        Dim ped As Ped = CType(Me.rammedEntity, Ped)
+                                        THelper.setPedToRagdoll(ped, 1000, 1000, 0, True, True, False)
+                                        THelper.damagePed(ped, 50, 1)
+                                        THelper.playSoundFromEntity(-1, "Architect_Fall", ped, "FBI_HEIST_SOUNDSET")
+                                        THelper.playScream(ped)
                                         fxScale = 0.5
                                     Else
                                         THelper.playSoundFromEntity(-1, "CRASH", Me.rammedEntity, "PAPARAZZO_03A")
                                     End If
                                     THelper.ptfx_triggerOnEntity(Me.rammedEntity, "ent_ray_ch2_farm_exp", "des_farmhouse", Vector3.RelativeBottom, Vector3.Zero, fxScale)
-                                    ' vector4 lies on the bike's heading line at the hit entity's
-                                    ' distance. vector5 points from there to the entity, so the
+                                    ' linePoint lies on the bike's heading line at the hit entity's
+                                    ' distance. pushDir points from there to the entity, so the
                                     ' kick pushes it off the path and upward.
-                                    Dim vector4 As Vector3 = bike.Position + THelper.HeadingToDirection(bike.Heading) * Me.rammedEntity.Position.DistanceTo(bike.Position)
-                                    Dim vector5 As Vector3 = Vector3.Normalize(Me.rammedEntity.Position - vector4)
-                                    Dim hitEntity As Entity = Me.rammedEntity
-                                    hitEntity.Velocity = hitEntity.Velocity + (Vector3.WorldUp * 5.0F + vector5 * 5.0F)
-                                    Me.rammedEntity.ApplyForce(Vector3.WorldUp * 5.0F + vector5 * 5.0F, Vector3.WorldNorth + Vector3.WorldEast)
+                                    Dim linePoint As Vector3 = bike.Position + THelper.HeadingToDirection(bike.Heading) * Me.rammedEntity.Position.DistanceTo(bike.Position)
+                                    Dim pushDir As Vector3 = Vector3.Normalize(Me.rammedEntity.Position - linePoint)
+                                    Me.rammedEntity.Velocity += Vector3.WorldUp * 5.0F + pushDir * 5.0F
+                                    Me.rammedEntity.ApplyForce(Vector3.WorldUp * 5.0F + pushDir * 5.0F, Vector3.WorldNorth + Vector3.WorldEast)
                                 End If
 
                                 k += 1.0
@@ -349,17 +348,17 @@ Partial Public Class GhostRider
 
 
             If Me.currentWeapon.Hash <> WeaponHash.Unarmed Then
-                Dim num As Integer = -1
+                Dim muzzleBone As Integer = -1
                 If Me.gun IsNot Nothing AndAlso THelper.Exists(Me.gun.gunObj) Then
                     muzzlePos = THelper.getEntityBoneCoord(Me.gun.gunObj, "gun_muzzle")
-                    num = Me.gun.gunObj.GetBoneIndex("gun_muzzle")
+                    muzzleBone = Me.gun.gunObj.GetBoneIndex("gun_muzzle")
                     ' muzzleFxPool keeps one pre-started effect at alpha 0 near the muzzle, and it is
                     ' refilled whenever muzzleFxPool is empty.
                     If GhostRider.muzzleFxPool.Count = 0 Then
                         If Me.gun.gunObj.GetBoneIndex("gun_muzzle") > -1 Then
-                            Dim num4 As Integer = THelper.ptfx_startOnEntity(GhostRider.remoteProp, "ent_ray_heli_aprtmnt_h_fire", "core", GhostRider.remoteProp.GetOffsetFromWorldCoords(muzzlePos), Vector3.Zero, 0.035 + GhostRider.rnd.NextDouble() * 0.05)
-                            THelper.ptfx_setAlpha(num4, 0.0)
-                            GhostRider.muzzleFxPool.Add(num4)
+                            Dim fxId As Integer = THelper.ptfx_startOnEntity(GhostRider.remoteProp, "ent_ray_heli_aprtmnt_h_fire", "core", GhostRider.remoteProp.GetOffsetFromWorldCoords(muzzlePos), Vector3.Zero, 0.035 + GhostRider.rnd.NextDouble() * 0.05)
+                            THelper.ptfx_setAlpha(fxId, 0.0)
+                            GhostRider.muzzleFxPool.Add(fxId)
                         End If
                     End If
                     ' The pending effects are moved with the muzzle each tick.
@@ -386,9 +385,9 @@ Partial Public Class GhostRider
                                         ' of 0.25, 2 m from the vehicle's centre toward the user.
                                         Dim offsetZ As Double = -0.5
                                         While offsetZ <= 0.5
-                                            Dim position As Vector3 = result.HitEntity.Position + Vector3.Normalize(Me.user.Position - result.HitEntity.Position) * 2.0F
-                                            position = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, result.HitEntity, position.X, position.Y, position.Z + offsetZ)
-                                            Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, result.HitEntity, position.X, position.Y, position.Z, 200.0, 200.0, 1)
+                                            Dim dentPos As Vector3 = result.HitEntity.Position + Vector3.Normalize(Me.user.Position - result.HitEntity.Position) * 2.0F
+                                            dentPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, result.HitEntity, dentPos.X, dentPos.Y, dentPos.Z + offsetZ)
+                                            Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, result.HitEntity, dentPos.X, dentPos.Y, dentPos.Z, 200.0, 200.0, 1)
                                             offsetZ += 0.25
                                         End While
                                     End If
@@ -398,59 +397,59 @@ Partial Public Class GhostRider
                                     result.HitEntity.ApplyForce((GameplayCamera.Direction * 15.0F) * (1.0F - result.HitEntity.Position.DistanceTo(Me.user.Position) / 30.0F) * CSng(THelper.getMassCoef(result.HitEntity)), Vector3.WorldNorth + Vector3.WorldEast)
                                 End If
                             End If
-                            ' num > -1 means the gun has a muzzle bone, and muzzlePos is only
+                            ' muzzleBone > -1 means the gun has a muzzle bone, and muzzlePos is only
                             ' assigned in that case.
-                            If num > -1 Then
+                            If muzzleBone > -1 Then
                                 If GhostRider.createRemoteProp() Then
-                                    Dim zero As Vector3 = Vector3.Zero
-                                    Dim outputArgument As New OutputArgument()
-                                    If Native.Function.Call(Of Boolean)(Hash.GET_PED_LAST_WEAPON_IMPACT_COORD, Me.user, outputArgument) Then
-                                        zero = outputArgument.GetResult(Of Vector3)()
+                                    Dim impactPos As Vector3 = Vector3.Zero
+                                    Dim impactOut As New OutputArgument()
+                                    If Native.Function.Call(Of Boolean)(Hash.GET_PED_LAST_WEAPON_IMPACT_COORD, Me.user, impactOut) Then
+                                        impactPos = impactOut.GetResult(Of Vector3)()
                                     End If
                                     ' Vector3.Zero here means no impact coordinate was returned.
-                                    If zero <> Vector3.Zero Then
-                                        Dim direction As Vector3 = Vector3.Normalize(zero - muzzlePos)
+                                    If impactPos <> Vector3.Zero Then
+                                        Dim direction As Vector3 = Vector3.Normalize(impactPos - muzzlePos)
                                         ' A 0.2 m ray across the impact point finds the entity
                                         ' that was struck there.
-                                        Dim result2 As RaycastResult = World.Raycast(zero - direction * 0.1F, zero + direction * 0.1F, IntersectOptions.Everything)
-                                        If result2.DitHitEntity Then
-                                            If THelper.isPed(result2.HitEntity) Then
-                                                Dim outputArgument2 As New OutputArgument()
+                                        Dim impactHit As RaycastResult = World.Raycast(impactPos - direction * 0.1F, impactPos + direction * 0.1F, IntersectOptions.Everything)
+                                        If impactHit.DitHitEntity Then
+                                            If THelper.isPed(impactHit.HitEntity) Then
+                                                Dim boneOut As New OutputArgument()
                                                 Dim boneIndex As Integer
-                                                If Native.Function.Call(Of Boolean)(Hash.GET_PED_LAST_DAMAGE_BONE, result2.HitEntity, outputArgument2) Then
-                                                    boneIndex = outputArgument2.GetResult(Of Integer)()
-                                                    Native.Function.Call(Hash.CLEAR_PED_LAST_DAMAGE_BONE, result2.HitEntity)
+                                                If Native.Function.Call(Of Boolean)(Hash.GET_PED_LAST_DAMAGE_BONE, impactHit.HitEntity, boneOut) Then
+                                                    boneIndex = boneOut.GetResult(Of Integer)()
+                                                    Native.Function.Call(Hash.CLEAR_PED_LAST_DAMAGE_BONE, impactHit.HitEntity)
                                                 Else
                                                     ' This fixed bone index is used when no last damage
                                                     ' bone is reported.
                                                     boneIndex = 24818
                                                 End If
-                                                Dim item As New GhostRider.TTempPTFX(THelper.ptfx_startOnPedBone(result2.HitEntity, boneIndex, "ent_ray_meth_fires", "core", Vector3.Zero, Vector3.Zero, 0.1 + GhostRider.rnd.NextDouble() * 0.2), result2.HitEntity, 5000, -1.0, -1.0)
-                                                THelper.ptfx_setAlpha(item.fxid, 2.0)
+                                                Dim fx As New GhostRider.TTempPTFX(THelper.ptfx_startOnPedBone(impactHit.HitEntity, boneIndex, "ent_ray_meth_fires", "core", Vector3.Zero, Vector3.Zero, 0.1 + GhostRider.rnd.NextDouble() * 0.2), impactHit.HitEntity, 5000, -1.0, -1.0)
+                                                THelper.ptfx_setAlpha(fx.fxid, 2.0)
                                             Else
-                                                Dim item As New GhostRider.TTempPTFX(THelper.ptfx_startOnEntity(result2.HitEntity, "ent_ray_meth_fires", "core", result2.HitEntity.GetOffsetFromWorldCoords(zero + direction * 0.051F), Vector3.Zero, 0.1 + GhostRider.rnd.NextDouble() * 0.2), result2.HitEntity, 5000, -1.0, -1.0)
-                                                THelper.ptfx_setAlpha(item.fxid, 2.0)
+                                                Dim fx As New GhostRider.TTempPTFX(THelper.ptfx_startOnEntity(impactHit.HitEntity, "ent_ray_meth_fires", "core", impactHit.HitEntity.GetOffsetFromWorldCoords(impactPos + direction * 0.051F), Vector3.Zero, 0.1 + GhostRider.rnd.NextDouble() * 0.2), impactHit.HitEntity, 5000, -1.0, -1.0)
+                                                THelper.ptfx_setAlpha(fx.fxid, 2.0)
                                             End If
-                                            Native.Function.Call(CType(&HF6A9D9708F6F23DFUL, Hash), result2.HitEntity)
+                                            Native.Function.Call(CType(&HF6A9D9708F6F23DFUL, Hash), impactHit.HitEntity)
                                         Else
-                                            Dim item2 As New GhostRider.TTempPTFX(THelper.ptfx_startOnEntity(GhostRider.remoteProp, "ent_ray_meth_fires", "core", GhostRider.remoteProp.GetOffsetFromWorldCoords(zero), Vector3.Zero, 0.1 + GhostRider.rnd.NextDouble() * 0.2), Nothing, 5000, -1.0, -1.0)
-                                            THelper.ptfx_setAlpha(item2.fxid, 2.0)
-                                            THelper.addDecal(zero, THelper.TDecalTypes.burn2, 2.0, 2.0, 20.0, 1.0, 0.1, 0.1, 0.1)
-                                            THelper.addDecal(zero, THelper.TDecalTypes.burn4, 2.5, 2.5, 20.0, 1.0, 0.1, 0.1, 0.1)
-                                            THelper.addDecal(zero, THelper.TDecalTypes.bang_concrete_bang, 1.0, 1.0, 20.0, 1.0, 0.1, 0.1, 0.1)
+                                            Dim fx As New GhostRider.TTempPTFX(THelper.ptfx_startOnEntity(GhostRider.remoteProp, "ent_ray_meth_fires", "core", GhostRider.remoteProp.GetOffsetFromWorldCoords(impactPos), Vector3.Zero, 0.1 + GhostRider.rnd.NextDouble() * 0.2), Nothing, 5000, -1.0, -1.0)
+                                            THelper.ptfx_setAlpha(fx.fxid, 2.0)
+                                            THelper.addDecal(impactPos, THelper.TDecalTypes.burn2, 2.0, 2.0, 20.0, 1.0, 0.1, 0.1, 0.1)
+                                            THelper.addDecal(impactPos, THelper.TDecalTypes.burn4, 2.5, 2.5, 20.0, 1.0, 0.1, 0.1, 0.1)
+                                            THelper.addDecal(impactPos, THelper.TDecalTypes.bang_concrete_bang, 1.0, 1.0, 20.0, 1.0, 0.1, 0.1, 0.1)
                                         End If
-                                        If THelper.Exists(result2.HitEntity) AndAlso THelper.isVehicle(result2.HitEntity) Then
-                                            Dim position2 As Vector3 = result2.HitEntity.Position + Vector3.Normalize(Me.user.Position - result2.HitEntity.Position) * 2.0F
-                                            position2 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, result2.HitEntity, position2.X, position2.Y, position2.Z)
-                                            Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, result2.HitEntity, position2.X, position2.Y, position2.Z, 200.0, 200.0, 1)
+                                        If THelper.Exists(impactHit.HitEntity) AndAlso THelper.isVehicle(impactHit.HitEntity) Then
+                                            Dim dentPos As Vector3 = impactHit.HitEntity.Position + Vector3.Normalize(Me.user.Position - impactHit.HitEntity.Position) * 2.0F
+                                            dentPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, impactHit.HitEntity, dentPos.X, dentPos.Y, dentPos.Z)
+                                            Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, impactHit.HitEntity, dentPos.X, dentPos.Y, dentPos.Z, 200.0, 200.0, 1)
                                         End If
-                                        THelper.ptfx_triggerOnEntity(GhostRider.remoteProp, "ent_ray_ch2_farm_exp", "des_farmhouse", GhostRider.remoteProp.GetOffsetFromWorldCoords(zero), New Vector3(0.0F, -90.0F, 0.0F), 0.2 + GhostRider.rnd.NextDouble() * 0.1)
+                                        THelper.ptfx_triggerOnEntity(GhostRider.remoteProp, "ent_ray_ch2_farm_exp", "des_farmhouse", GhostRider.remoteProp.GetOffsetFromWorldCoords(impactPos), New Vector3(0.0F, -90.0F, 0.0F), 0.2 + GhostRider.rnd.NextDouble() * 0.1)
                                         ' The hidden muzzle effect made earlier is handed to TTempFx
                                         ' with the impact and muzzle points and taken out of muzzleFxPool,
                                         ' so the next tick starts a fresh one. muzzleFxPool is never empty
-                                        ' here: num > -1 means the muzzle bone exists, so muzzleFxPool was
+                                        ' here: muzzleBone > -1 means the muzzle bone exists, so muzzleFxPool was
                                         ' refilled above.
-                                        Dim tempPTFX As New GhostRider.TTempFx(GhostRider.muzzleFxPool(0), zero, muzzlePos)
+                                        Dim tracer As New GhostRider.TTempFx(GhostRider.muzzleFxPool(0), impactPos, muzzlePos)
                                         GhostRider.muzzleFxPool.RemoveAt(0)
                                     End If
                                 End If

@@ -525,17 +525,17 @@ Partial Public Class GhostRider
                     If getEntityBoneIndexByName(veh, "wheel_lr") > -1 Then
                         Dim posLB As Vector3 = getEntityBoneCoord(veh, "wheel_lr") + Vector3.WorldDown * (0.25F)
 
-                        Dim tempO As New TEffect(posLB)
+                        Dim fire As New TEffect(posLB)
 
-                        effects.Add(tempO)
+                        effects.Add(fire)
                     End If
 
                     If getEntityBoneIndexByName(veh, "wheel_rr") > -1 Then
                         Dim posRB As Vector3 = getEntityBoneCoord(veh, "wheel_rr") + Vector3.WorldDown * (0.25F)
 
-                        Dim tempO As New TEffect(posRB)
+                        Dim fire As New TEffect(posRB)
 
-                        effects.Add(tempO)
+                        effects.Add(fire)
                     End If
                 End If
             End If
@@ -602,7 +602,7 @@ Partial Public Class GhostRider
                             World.AddExplosion(raycastResults.HitCoords, ExplosionType.Molotov1, CSng(1 * bof), CSng(System.Math.Min(1, 0.2 * bof)))
 
                             If createRemoteProp() Then
-                                Dim tempO = New TTempPTFX(ptfx_startOnEntity(remoteProp, "scr_fin_fire_petrol_trev", "scr_finale1", remoteProp.GetOffsetFromWorldCoords(raycastResults.HitCoords), Vector3.Zero, bof), remoteProp, 10000, bof)
+                                Dim fx = New TTempPTFX(ptfx_startOnEntity(remoteProp, "scr_fin_fire_petrol_trev", "scr_finale1", remoteProp.GetOffsetFromWorldCoords(raycastResults.HitCoords), Vector3.Zero, bof), remoteProp, 10000, bof)
                             End If
                         End If
                     End If

@@ -10,12 +10,9 @@ Partial Public Class GhostRider
     Partial Private Class TVehicleBackup
 
         Private Sub turboTick()
-            Dim t As Date = Now
-            Dim s As TimeSpan = t.Subtract(turboTime)
-
             ' Boost only runs while less than 200 ms have passed since turboTime; otherwise the else
             ' branch restores normal power.
-            If s.TotalMilliseconds < 200 Then
+            If Now.Subtract(turboTime).TotalMilliseconds < 200 Then
                 turboOn = True
                 Native.Function.Call(Hash.MODIFY_VEHICLE_TOP_SPEED, veh, 15.0)
                 Native.Function.Call(Hash.SET_VEHICLE_CHEAT_POWER_INCREASE, veh, 15.0)
@@ -47,8 +44,7 @@ Partial Public Class GhostRider
                         End If
                     Next
                     turboFx.Add(THelper.ptfx_startOnEntity(veh, "ent_amb_fire_ring", "core", Vector3.Zero, New Vector3(0.0F, 0.0F, 0.0F), 0.001))
-                    Dim veh2 As Vehicle = getVeh()
-                    veh2.Velocity += forceVector * 15.0F
+                    getVeh().Velocity += forceVector * 15.0F
                 End If
                 ' If the flame handle is -1, the flame is started again.
                 If turboFlameFx = -1 Then

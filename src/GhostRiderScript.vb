@@ -56,11 +56,11 @@ Partial Public Class GhostRider
 
 					THelper.playSoundFromEntity(-1, "Explosion_02", user, "FBI_HEIST_ELEVATOR_SHAFT_DEBRIS_SOUNDS")
 
-					Dim uuris As Double = 0.5
-					If bReducedEffects Then uuris = 1.0R
+					Dim blastStep As Double = 0.5
+					If bReducedEffects Then blastStep = 1.0R
 					' Step 0.5 gives 14 blasts from 0.5 to 7.0, and step 1.0 gives 7, from 0.5 to
 					' 6.5.
-					For pos As Double = 0.5 To 7.0 Step uuris
+					For pos As Double = 0.5 To 7.0 Step blastStep
 						' Scale grows with distance but never below 0.35: pos 1 gives 0.35, 3.5
 						' gives 0.5 and 7 gives 1.
 						THelper.ptfx_triggerOnEntity(user, "ent_ray_pro1_vault_exp2", "des_vaultdoor", Vector3.RelativeFront * CSng(pos) + Vector3.RelativeBottom * 0.55F, New Vector3(0.0F, 0.0F, -105.0F), 0.4 * Max(0.35, pos / 7))
@@ -76,62 +76,61 @@ Partial Public Class GhostRider
 					Next
 					GameplayCamera.Shake(CameraShake.SmallExplosion, 0.2F)
 
-					Dim pbs = World.GetNearbyEntities(user.Position, 15.0F)
-					For ui = 0 To pbs.Length - 1
-						Dim pb = pbs(ui)
+					Dim nearby = World.GetNearbyEntities(user.Position, 15.0F)
+					For i = 0 To nearby.Length - 1
+						Dim ent = nearby(i)
 						' An exception from one entity is swallowed so the remaining entities are
 						' still processed.
 						Try
-							If THelper.Exists(pb) AndAlso pb.Handle <> user.Handle AndAlso Not pb.IsAttachedTo(user) AndAlso Not isBikeModel(pb) Then
-								Dim distance = pb.Position.DistanceTo(user.Position)
+							If THelper.Exists(ent) AndAlso ent.Handle <> user.Handle AndAlso Not ent.IsAttachedTo(user) AndAlso Not isBikeModel(ent) Then
+								Dim distance = ent.Position.DistanceTo(user.Position)
 								' An entity nearer to a point 0.1 behind the user than to the user
 								' lies behind them and is skipped.
-								If distance > pb.Position.DistanceTo(user.GetOffsetInWorldCoords(Vector3.RelativeBack * 0.1F)) Then Continue For
-								' ti is the point on the facing line at the entity's distance, so
-								' ry is how far the entity sits off that line.
-								Dim ti = user.Position + THelper.RotationToDirection(user.Rotation) * CSng(distance)
-								Dim ry = ti.DistanceTo(pb.Position)
-								If ry > 2.0R Then
+								If distance > ent.Position.DistanceTo(user.GetOffsetInWorldCoords(Vector3.RelativeBack * 0.1F)) Then Continue For
+								' linePoint is the point on the facing line at the entity's distance, so
+								' lineDist is how far the entity sits off that line.
+								Dim linePoint = user.Position + THelper.RotationToDirection(user.Rotation) * CSng(distance)
+								Dim lineDist = linePoint.DistanceTo(ent.Position)
+								If lineDist > 2.0R Then
 									' Beyond 2 units off the line, a ray cast from near the user's
-									' feet toward a point 2 units past ti still counts a direct
+									' feet toward a point 2 units past linePoint still counts a direct
 									' hit on this entity.
-									Dim result = World.Raycast(user.Position + Vector3.WorldDown * 0.2F, ti + Vector3.Normalize(pb.Position - ti) * 2.0F, IntersectOptions.Everything, user)
-									If result.DitHitEntity AndAlso result.HitEntity.Handle = pb.Handle Then ry = 1.0R
+									Dim result = World.Raycast(user.Position + Vector3.WorldDown * 0.2F, linePoint + Vector3.Normalize(ent.Position - linePoint) * 2.0F, IntersectOptions.Everything, user)
+									If result.DitHitEntity AndAlso result.HitEntity.Handle = ent.Handle Then lineDist = 1.0R
 								End If
-								If ry < 2.0R Then
-									If THelper.isPed(pb) Then THelper.damagePed(pb, 300, 1)
+								If lineDist < 2.0R Then
+									If THelper.isPed(ent) Then THelper.damagePed(ent, 300, 1)
 
-									Dim rz As TTempPTFX
-									Dim ep = 0.5R + rnd.NextDouble() * 0.2R
-									rz = New TTempPTFX(THelper.ptfx_startOnEntity(pb, "scr_ex2_jeep_engine_fire", "cut_exile2", Vector3.Zero, Vector3.Zero, ep), pb, 10000, ep, 5.0R)
-									THelper.ptfx_setAlpha(rz.fxid, 5.0R)
+									Dim fx As TTempPTFX
+									Dim size = 0.5R + rnd.NextDouble() * 0.2R
+									fx = New TTempPTFX(THelper.ptfx_startOnEntity(ent, "scr_ex2_jeep_engine_fire", "cut_exile2", Vector3.Zero, Vector3.Zero, size), ent, 10000, size, 5.0R)
+									THelper.ptfx_setAlpha(fx.fxid, 5.0R)
 
-									If THelper.isVehicle(pb) Then
-										If THelper.getEntityBoneIndexByName(pb, "engine") <> -1 Then
-											ep = 1.5R + rnd.NextDouble() * 0.5R
-											rz = New TTempPTFX(THelper.ptfx_startOnEntityBone(pb, "scr_ex2_jeep_engine_fire", "cut_exile2", THelper.getEntityBoneIndexByName(pb, "engine"), Vector3.Zero, Vector3.Zero, ep), pb, 10000, ep, 2.0R)
+									If THelper.isVehicle(ent) Then
+										If THelper.getEntityBoneIndexByName(ent, "engine") <> -1 Then
+											size = 1.5R + rnd.NextDouble() * 0.5R
+											fx = New TTempPTFX(THelper.ptfx_startOnEntityBone(ent, "scr_ex2_jeep_engine_fire", "cut_exile2", THelper.getEntityBoneIndexByName(ent, "engine"), Vector3.Zero, Vector3.Zero, size), ent, 10000, size, 2.0R)
 										End If
-										If THelper.getEntityBoneIndexByName(pb, "bumper_r") <> -1 Then
-											ep = 1.5R + rnd.NextDouble() * 0.5R
-											rz = New TTempPTFX(THelper.ptfx_startOnEntityBone(pb, "scr_ex2_jeep_engine_fire", "cut_exile2", THelper.getEntityBoneIndexByName(pb, "bumper_r"), Vector3.Zero, Vector3.Zero, ep), pb, 10000, ep, 2.0R)
+										If THelper.getEntityBoneIndexByName(ent, "bumper_r") <> -1 Then
+											size = 1.5R + rnd.NextDouble() * 0.5R
+											fx = New TTempPTFX(THelper.ptfx_startOnEntityBone(ent, "scr_ex2_jeep_engine_fire", "cut_exile2", THelper.getEntityBoneIndexByName(ent, "bumper_r"), Vector3.Zero, Vector3.Zero, size), ent, 10000, size, 2.0R)
 										End If
 
-										Dim lk As Vehicle = pb
-										lk.PetrolTankHealth -= 100.0F
+										CType(ent, Vehicle).PetrolTankHealth -= 100.0F
 
 										Dim damage = 150.0R
-										For Each rx In chainPieces
+										For Each piece In chainPieces
 											' Each chain piece dents the vehicle 1 unit from its
 											' centre toward that piece, converted to a local
 											' offset first. With no pieces there is no dent.
-											Dim ti2 = pb.Position + Vector3.Normalize(rx.chain.Position - pb.Position) * 1.0F
-											ti2 = [Function].Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, pb, ti2.X, ti2.Y, ti2.Z)
-											[Function].Call(Hash.SET_VEHICLE_DAMAGE, pb, ti2.X, ti2.Y, ti2.Z, damage, damage, 1)
+											Dim dentPos = ent.Position + Vector3.Normalize(piece.chain.Position - ent.Position) * 1.0F
+											dentPos = [Function].Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, ent, dentPos.X, dentPos.Y, dentPos.Z)
+											[Function].Call(Hash.SET_VEHICLE_DAMAGE, ent, dentPos.X, dentPos.Y, dentPos.Z, damage, damage, 1)
 										Next
 									End If
 
-									[Function].Call(Hash.START_ENTITY_FIRE, pb)
-									pb.ApplyForce(Vector3.Normalize(pb.Position - ti) * 10.0F, Vector3.WorldNorth + Vector3.WorldEast)
+									[Function].Call(Hash.START_ENTITY_FIRE, ent)
+									ent.ApplyForce(Vector3.Normalize(ent.Position - linePoint) * 10.0F, Vector3.WorldNorth + Vector3.WorldEast)
 								End If
 							End If
 						Catch ex As Exception

@@ -204,10 +204,10 @@ Partial Public Class GhostRider
 
                         setCollision(actChain, False, True)
 
-                        Dim beachChain As Boolean                                                           'this is the last chain in the list?
+                        Dim isLastPiece As Boolean                                                           'this is the last chain in the list?
                         ' Pieces are compared by Handle to find the last entry of chainPieces.
-                        beachChain = (chainPieces(chainPieces.Count - 1).chain.Handle = actChain.Handle)
-                        If Not beachChain Then
+                        isLastPiece = (chainPieces(chainPieces.Count - 1).chain.Handle = actChain.Handle)
+                        If Not isLastPiece Then
                             Dim nextChain As Prop = chainPieces(iChain + 1).chain
                             ' Each piece is driven toward the next one at a speed proportional to
                             ' the gap. A 0.1 gap with factor 12 gives 1.2 units per second.
