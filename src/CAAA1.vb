@@ -35,7 +35,7 @@ Partial Public Class GhostRider
                 waterFound = True 'if the vehicle is not in the water, then the native will always return false
             Else
                 ' The probe runs from 5 units above to 5 units below the vehicle.
-                waterFound = GTA.Native.Function.Call(Of Boolean)(CType(&HFFA5D878809819DBUL, GTA.Native.Hash), New GTA.Native.InputArgument() {pos.X, pos.Y, pos.Z + 5, pos.X, pos.Y, pos.Z - 5, probeResult})
+                waterFound = GTA.Native.Function.Call(Of Boolean)(GTA.Native.Hash.TEST_PROBE_AGAINST_WATER, New GTA.Native.InputArgument() {pos.X, pos.Y, pos.Z + 5, pos.X, pos.Y, pos.Z - 5, probeResult})
             End If
             If waterFound Then
                 pos.Z = CSng(THelper.getWaterHeight(pos))
@@ -132,7 +132,7 @@ Partial Public Class GhostRider
                     End If
 
                     Dim frontPos As GTA.Math.Vector3 = veh.GetOffsetInWorldCoords(GTA.Math.Vector3.RelativeFront * 1.5F)
-                    Dim frontInWater As Boolean = GTA.Native.Function.Call(Of Boolean)(CType(&HFFA5D878809819DBUL, GTA.Native.Hash), New GTA.Native.InputArgument() {
+                    Dim frontInWater As Boolean = GTA.Native.Function.Call(Of Boolean)(GTA.Native.Hash.TEST_PROBE_AGAINST_WATER, New GTA.Native.InputArgument() {
                                                                            frontPos.X, frontPos.Y, frontPos.Z + 1,
                                                                            frontPos.X, frontPos.Y, frontPos.Z - 5, probeResult})
                     ' frontDryTime is refreshed whenever the front probe finds no water. Carrier
@@ -243,14 +243,14 @@ Partial Public Class GhostRider
                 ' hit and 1 otherwise. In wall mode it always gets 1.
                 Dim r As GTA.RaycastResult = GTA.World.Raycast(driver.GetOffsetInWorldCoords(GTA.Math.Vector3.RelativeTop * 0.5F), driver.GetOffsetInWorldCoords(GTA.Math.Vector3.RelativeTop * 1.5F), GTA.IntersectOptions.Everything, driver)
                 If r.DitHitAnything Then
-                    GTA.Native.Function.Call(CType(&H7A6535691B477C48UL, GTA.Native.Hash), New GTA.Native.InputArgument() {driver, 0})
+                    GTA.Native.Function.Call(GTA.Native.Hash.SET_PED_CAN_BE_KNOCKED_OFF_VEHICLE, New GTA.Native.InputArgument() {driver, 0})
                 Else
-                    GTA.Native.Function.Call(CType(&H7A6535691B477C48UL, GTA.Native.Hash), New GTA.Native.InputArgument() {driver, 1})
+                    GTA.Native.Function.Call(GTA.Native.Hash.SET_PED_CAN_BE_KNOCKED_OFF_VEHICLE, New GTA.Native.InputArgument() {driver, 1})
                 End If
             End If
 
             If inWallMode Then
-                GTA.Native.Function.Call(CType(&H7A6535691B477C48UL, GTA.Native.Hash), New GTA.Native.InputArgument() {driver, 1})
+                GTA.Native.Function.Call(GTA.Native.Hash.SET_PED_CAN_BE_KNOCKED_OFF_VEHICLE, New GTA.Native.InputArgument() {driver, 1})
                 'detect first if there's a wall in front
                 Dim r, r2 As GTA.RaycastResult
                 r = GTA.World.Raycast(veh.Position, veh.GetOffsetInWorldCoords(GTA.Math.Vector3.RelativeBottom * 2.0F), GTA.IntersectOptions.Everything, veh)
@@ -366,8 +366,8 @@ Partial Public Class GhostRider
 
             If THelper.Exists(veh) Then
                 THelper.setEntityProofs(veh, False, False, False, False, False, False, False, False)
-                GTA.Native.Function.Call(CType(&H93A3996368C94158UL, GTA.Native.Hash), New GTA.Native.InputArgument() {veh, 1.0})
-                GTA.Native.Function.Call(CType(&HB59E4BD37AE292DBUL, GTA.Native.Hash), New GTA.Native.InputArgument() {veh, 1.0})
+                GTA.Native.Function.Call(GTA.Native.Hash.MODIFY_VEHICLE_TOP_SPEED, New GTA.Native.InputArgument() {veh, 1.0})
+                GTA.Native.Function.Call(GTA.Native.Hash.SET_VEHICLE_CHEAT_POWER_INCREASE, New GTA.Native.InputArgument() {veh, 1.0})
             End If
 
             ' Effect handles use -1 as "none". Stopped handles are reset to -1 so a second call
@@ -386,7 +386,7 @@ Partial Public Class GhostRider
                 THelper.ptfx_stop(ks)
                 ks = -1
             End If
-            GTA.Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, GTA.Native.Hash), New GTA.Native.InputArgument() {veh})
+            GTA.Native.Function.Call(GTA.Native.Hash.STOP_ENTITY_FIRE, New GTA.Native.InputArgument() {veh})
         End Sub
 
         Public Sub startTurbo()
@@ -399,7 +399,7 @@ Partial Public Class GhostRider
                     ' When not on all wheels, turboTime is still refreshed if there is water from 1 above
                     ' to 0.5 below the rear-left wheel. Failing that, map geometry within 0.4
                     ' below the wheel also counts.
-                    onSurface = GTA.Native.Function.Call(Of Boolean)(CType(&HFFA5D878809819DBUL, GTA.Native.Hash), New GTA.Native.InputArgument() {wheelPos.X, wheelPos.Y, wheelPos.Z + 1, wheelPos.X, wheelPos.Y, wheelPos.Z - 0.5, probeOut})
+                    onSurface = GTA.Native.Function.Call(Of Boolean)(GTA.Native.Hash.TEST_PROBE_AGAINST_WATER, New GTA.Native.InputArgument() {wheelPos.X, wheelPos.Y, wheelPos.Z + 1, wheelPos.X, wheelPos.Y, wheelPos.Z - 0.5, probeOut})
                 End If
                 If onSurface Then
                     turboTime = Now

@@ -102,24 +102,24 @@ Partial Public Class GhostRider
         End If
 
         Dim transformFx As List(Of Integer) = New List(Of Integer)()
-        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 24818, "fire_wrecked_car_vent", "core", New Vector3(0.35F, 0.03F, (-0.05F)), New Vector3(0.0F, 90.0F, 0.0F), 0.55))
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, Bone.SKEL_Spine3, "fire_wrecked_car_vent", "core", New Vector3(0.35F, 0.03F, (-0.05F)), New Vector3(0.0F, 90.0F, 0.0F), 0.55))
         ' The alpha is applied to whatever was added last, so each setAlpha must directly follow
         ' its add. The two drip effects at the end keep the default alpha.
         THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 0.5)
-        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 31086, "cs_agency_toaster_smoke", "cut_agencyheist", New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 2.0))
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, Bone.SKEL_Head, "cs_agency_toaster_smoke", "cut_agencyheist", New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 2.0))
         THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 0.5)
-        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 60309, "cs_agency_toaster_smoke", "cut_agencyheist", New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 1.0))
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, Bone.PH_L_Hand, "cs_agency_toaster_smoke", "cut_agencyheist", New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 1.0))
         THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 0.5)
-        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 28422, "cs_agency_toaster_smoke", "cut_agencyheist", New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 1.0))
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, Bone.PH_R_Hand, "cs_agency_toaster_smoke", "cut_agencyheist", New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 1.0))
         THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 0.5)
-        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 31086, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2F, 0.0F, 0.35F), New Vector3(0.0F, 90.0F, 0.0F), 0.0005))
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, Bone.SKEL_Head, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2F, 0.0F, 0.35F), New Vector3(0.0F, 90.0F, 0.0F), 0.0005))
         THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 1.35)
-        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 31086, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2F, 0.15F, (-0.15F)), New Vector3(0.0F, 90.0F, 0.0F), 0.0005))
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, Bone.SKEL_Head, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2F, 0.15F, (-0.15F)), New Vector3(0.0F, 90.0F, 0.0F), 0.0005))
         THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 1.35)
-        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 31086, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2F, (-0.15F), (-0.15F)), New Vector3(0.0F, 90.0F, 0.0F), 0.0005))
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, Bone.SKEL_Head, "scr_ojdg4_boat_wreck_fire", "scr_oddjobtraffickingair", New Vector3(0.2F, (-0.15F), (-0.15F)), New Vector3(0.0F, 90.0F, 0.0F), 0.0005))
         THelper.ptfx_setAlpha(transformFx(transformFx.Count - 1), 1.35)
-        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 60309, "scr_sol1_fire_drip", "scr_martin1", New Vector3((-0.015F), 0.035F, 0.0F), New Vector3(0.0F, 0.0F, (-90.0F)), 1.5))
-        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, 28422, "scr_sol1_fire_drip", "scr_martin1", New Vector3((-0.015F), 0.035F, 0.0F), New Vector3(0.0F, 0.0F, (-90.0F)), 1.5))
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, Bone.PH_L_Hand, "scr_sol1_fire_drip", "scr_martin1", New Vector3((-0.015F), 0.035F, 0.0F), New Vector3(0.0F, 0.0F, (-90.0F)), 1.5))
+        transformFx.Add(THelper.ptfx_startOnPedBone(Game.Player.Character, Bone.PH_R_Hand, "scr_sol1_fire_drip", "scr_martin1", New Vector3((-0.015F), 0.035F, 0.0F), New Vector3(0.0F, 0.0F, (-90.0F)), 1.5))
 
         If kneel Then
             THelper.anim_setAnimTime(Game.Player.Character, "misstrevor1", "ortega_stand_to_kneel_ort", 0.32)
@@ -176,7 +176,7 @@ Partial Public Class GhostRider
             ' originalHash is read before the model can change. saveUserWeapons below stores
             ' weapons under the current model hash, and restorePedWeapons after the swap must look them up
             ' under that same key after the swap.
-            Dim originalHash As Integer = CInt(Game.Player.Character.Model.Hash)
+            Dim originalHash As Integer = Game.Player.Character.Model.Hash
             Me.originalModel = Game.Player.Character.Model
             Dim vehicle As GTA.Vehicle = Game.Player.Character.CurrentVehicle
             Dim vehicleSeat As GTA.VehicleSeat = GTA.VehicleSeat.Driver

@@ -189,7 +189,7 @@ done:
                 If flameThrowerOff Then
                     flameThrowerOff = False
                     Native.Function.Call(Hash.SET_PED_MOVEMENT_CLIPSET, user, "move_action@generic@core", 1.0)
-                    flameRingFx.Add(THelper.ptfx_startOnPedBone(user, 31086, "ent_amb_fire_ring", "core", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.0001))
+                    flameRingFx.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_Head, "ent_amb_fire_ring", "core", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.0001))
 
                     ' Backdated by 1 s so the 200 ms damage pulse fires on the first flame tick.
                     lastFlamePulse = Now.Subtract(New TimeSpan(0, 0, 1))
@@ -199,17 +199,17 @@ done:
                 ' while flaming and falls back after.
                 If jawAngle < 15 Then
                     jawAngle += 1
-                    If THelper.Exists(jaw) Then jaw.AttachTo(user, user.GetBoneIndex(31086), New Vector3(0.02, 0.035, 0), New Vector3(180, 90, jawAngle))
+                    If THelper.Exists(jaw) Then jaw.AttachTo(user, user.GetBoneIndex(Bone.SKEL_Head), New Vector3(0.02, 0.035, 0), New Vector3(180, 90, jawAngle))
                 End If
 
-                ' Three flame effects are placed along the hand at growing offsets and sizes.
+                ' Three flame effects are placed out from the head at growing offsets and sizes.
                 ' After 6000 ms they are stopped and cleared, so the next tick starts them again.
                 ' Ids of -1 are never stopped.
                 If flameFx.Count = 0 Then
                     angleOffset = 10
-                    flameFx.Add(THelper.ptfx_startOnPedBone(user, 31086, "ent_sht_flame", "core", New Vector3(0, 0.15, 0), New Vector3(0, 90, 95 - angleOffset), 1.25))
-                    flameFx.Add(THelper.ptfx_startOnPedBone(user, 31086, "ent_sht_flame", "core", New Vector3(0, 1.2, 0), New Vector3(0, 90, 85 - angleOffset), 2.5))
-                    flameFx.Add(THelper.ptfx_startOnPedBone(user, 31086, "ent_sht_flame", "core", New Vector3(0, 2.5, 0), New Vector3(0, 90, 80 - angleOffset), 5))
+                    flameFx.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_Head, "ent_sht_flame", "core", New Vector3(0, 0.15, 0), New Vector3(0, 90, 95 - angleOffset), 1.25))
+                    flameFx.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_Head, "ent_sht_flame", "core", New Vector3(0, 1.2, 0), New Vector3(0, 90, 85 - angleOffset), 2.5))
+                    flameFx.Add(THelper.ptfx_startOnPedBone(user, Bone.SKEL_Head, "ent_sht_flame", "core", New Vector3(0, 2.5, 0), New Vector3(0, 90, 80 - angleOffset), 5))
                     flameFxStart = Now
                 ElseIf (Now.Subtract(flameFxStart).TotalMilliseconds > 6000) Then
                     For Each fxId In flameFx
@@ -274,7 +274,7 @@ done:
 
                 If jawAngle > 0 Then
                     jawAngle -= 1
-                    If THelper.Exists(jaw) Then jaw.AttachTo(user, user.GetBoneIndex(31086), New Vector3(0.02, 0.035, 0), New Vector3(180, 90, jawAngle))
+                    If THelper.Exists(jaw) Then jaw.AttachTo(user, user.GetBoneIndex(Bone.SKEL_Head), New Vector3(0.02, 0.035, 0), New Vector3(180, 90, jawAngle))
                 End If
             End If
         End Sub
@@ -495,7 +495,7 @@ done:
                         End If
 
                         user.Task.ClearAll()
-                        If Not CType(user, Entity).IsAttached Then user.Task.ClearAllImmediately()
+                        If Not user.IsAttached Then user.Task.ClearAllImmediately()
                         If Not THelper.Exists(user.CurrentVehicle) Then
                             THelper.anim_playPedAnim(user, "weapons@projectile@", "throw_m_fb_stand", 8, THelper.animFlags.normal, False)
                         Else

@@ -53,7 +53,7 @@ Partial Public Class GhostRider
                             playSoundFromEntity(-1, "Architect_Fall", Me.target, "FBI_HEIST_SOUNDSET")
                             setPedToRagdoll(CType(Me.target, Ped), 2000, 2000, 0, True, True, False)
                             setEntityProofs(Me.target, False, True, True, False, False, False, False, False)
-                            Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), target)
+                            Native.Function.Call(Hash.STOP_ENTITY_FIRE, target)
                             Me.target.IsInvincible = True
                         ElseIf isVehicle(target) Then
                             ptfx_triggerOnEntity(Me.target, "ent_ray_big_drill_start_sparks", "des_bigjobdrill", Vector3.Zero, Vector3.Zero, 1.5)
@@ -108,10 +108,10 @@ Partial Public Class GhostRider
                             Native.Function.Call(CType(&HF19D095E42D430CCUL, Hash), target, 1, 1)
                         End If
                         anim_stopPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 2)
-                        chainAttackFx.Add(ptfx_startOnPedBone(user, 31086, "ent_sht_flame", "core", New Vector3(0, 0.15, 0), New Vector3(0, 90, 90), 2.25))
-                        chainAttackFx.Add(ptfx_startOnPedBone(user, 31086, "ent_sht_flame", "core", New Vector3(0, 1.2, 0), New Vector3(0, 90, 80), 3.5))
-                        chainAttackFx.Add(ptfx_startOnPedBone(user, 31086, "ent_sht_flame", "core", New Vector3(0, 2.5, 0), New Vector3(0, 90, 75), 5))
-                        chainAttackFx.Add(ptfx_startOnPedBone(user, 31086, "ent_amb_fire_ring", "core", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.001))
+                        chainAttackFx.Add(ptfx_startOnPedBone(user, Bone.SKEL_Head, "ent_sht_flame", "core", New Vector3(0, 0.15, 0), New Vector3(0, 90, 90), 2.25))
+                        chainAttackFx.Add(ptfx_startOnPedBone(user, Bone.SKEL_Head, "ent_sht_flame", "core", New Vector3(0, 1.2, 0), New Vector3(0, 90, 80), 3.5))
+                        chainAttackFx.Add(ptfx_startOnPedBone(user, Bone.SKEL_Head, "ent_sht_flame", "core", New Vector3(0, 2.5, 0), New Vector3(0, 90, 75), 5))
+                        chainAttackFx.Add(ptfx_startOnPedBone(user, Bone.SKEL_Head, "ent_amb_fire_ring", "core", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.001))
                         chainAttackFx.Add(ptfx_startOnEntity(target, "scr_sol1_fire_drip", "scr_martin1", New Vector3(0, 0, -0.1), New Vector3(0, 0, 0), 1))
                         chainAttackFx.Add(ptfx_startOnEntity(target, "scr_ojdg4_train_fire", "scr_oddjobtraffickingair", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.35))
                         ' This sets the alpha of the last handle in chainAttackFx, which is the train fire
@@ -119,7 +119,7 @@ Partial Public Class GhostRider
                         ' one gets the alpha.
                         ptfx_setAlpha(chainAttackFx(chainAttackFx.Count - 1), 100)
                         setEntityProofs(Me.target, False, True, True, False, False, False, False, False)
-                        Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), target)
+                        Native.Function.Call(Hash.STOP_ENTITY_FIRE, target)
                         Me.target.IsInvincible = True
                         user.Task.LookAt(target)
                         If isPed(target) Then
@@ -156,7 +156,7 @@ Partial Public Class GhostRider
                     If isPed(target) AndAlso target.Health < 350 Then
                         If mGhostRiderPedModelTimer Mod 10 = 0 Then
                             targetAlpha -= 1
-                            If target.Handle <> Game.Player.Character.Handle Then Native.Function.Call(CType(&H44A0870B7E92D7C0UL, Hash), target, CInt(targetAlpha))
+                            If target.Handle <> Game.Player.Character.Handle Then Native.Function.Call(Hash.SET_ENTITY_ALPHA, target, CInt(targetAlpha))
                         End If
                     End If
                     ' The gap here is not scaled, which gives a softer hold than the ten times gap
@@ -182,8 +182,8 @@ Partial Public Class GhostRider
                                 ' five hits stacked vertically on the side facing the user.
                                 While i <= 0.5
                                     Dim outPos As Vector3 = Me.target.Position + Vector3.Normalize(user.Position - Me.target.Position) * 2
-                                    outPos = Native.Function.Call(Of Vector3)(CType(&H2274BC1C4885E333UL, Hash), target, outPos.X, outPos.Y, outPos.Z + i)
-                                    Native.Function.Call(CType(&HA1DD317EA8FD4F29UL, Hash), target, outPos.X, outPos.Y, outPos.Z, 200.0, 200.0, 1)
+                                    outPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, target, outPos.X, outPos.Y, outPos.Z + i)
+                                    Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, target, outPos.X, outPos.Y, outPos.Z, 200.0, 200.0, 1)
                                     i += 0.25
                                 End While
                                 ' Next's upper bound is exclusive, so the door index is 0 to 7.

@@ -420,9 +420,9 @@ Partial Public Class GhostRider
                                                     boneIndex = boneOut.GetResult(Of Integer)()
                                                     Native.Function.Call(Hash.CLEAR_PED_LAST_DAMAGE_BONE, impactHit.HitEntity)
                                                 Else
-                                                    ' This fixed bone index is used when no last damage
+                                                    ' The upper spine is used when no last damage
                                                     ' bone is reported.
-                                                    boneIndex = 24818
+                                                    boneIndex = Bone.SKEL_Spine3
                                                 End If
                                                 Dim fx As New GhostRider.TTempPTFX(THelper.ptfx_startOnPedBone(impactHit.HitEntity, boneIndex, "ent_ray_meth_fires", "core", Vector3.Zero, Vector3.Zero, 0.1 + GhostRider.rnd.NextDouble() * 0.2), impactHit.HitEntity, 5000, -1.0, -1.0)
                                                 THelper.ptfx_setAlpha(fx.fxid, 2.0)
@@ -430,7 +430,7 @@ Partial Public Class GhostRider
                                                 Dim fx As New GhostRider.TTempPTFX(THelper.ptfx_startOnEntity(impactHit.HitEntity, "ent_ray_meth_fires", "core", impactHit.HitEntity.GetOffsetFromWorldCoords(impactPos + direction * 0.051F), Vector3.Zero, 0.1 + GhostRider.rnd.NextDouble() * 0.2), impactHit.HitEntity, 5000, -1.0, -1.0)
                                                 THelper.ptfx_setAlpha(fx.fxid, 2.0)
                                             End If
-                                            Native.Function.Call(CType(&HF6A9D9708F6F23DFUL, Hash), impactHit.HitEntity)
+                                            Native.Function.Call(Hash.START_ENTITY_FIRE, impactHit.HitEntity)
                                         Else
                                             Dim fx As New GhostRider.TTempPTFX(THelper.ptfx_startOnEntity(GhostRider.remoteProp, "ent_ray_meth_fires", "core", GhostRider.remoteProp.GetOffsetFromWorldCoords(impactPos), Vector3.Zero, 0.1 + GhostRider.rnd.NextDouble() * 0.2), Nothing, 5000, -1.0, -1.0)
                                             THelper.ptfx_setAlpha(fx.fxid, 2.0)

@@ -33,10 +33,10 @@ Partial Public Class GhostRider
                 ' True, so any native added here needs its counterpart there.
                 If Me.bExecute AndAlso THelper.Exists(Me.victim) Then
                     Me.victim.BlockPermanentEvents = True
-                    Native.Function.Call(CType(7166301455914477326UL, Hash), New Native.InputArgument() {Me.victim, False})
-                    Native.Function.Call(CType(1058443069242033984UL, Hash), New Native.InputArgument() {Me.victim, False})
-                    Native.Function.Call(CType(13470842991174582308UL, Hash), New Native.InputArgument() {Me.victim, False})
-                    Native.Function.Call(CType(17884882337142951235UL, Hash), New Native.InputArgument() {Me.victim, False})
+                    Native.Function.Call(Hash.SET_PED_CAN_PLAY_AMBIENT_ANIMS, New Native.InputArgument() {Me.victim, False})
+                    Native.Function.Call(Hash.SET_PED_CAN_PLAY_AMBIENT_BASE_ANIMS, New Native.InputArgument() {Me.victim, False})
+                    Native.Function.Call(Hash.SET_PED_CAN_PLAY_GESTURE_ANIMS, New Native.InputArgument() {Me.victim, False})
+                    Native.Function.Call(Hash.SET_PED_CAN_PLAY_VISEME_ANIMS, New Native.InputArgument() {Me.victim, False})
                 End If
 
                 If Me.penanceDidTick1 Then
@@ -104,8 +104,8 @@ Partial Public Class GhostRider
                                 ' through stage 2 does not stack them. Flames on user go in finishFXList, fire
                                 ' on the victim goes in fireFXList.
                                 If Me.finishFXList.Count = 0 Then
-                                    Me.finishFXList.Add(THelper.ptfx_startOnPedBone(Me.user, 31086, "ent_sht_flame", "core", New Vector3(0, 0, 0), New Vector3(0, 90, 110), 0.5))
-                                    Me.finishFXList.Add(THelper.ptfx_startOnPedBone(Me.user, 31086, "ent_amb_fire_ring", "core", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.001))
+                                    Me.finishFXList.Add(THelper.ptfx_startOnPedBone(Me.user, Bone.SKEL_Head, "ent_sht_flame", "core", New Vector3(0, 0, 0), New Vector3(0, 90, 110), 0.5))
+                                    Me.finishFXList.Add(THelper.ptfx_startOnPedBone(Me.user, Bone.SKEL_Head, "ent_amb_fire_ring", "core", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.001))
                                     Me.fireFXList.Add(THelper.ptfx_startOnEntity(Me.victim, "ent_amb_fbi_fire_wall_lg", "core", New Vector3(0, 0, -0.1F), New Vector3(0, 0, 0), 0.8))
                                     Me.fireFXList.Add(THelper.ptfx_startOnEntity(Me.victim, "scr_ojdg4_train_fire", "scr_oddjobtraffickingair", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.35))
                                     THelper.ptfx_setAlpha(Me.fireFXList(Me.fireFXList.Count - 1), 10)
@@ -132,7 +132,7 @@ Partial Public Class GhostRider
                                 ' The finish starts once the victim is within 2 m of user or 2 s
                                 ' after lastUpdateTime.
                                 If Me.victim.Position.DistanceTo(Me.user.Position) < 2 OrElse Now.Subtract(Me.lastUpdateTime).TotalMilliseconds > 2000 Then
-                                    Native.Function.Call(CType(9155205527417199359UL, Hash), New Native.InputArgument() {Me.victim})
+                                    Native.Function.Call(Hash.STOP_ENTITY_FIRE, New Native.InputArgument() {Me.victim})
                                     THelper.anim_playPedAnim(Me.victim, "ragdoll@human", "electrocute_cuffed", 8, THelper.animFlags.unk2_air, False)
                                     THelper.anim_playPedAnim(Me.user, "move_action@mp_female@unarmed@core", "idle", 4, THelper.animFlags.normal, False)
                                     Me.finishStep = 1
@@ -186,17 +186,17 @@ Partial Public Class GhostRider
                                 End If
                             ElseIf Me.finishStep = 4 Then
                                 Me.drawQuickBloodFX()
-                                Native.Function.Call(CType(17773976481860363231UL, Hash), New Native.InputArgument() {Me.victim})
+                                Native.Function.Call(Hash.START_ENTITY_FIRE, New Native.InputArgument() {Me.victim})
                                 ' The native runs every tick of step 4 and once more after 200 ms,
                                 ' when user is also turned 5 degrees.
                                 If Now.Subtract(Me.finishStart).TotalMilliseconds > 200 Then
-                                    Native.Function.Call(CType(17773976481860363231UL, Hash), New Native.InputArgument() {Me.victim})
+                                    Native.Function.Call(Hash.START_ENTITY_FIRE, New Native.InputArgument() {Me.victim})
                                     Me.user.Heading -= 5
                                     Me.finishStep = 5
                                 End If
                             ElseIf Me.finishStep = 5 Then
                                 World.DrawLightWithRange(Me.victim.Position + Vector3.WorldUp * 1.5F, Color.FromArgb(255, 255, 200, 25), 2, 100)
-                                Native.Function.Call(CType(9155205527417199359UL, Hash), New Native.InputArgument() {Me.victim})
+                                Native.Function.Call(Hash.STOP_ENTITY_FIRE, New Native.InputArgument() {Me.victim})
                                 ' Both branches end with finishStep = -1 and bExecute = False, so
                                 ' step 5 runs exactly once. The effect burst and removal happen
                                 ' only if 500 damage can finish the victim.
@@ -243,7 +243,7 @@ Partial Public Class GhostRider
                                         Me.victim = Nothing
                                     End If
                                 Else
-                                    Native.Function.Call(CType(9155205527417199359UL, Hash), New Native.InputArgument() {Me.victim})
+                                    Native.Function.Call(Hash.STOP_ENTITY_FIRE, New Native.InputArgument() {Me.victim})
                                     THelper.damagePed(Me.victim, 500, 1)
                                 End If
                                 Me.finishStart = Now
@@ -307,10 +307,10 @@ Partial Public Class GhostRider
                     If THelper.Exists(Me.victim) Then
                         THelper.anim_stopPedAnim(Me.victim, "stungun@standing", "damage", 2)
                         Me.victim.BlockPermanentEvents = False
-                        Native.Function.Call(CType(7166301455914477326UL, Hash), New Native.InputArgument() {Me.victim, True})
-                        Native.Function.Call(CType(1058443069242033984UL, Hash), New Native.InputArgument() {Me.victim, True})
-                        Native.Function.Call(CType(13470842991174582308UL, Hash), New Native.InputArgument() {Me.victim, True})
-                        Native.Function.Call(CType(17884882337142951235UL, Hash), New Native.InputArgument() {Me.victim, True})
+                        Native.Function.Call(Hash.SET_PED_CAN_PLAY_AMBIENT_ANIMS, New Native.InputArgument() {Me.victim, True})
+                        Native.Function.Call(Hash.SET_PED_CAN_PLAY_AMBIENT_BASE_ANIMS, New Native.InputArgument() {Me.victim, True})
+                        Native.Function.Call(Hash.SET_PED_CAN_PLAY_GESTURE_ANIMS, New Native.InputArgument() {Me.victim, True})
+                        Native.Function.Call(Hash.SET_PED_CAN_PLAY_VISEME_ANIMS, New Native.InputArgument() {Me.victim, True})
                     End If
                 Catch
 

@@ -114,7 +114,7 @@ Partial Public Class GhostRider
         ' EntityUpdate_interval is both the tick interval in milliseconds and the step of
         ' mGhostRiderPedModelTimer. The Mod 100 and Mod 1000 checks depend on it dividing 100
         ' evenly.
-        Interval = CInt(EntityUpdate_interval)
+        Interval = EntityUpdate_interval
 
         bDamageCheck_allAround = True
         mScriptStartTime = Now
@@ -284,7 +284,7 @@ Partial Public Class GhostRider
         ' This counter advances by the tick interval, not by real elapsed time. With the default
         ' of 5 it steps 0, 5, ..., 1000, 1005 and then resets to 0. It stops while the script is
         ' disabled, because the exit above skips it.
-        mGhostRiderPedModelTimer = CShort(mGhostRiderPedModelTimer + EntityUpdate_interval)
+        mGhostRiderPedModelTimer += EntityUpdate_interval
         If mGhostRiderPedModelTimer > 1000 Then
             mGhostRiderPedModelTimer = 0
             Native.Function.Call(CType(1135708215248050196L, Native.Hash), bikeModel.Hash, True)
@@ -455,7 +455,7 @@ Partial Public Class GhostRider
                     wheelPos = getEntityBoneCoord(bike.veh, "wheel_lr")
                     groundRay = World.Raycast(wheelPos, wheelPos + GTA.Math.Vector3.WorldDown * 0.5F, IntersectOptions.Map)
                     probeOut = New Native.OutputArgument()
-                    probeHit = Native.Function.Call(Of Boolean)(CType(-25376210815542821L, Native.Hash), wheelPos.X, wheelPos.Y, wheelPos.Z + 1.0F, wheelPos.X, wheelPos.Y, wheelPos.Z - 0.5, probeOut)
+                    probeHit = Native.Function.Call(Of Boolean)(Native.Hash.TEST_PROBE_AGAINST_WATER, wheelPos.X, wheelPos.Y, wheelPos.Z + 1.0F, wheelPos.X, wheelPos.Y, wheelPos.Z - 0.5, probeOut)
                     If groundRay.DitHitAnything OrElse probeHit Then
                         rot = bike.getVeh().Rotation
                         ' Below 45 degrees of pitch, accelerating pushes the bike up. Vehicles
@@ -609,7 +609,7 @@ Partial Public Class GhostRider
                 If CInt(activeRider.attackMode) > 4 Then activeRider.attackMode = TGhostRider.TAttackMode.fireball
                 currentAttackMode = activeRider.attackMode
                 ini_File.WriteINI("attackMode", "general", CStr(CInt(activeRider.attackMode)))
-                Native.Function.Call(CType(-5797657820774978577L, Native.Hash), activeRider.user, "move_m@brave", 1.0)
+                Native.Function.Call(Native.Hash.SET_PED_MOVEMENT_CLIPSET, activeRider.user, "move_m@brave", 1.0)
                 UI.ShowSubtitle("Attackmode: " & activeRider.getAttackModeStr())
             End If
             ' playerFlagDisabled records that the call was made with False. The call with True is
