@@ -629,17 +629,17 @@ Public Class TMenu
             Next
         End If
 
-        Dim tf As New TMenuItem(sName, sCaption)
+        Dim item As New TMenuItem(sName, sCaption)
         ' Cursor at 0 appends. Otherwise the new item is inserted at the page's cursor and pushes
         ' the item there down one place.
         If lastMenuOnScreenCreated.index = 0 Then
-            lastMenuOnScreenCreated.itens.Add(tf)
+            lastMenuOnScreenCreated.itens.Add(item)
         Else
-            lastMenuOnScreenCreated.itens.Insert(lastMenuOnScreenCreated.index, tf)
+            lastMenuOnScreenCreated.itens.Insert(lastMenuOnScreenCreated.index, item)
         End If
 
-        lastMenuOnScreenCreated.latestItemCreated = tf
-        tf.value = sValue
+        lastMenuOnScreenCreated.latestItemCreated = item
+        item.value = sValue
         Return lastMenuOnScreenCreated.latestItemCreated
 
     End Function
