@@ -67,10 +67,10 @@ Partial Public Class GhostRider : Inherits Script
                         fireballs.Add(heldFireball)
                     End If
                 Else
-                    removeChainChallenge()
+                    removeHeldFireball()
                 End If
             Else
-                removeChainChallenge()
+                removeHeldFireball()
             End If
 done:
 

@@ -337,11 +337,11 @@ Partial Public Class GhostRider
             Dim lastUpdateTime As Date
             Dim fireFXList As New List(Of Integer)
             Public bExecute As Boolean = True
-            Dim penanceDidTick1 As Boolean = False
-            Dim liftingVictim As Boolean = False
+            Dim executed As Boolean = False
+            Dim guiltyLinePending As Boolean = False
             Dim jawProp As Prop = Nothing
             Dim stunGunned As Boolean = False
-            Dim bitCounter As Short = 0
+            Dim stunStep As Short = 0
             Public inProgress As Boolean = False
             Public gr As TGhostRider = Nothing
             Dim readyForFinishing As Boolean = False
@@ -349,11 +349,11 @@ Partial Public Class GhostRider
             Dim finishStart As Date
 
             Dim finishFXList As New List(Of Integer)
-            Dim doAbs As Boolean = True
+            Dim eyesLinePending As Boolean = True
 
-            Dim level0To1 As Double = 0.27
+            Dim throwAnimTime As Double = 0.27
 
-            Dim didPlayFinishSound As Boolean = False
+            Dim rewindingThrow As Boolean = False
             Sub New(pVictim As Ped, pUser As Ped, pGR As TGhostRider)
 
                 victim = pVictim
@@ -389,8 +389,8 @@ Partial Public Class GhostRider
                     THelper.play3DSound(soundsPath & "you.wav", user, False, 1, 150)
 
                     If THelper.Exists(gr.jaw) Then
-                        Dim a1 As New TPenancePaintJaw(gr.jaw, user, 1)
-                        gr.jawAnims.Add(a1)
+                        Dim jawAnim As New TPenancePaintJaw(gr.jaw, user, 1)
+                        gr.jawAnims.Add(jawAnim)
                     End If
 
                     victim.Task.TurnTo(user)
@@ -426,8 +426,8 @@ Partial Public Class GhostRider
 
                 inProgress = True
                 If THelper.Exists(victim) Then
-                    liftingVictim = True
-                    penanceDidTick1 = True
+                    guiltyLinePending = True
+                    executed = True
 
                     THelper.playScream(victim)
 

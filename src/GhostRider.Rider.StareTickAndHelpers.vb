@@ -15,10 +15,10 @@ Partial Public Class GhostRider
                 If THelper.Exists(Me.victim) Then Me.user.Task.LookAt(Me.victim, 1000)
                 If THelper.anim_isPlayingPedAnim(Me.user, "oddjobs@suicide", "bystander_pointinto", 1) Then THelper.anim_setAnimSpeed(Me.user, "oddjobs@suicide", "bystander_pointinto", 1.1)
 
-                If Me.liftingVictim Then
-                    ' liftingVictim is a one-shot flag. The guilty line plays once, 700 ms after lastUpdateTime.
+                If Me.guiltyLinePending Then
+                    ' guiltyLinePending is a one-shot flag. The guilty line plays once, 700 ms after lastUpdateTime.
                     If Now.Subtract(Me.lastUpdateTime).TotalMilliseconds > 700 Then
-                        Me.liftingVictim = False
+                        Me.guiltyLinePending = False
                         THelper.play3DSound(GhostRider.soundsPath & "guilty.wav", Me.user, False, 1, 150)
                         If THelper.Exists(Me.gr.jaw) Then
                             Dim lipSync As New TPenancePaintJaw(Me.gr.jaw, Me.user, 2)
@@ -39,7 +39,7 @@ Partial Public Class GhostRider
                     Native.Function.Call(Hash.SET_PED_CAN_PLAY_VISEME_ANIMS, New Native.InputArgument() {Me.victim, False})
                 End If
 
-                If Me.penanceDidTick1 Then
+                If Me.executed Then
 
                     ' With maxLevel 100, the stun animation plays only while level is below 33.
                     If THelper.Exists(Me.victim) AndAlso Me.level < Me.maxLevel * 0.33 Then
@@ -55,13 +55,13 @@ Partial Public Class GhostRider
 
                     If THelper.Exists(Me.victim) AndAlso Me.bExecute Then
                         If Me.stunGunned Then
-                            ' Elapsed milliseconds since lastUpdateTime, shared by every bitCounter stage. The 3000
+                            ' Elapsed milliseconds since lastUpdateTime, shared by every stunStep stage. The 3000
                             ' and 8000 limits both count from the same start, not from when each
                             ' stage began.
                             Dim elapsed As Double = Now.Subtract(Me.lastUpdateTime).TotalMilliseconds
                             Me.jawProp.IsVisible = False
                             Me.victim.IsVisible = True
-                            If Me.bitCounter = 0 Then
+                            If Me.stunStep = 0 Then
                                 ' The grab starts when the victim is within 1 m of user or 3 s after
                                 ' lastUpdateTime.
                                 If Me.victim.Position.DistanceTo(Me.user.Position) < 1 OrElse elapsed > 3000 Then
@@ -81,9 +81,9 @@ Partial Public Class GhostRider
                                     Script.Wait(0)
                                     THelper.attachEntToEntPhysically(Me.victim, Me.jawProp, Me.victim.GetBoneIndex(Bone.RB_Neck_1), 0, New Vector3(0, 0, 0), Vector3.Zero, New Vector3(0, 0, 180), False, 0, False, False, False, 0)
                                     Me.victim.Velocity = Vector3.Zero
-                                    Me.bitCounter = 1
+                                    Me.stunStep = 1
                                 End If
-                            ElseIf Me.bitCounter = 1 Then
+                            ElseIf Me.stunStep = 1 Then
                                 THelper.anim_setAnimSpeed(Me.user, "mp_fib_grab", "rappel_jump_b", 0.35)
                                 ' Turned to face user again every tick, because the victim is
                                 ' ragdolled and attached physically.
@@ -91,8 +91,8 @@ Partial Public Class GhostRider
                                 Me.victim.ApplyForce(Vector3.WorldDown * 0.5F)
                                 ' If stage 0 ended through its 3000 ms timeout, elapsed is already past
                                 ' 3000 here, so this stage moves on at the next tick.
-                                If elapsed > 3000 Then Me.bitCounter = 2
-                            ElseIf Me.bitCounter = 2 Then
+                                If elapsed > 3000 Then Me.stunStep = 2
+                            ElseIf Me.stunStep = 2 Then
                                 THelper.anim_setAnimSpeed(Me.user, "mp_fib_grab", "rappel_jump_b", 0.35)
                                 THelper.play3DSound(GhostRider.soundsPath & "lookIntoMyEyes.wav", Me.user, False, 1, 150)
                                 If THelper.Exists(Me.gr.jaw) Then
@@ -110,19 +110,19 @@ Partial Public Class GhostRider
                                     Me.fireFXList.Add(THelper.ptfx_startOnEntity(Me.victim, "scr_ojdg4_train_fire", "scr_oddjobtraffickingair", New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.35))
                                     THelper.ptfx_setAlpha(Me.fireFXList(Me.fireFXList.Count - 1), 10)
                                 End If
-                                Me.bitCounter = 3
-                            ElseIf Me.bitCounter = 3 Then
+                                Me.stunStep = 3
+                            ElseIf Me.stunStep = 3 Then
                                 Me.victim.Heading = Me.user.Heading - 180
                                 Me.victim.ApplyForce(Vector3.WorldDown * 0.5F)
                                 ' After 8 s in total, the victim takes level * 2 damage, so level
-                                ' 40 gives 80. bitCounter = -1 matches no stage, and clearing stunGunned and
+                                ' 40 gives 80. stunStep = -1 matches no stage, and clearing stunGunned and
                                 ' bExecute ends this path.
                                 If elapsed > 8000 Then
                                     Me.removeFinishBloodFXs()
                                     THelper.anim_stopPedAnim(Me.user, "mp_fib_grab", "rappel_jump_b", 2)
                                     Me.victim.Detach()
                                     THelper.damagePed(Me.victim, Me.level * 2, 1)
-                                    Me.bitCounter = -1
+                                    Me.stunStep = -1
                                     Me.stunGunned = False
                                     Me.bExecute = False
                                 End If
@@ -142,10 +142,10 @@ Partial Public Class GhostRider
                                 If Me.finishFXList.Count = 0 Then
                                     Me.finishFXList.Add(THelper.ptfx_startOnEntity(Me.victim, "ent_ray_paleto_gas_plume_amb", "core", New Vector3(0, 0, -0.2F), Vector3.Zero, 0.2))
                                 End If
-                                ' doAbs is a one-shot flag. The line plays once after 2600 ms, and
+                                ' eyesLinePending is a one-shot flag. The line plays once after 2600 ms, and
                                 ' from then on drawQuickBloodFX runs every tick.
-                                If Me.doAbs AndAlso Now.Subtract(Me.lastUpdateTime).TotalMilliseconds > 2600 Then
-                                    Me.doAbs = False
+                                If Me.eyesLinePending AndAlso Now.Subtract(Me.lastUpdateTime).TotalMilliseconds > 2600 Then
+                                    Me.eyesLinePending = False
                                     THelper.play3DSound(GhostRider.soundsPath & "lookIntoMyEyes.wav", Me.user, False, 1, 150)
                                     If THelper.Exists(Me.gr.jaw) Then
                                         Dim lipSync As New TPenancePaintJaw(Me.gr.jaw, Me.user, 4)
@@ -153,7 +153,7 @@ Partial Public Class GhostRider
                                         Me.gr.jawAnims.Add(lipSync)
                                     End If
                                 End If
-                                If Not Me.doAbs Then Me.drawQuickBloodFX()
+                                If Not Me.eyesLinePending Then Me.drawQuickBloodFX()
                                 If Now.Subtract(Me.lastUpdateTime).TotalMilliseconds > 3000 Then
                                     If Not THelper.anim_isPlayingPedAnim(Me.user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1) Then
                                         If THelper.timeSinceLastAnimPlay(Me.user) > 100 Then THelper.anim_playPedAnim(Me.user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 8, THelper.animFlags.normal, False)
@@ -176,7 +176,7 @@ Partial Public Class GhostRider
                                 Me.drawQuickBloodFX()
                                 ' The animation time saved here seeds the rewind further down in
                                 ' tick.
-                                Me.level0To1 = THelper.anim_getAnimTime(Me.user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward")
+                                Me.throwAnimTime = THelper.anim_getAnimTime(Me.user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward")
                                 Me.finishStep = 3
                             ElseIf Me.finishStep = 3 Then
                                 ' Step 3 only waits 1000 ms from finishStart.
@@ -279,19 +279,19 @@ Partial Public Class GhostRider
                         End If
                     End If
 
-                    ' Rewinds the throw animation 0.01 per tick from the time saved in level0To1. From
-                    ' 0.21 that takes about 20 ticks. didPlayFinishSound keeps the rewind going after finishStep
+                    ' Rewinds the throw animation 0.01 per tick from the time saved in throwAnimTime. From
+                    ' 0.21 that takes about 20 ticks. rewindingThrow keeps the rewind going after finishStep
                     ' is reset to -1, and below 0.01 the animation is stopped with a 0.75 blend.
-                    If (Me.didPlayFinishSound OrElse Me.finishStep > 3) AndAlso THelper.anim_isPlayingPedAnim(Me.user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1) Then
-                        Me.didPlayFinishSound = True
-                        Me.level0To1 -= 0.01
-                        If Me.level0To1 < 0.01 Then
-                            Me.didPlayFinishSound = False
-                            Me.level0To1 = 0
+                    If (Me.rewindingThrow OrElse Me.finishStep > 3) AndAlso THelper.anim_isPlayingPedAnim(Me.user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 1) Then
+                        Me.rewindingThrow = True
+                        Me.throwAnimTime -= 0.01
+                        If Me.throwAnimTime < 0.01 Then
+                            Me.rewindingThrow = False
+                            Me.throwAnimTime = 0
                             THelper.anim_setAnimSpeed(Me.user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 0.1)
                             THelper.anim_stopPedAnim(Me.user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", 0.75)
                         Else
-                            THelper.anim_setAnimTime(Me.user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", Me.level0To1)
+                            THelper.anim_setAnimTime(Me.user, "weapons@first_person@aim_rng@generic@projectile@thermal_charge@thermal_charge_str", "throw_m_fb_forward", Me.throwAnimTime)
                         End If
                     End If
                 End If

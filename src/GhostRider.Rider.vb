@@ -584,7 +584,7 @@ Partial Public Class GhostRider
             Return "None"
         End Function
 
-        Private Sub removeChainChallenge()
+        Private Sub removeHeldFireball()
             If (heldFireball IsNot Nothing) Then
                 heldFireball.remove()
                 ' heldFireball is cleared so a second call does nothing.

@@ -159,11 +159,11 @@ Partial Public Class GhostRider
     ''' </summary>
     Private Sub checkKey(key As Windows.Forms.Keys)
         If mMenu.bMenuOn Then
-            If mMenu.keyDown(key) = TMenu.menuResult.selectItem AndAlso mMenu.selectedItem().name = "bEnabled" Then disableRider()
+            If mMenu.keyDown(key) = TMenu.menuResult.selectItem AndAlso mMenu.selectedItem().name = "bEnabled" Then toggleEnabled()
         ElseIf key = ToggleOnKey Then
-            disableRider()
+            toggleEnabled()
         ElseIf key = key_mountRider Then
-            dismountRider(True)
+            toggleRider(True)
         End If
     End Sub
 
@@ -224,16 +224,16 @@ Partial Public Class GhostRider
     ''' <summary>
     ''' With an active rider this dismounts. Otherwise it mounts, but only while enabled.
     ''' </summary>
-    Private Sub dismountRider(dismountRiderTemper As Boolean)
+    Private Sub toggleRider(changeModel As Boolean)
         If Not activeRider Is Nothing Then
             powerOff()
         Else
             If bEnabled Then
-                powerOn(dismountRiderTemper)
+                powerOn(changeModel)
             End If
         End If
     End Sub
-    Private Sub disableRider()
+    Private Sub toggleEnabled()
         ' The toggle is saved to the ini and mirrored into the menu item right away.
         bEnabled = Not bEnabled
         ini_File.WriteINIBool("bEnabled", "general", bEnabled)
@@ -241,9 +241,9 @@ Partial Public Class GhostRider
 
         If Not bEnabled Then
             If Not activeRider Is Nothing Then
-                ' An active rider exists here, so dismountRider always dismounts. Its argument
+                ' An active rider exists here, so toggleRider always dismounts. Its argument
                 ' only matters when mounting.
-                dismountRider(dismountRiders_WhenDisabling)
+                toggleRider(dismountRiders_WhenDisabling)
             End If
         End If
     End Sub
@@ -602,11 +602,11 @@ Partial Public Class GhostRider
             toggleControl(THelper.controls.INPUT_CELLPHONE_RIGHT, True)
             If (Not useImmediateControlsForBike AndAlso isButtonJustPressed(THelper.controls.INPUT_PICKUP)) OrElse _
                (useImmediateControlsForBike AndAlso isButtonJustPressed(THelper.controls.INPUT_CELLPHONE_RIGHT)) Then
-                ' Modes cycle by integer value and wrap to fireball above 4. This assumes the enum
-                ' is numbered consecutively with 4 as the last mode. Adding a mode means changing
-                ' this limit. The mode is saved as its integer value.
+                ' Modes cycle by integer value and wrap to fireball after flameThrower. This assumes
+                ' the enum is numbered consecutively with flameThrower as the last mode. Adding a
+                ' mode means changing this limit. The mode is saved as its integer value.
                 activeRider.attackMode = CType(activeRider.attackMode + 1, TGhostRider.TAttackMode)
-                If CInt(activeRider.attackMode) > 4 Then activeRider.attackMode = TGhostRider.TAttackMode.fireball
+                If activeRider.attackMode > TGhostRider.TAttackMode.flameThrower Then activeRider.attackMode = TGhostRider.TAttackMode.fireball
                 currentAttackMode = activeRider.attackMode
                 ini_File.WriteINI("attackMode", "general", CStr(CInt(activeRider.attackMode)))
                 Native.Function.Call(Native.Hash.SET_PED_MOVEMENT_CLIPSET, activeRider.user, "move_m@brave", 1.0)
